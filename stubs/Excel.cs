@@ -31,6 +31,7 @@ namespace Microsoft.Office.Interop.Excel
         public int Hwnd => Process.GetCurrentProcess().MainWindowHandle.ToInt32();
         public string Path => System.IO.Path.GetDirectoryName(typeof(Application).Assembly.Location);
         public Workbooks Workbooks { get; }
+        public Microsoft.Vbe.Interop.VBE VBE { get; } = new Microsoft.Vbe.Interop.VBE();
         public Workbook ActiveWorkbook { get; internal set; }
         public Sheets Sheets => ActiveWorkbook.Sheets;
         public object Selection { get; internal set; }
@@ -135,7 +136,12 @@ namespace Microsoft.Office.Interop.Excel
             Name = name;
             Path = path;
             Sheets = new Sheets(this);
+            VBProject = app.VBE.VBProjects.Add("VBAProject", FullName);
+            VBProject.VBComponents.Add(Microsoft.Vbe.Interop.vbext_ComponentType.vbext_ct_Document, "ThisWorkbook");
         }
+
+        /// <summary>The workbook's VBA project, in the editor's project list while the workbook is open.</summary>
+        public Microsoft.Vbe.Interop.VBProject VBProject { get; }
 
         public Application Application { get; }
         public string Name { get; private set; }
@@ -149,6 +155,7 @@ namespace Microsoft.Office.Interop.Excel
             closing = true;
             if (Application.RaiseBeforeClose(this)) { closing = false; return; }
             Application.Workbooks.Remove(this);
+            Application.VBE.VBProjects.Remove(VBProject);
         }
 
         internal void Load(string file)
@@ -218,6 +225,7 @@ namespace Microsoft.Office.Interop.Excel
             new XDocument(new XProcessingInstruction("mso-application", "progid=\"Excel.Sheet\""), doc).Save(full);
             Name = System.IO.Path.GetFileName(full);
             Path = System.IO.Path.GetDirectoryName(full);
+            VBProject.FileName = full;
         }
     }
 
@@ -238,6 +246,7 @@ namespace Microsoft.Office.Interop.Excel
         {
             var sheet = new Worksheet(workbook, name ?? "Sheet" + (list.Count + 1));
             list.Add(sheet);
+            workbook.VBProject.VBComponents.Add(Microsoft.Vbe.Interop.vbext_ComponentType.vbext_ct_Document, "Sheet" + list.Count);
             return sheet;
         }
 
@@ -306,6 +315,7 @@ namespace Microsoft.Office.Interop.Excel
         public int Column => c1;
         bool byRows, byColumns;
         public int Count => byRows ? r2 - r1 + 1 : byColumns ? c2 - c1 + 1 : (r2 - r1 + 1) * (c2 - c1 + 1);
+        public Range Cells => new Range(sheet, r1, c1, r2, c2);
         public Range Rows => new Range(sheet, r1, c1, r2, c2) { byRows = true };
         public Range Columns => new Range(sheet, r1, c1, r2, c2) { byColumns = true };
 
@@ -354,7 +364,7 @@ namespace Microsoft.Office.Interop.Excel
         {
             get
             {
-                var fonts = Cells().Select(k => sheet.Fonts.TryGetValue(k, out var f) ? f : new Font()).ToList();
+                var fonts = Keys().Select(k => sheet.Fonts.TryGetValue(k, out var f) ? f : new Font()).ToList();
                 var sizes = fonts.Select(f => f.Size).Distinct().Count();
                 var names = fonts.Select(f => f.Name).Distinct().Count();
                 return new Font { Name = names == 1 ? fonts[0].Name : "", Size = sizes == 1 ? fonts[0].Size : null };
@@ -363,13 +373,13 @@ namespace Microsoft.Office.Interop.Excel
 
         public void Select() => sheet.Parent.Application.Selection = this;
 
-        IEnumerable<(int, int)> Cells()
+        IEnumerable<(int, int)> Keys()
         {
             for (int r = r1; r <= r2; r++)
                 for (int c = c1; c <= c2; c++) yield return (r, c);
         }
 
-        public IEnumerator GetEnumerator() => Cells().Select(k => new Range(sheet, k.Item1, k.Item2, k.Item1, k.Item2)).GetEnumerator();
+        public IEnumerator GetEnumerator() => Keys().Select(k => new Range(sheet, k.Item1, k.Item2, k.Item1, k.Item2)).GetEnumerator();
     }
 }
 

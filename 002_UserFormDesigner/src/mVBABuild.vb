@@ -35,7 +35,7 @@ Public Module mVBABuild
         End If
         ' VbeInstance must be set before GetVBEprojByName, which walks its VBProjects.
         VbeInstance = vbeobject
-        TVBproject = CurWorkbook.Name
+        TVBproject = CurWorkbook.FullName
         Return importComponents(GetVBEprojByName(TVBproject), tfoldername, True)
     End Function
 
@@ -81,7 +81,7 @@ Public Module mVBABuild
             pName1 = as2.GetAbsolutePathName(fName) & "\"
 
             dateString = pName1 & "\" & System.IO.Path.GetFileNameWithoutExtension(fName) & "\" & "ExportedCode"
-            dateString = dateString & Now.ToString("yyyyMMdd_HHmmss\")
+            dateString = dateString & Now.ToString("yyyyMMdd_HHmmss") & "\"
             If ReturnWithDate Then
                 If Not (as2.FolderExists(pName1)) Then
                     System.IO.Directory.CreateDirectory(pName1)
@@ -103,6 +103,25 @@ Public Module mVBABuild
         Return Ret
     End Function
 
+
+    ''' <summary>
+    ''' Exports each module with code into the dated folder beside the workbook, by its type:
+    ''' .bas, .cls, .frm, and the code text of document modules. Returns the folder.
+    ''' </summary>
+    Private Function exportComponents(ByVal tvbaProject As Microsoft.Vbe.Interop.VBProject) As String
+        Dim pName As String = exportComponents(CurWorkbook.Path & "\" & System.IO.Path.GetFileNameWithoutExtension(CurWorkbook.Name), True)
+        For Each tVBACom As Microsoft.Vbe.Interop.VBComponent In tvbaProject.VBComponents
+            If 是否空白模块(tVBACom) Then
+                Select Case tVBACom.Type
+                    Case Microsoft.Vbe.Interop.vbext_ComponentType.vbext_ct_StdModule : exportcomponent(pName, tVBACom, ".bas")
+                    Case Microsoft.Vbe.Interop.vbext_ComponentType.vbext_ct_ClassModule : exportcomponent(pName, tVBACom, ".cls")
+                    Case Microsoft.Vbe.Interop.vbext_ComponentType.vbext_ct_MSForm : exportcomponent(pName, tVBACom, ".frm")
+                    Case Else : exportCodeText(pName, tVBACom)
+                End Select
+            End If
+        Next
+        Return pName
+    End Function
 
     Private Function 是否空白模块(component As Microsoft.Vbe.Interop.VBComponent) As Boolean
         Dim res As Boolean
@@ -147,7 +166,7 @@ Public Module mVBABuild
     Private Sub 处理代码(component As Object, ByVal TAppend As Boolean)
         Dim t As String = component.FileName
         ' The queue key is the part of the file name before the first "1".
-        Dim t1 As String = Left(t, InStr(t, "1") - 1)
+        Dim t1 As String = Left(t, InStr(t, ".") - 1)
 
         If Len(t) > 4 Then
 
@@ -205,6 +224,20 @@ Public Module mVBABuild
             to_VBAProject = Nothing
         End If
     End Sub
+
+    ''' <summary>
+    ''' Queues the folder's files through 处理代码, then imports them. Returns how many were queued.
+    ''' </summary>
+    Private Function importComponents(ByVal project As Microsoft.Vbe.Interop.VBProject, ByVal folder As String, ByVal TAppend As Boolean) As Integer
+        to_VBAProject = project
+        TAddNewComponents = New Dictionary(Of String, String)
+        TModuleRemove = New Dictionary(Of String, Object)
+        For Each file In System.IO.Directory.GetFiles(folder)
+            处理代码(New With {.FileName = System.IO.Path.GetFileName(file), .Path = file}, TAppend)
+        Next
+        importComponents = TAddNewComponents.Count + TModuleRemove.Count
+        importComponents()
+    End Function
 
     Private Sub import_comp(proj As Microsoft.Vbe.Interop.VBProject, filename As String)
         proj.VBComponents.Import(filename)
