@@ -8,24 +8,212 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Runtime.CompilerServices;
+using System.Runtime.InteropServices;
+using System.Runtime.InteropServices.ComTypes;
 using System.Text.RegularExpressions;
+using Microsoft.Office.Core;
 
 namespace Microsoft.Vbe.Interop
 {
     public enum vbext_ComponentType { vbext_ct_StdModule = 1, vbext_ct_ClassModule = 2, vbext_ct_MSForm = 3, vbext_ct_ActiveXDesigner = 11, vbext_ct_Document = 100 }
+    public enum vbext_ProcKind { vbext_pk_Proc = 0, vbext_pk_Let = 1, vbext_pk_Set = 2, vbext_pk_Get = 3 }
+    public enum vbext_ProjectProtection { vbext_pp_none = 0, vbext_pp_locked = 1 }
+    public enum vbext_WindowType { vbext_wt_CodeWindow = 0, vbext_wt_Immediate = 5, vbext_wt_ToolWindow = 15, vbext_wt_MainWindow = 100 }
+
+    [ComImport, Guid("0002E116-0000-0000-C000-000000000046"), InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]
+    public interface _dispVBComponentsEvents
+    {
+        void ItemAdded(VBComponent VBComponent);
+        void ItemRemoved(VBComponent VBComponent);
+        void ItemRenamed(VBComponent VBComponent, string OldName);
+        void ItemSelected(VBComponent VBComponent);
+        void ItemActivated(VBComponent VBComponent);
+        void ItemReloaded(VBComponent VBComponent);
+    }
+
+    [ComImport, Guid("0002E103-0000-0000-C000-000000000046"), InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]
+    public interface _dispVBProjectsEvents
+    {
+        void ItemAdded(VBProject VBProject);
+        void ItemRemoved(VBProject VBProject);
+        void ItemRenamed(VBProject VBProject, string OldName);
+        void ItemActivated(VBProject VBProject);
+    }
+
+    [ComImport, Guid("0002E131-0000-0000-C000-000000000046"), InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]
+    public interface _dispCommandBarControlEvents
+    {
+        void Click(object CommandBarControl, ref bool handled, ref bool CancelDefault);
+    }
+
+    public delegate void _dispCommandBarControlEvents_ClickEventHandler(object CommandBarControl, ref bool handled, ref bool CancelDefault);
 
     public class VBE
     {
-        public VBE() { VBProjects = new VBProjects(this); }
+        public VBE()
+        {
+            VBProjects = new VBProjects(this);
+            Windows = new Windows(this);
+            MainWindow = new Window(this, "Microsoft Visual Basic for Applications", vbext_WindowType.vbext_wt_MainWindow);
+            Events = new Events();
+        }
+
         public VBProjects VBProjects { get; }
         public VBProject ActiveVBProject { get; set; }
         public CodePane ActiveCodePane { get; set; }
+        public VBComponent SelectedVBComponent { get; set; }
+        public Window MainWindow { get; }
+        public Windows Windows { get; }
+        public CommandBars CommandBars { get; } = new CommandBars();
+        public Events Events { get; }
+        public AddIns Addins { get; } = new AddIns();
     }
 
-    public class VBProjects : IEnumerable
+    /// <summary>The editor's event sources: one per command-bar control, raising Click when it is clicked.</summary>
+    public class Events
     {
+        readonly Dictionary<CommandBarControl, CommandBarEvents> sources = new Dictionary<CommandBarControl, CommandBarEvents>();
+
+        public CommandBarEvents get_CommandBarEvents(object CommandBarControl)
+        {
+            var control = (CommandBarControl)CommandBarControl;
+            if (!sources.TryGetValue(control, out var events))
+            {
+                sources[control] = events = new CommandBarEvents();
+                if (control is CommandBarButton button) button.Clicked += c => events.Raise(c);
+            }
+            return events;
+        }
+    }
+
+    public class CommandBarEvents
+    {
+        public event _dispCommandBarControlEvents_ClickEventHandler Click;
+
+        internal void Raise(object control)
+        {
+            bool handled = false, cancel = false;
+            Click?.Invoke(control, ref handled, ref cancel);
+        }
+    }
+
+    public class AddIn
+    {
+        public string ProgId { get; set; }
+        public string Description { get; set; }
+        public bool Connect { get; set; }
+        public object Object { get; set; }
+    }
+
+    public class AddIns : IEnumerable
+    {
+        readonly List<AddIn> list = new List<AddIn>();
+        public int Count => list.Count;
+        public AddIn Item(object index) => index is string progId ? list.First(a => a.ProgId == progId) : list[Convert.ToInt32(index) - 1];
+        public AddIn Add(string progId, string description) { var a = new AddIn { ProgId = progId, Description = description }; list.Add(a); return a; }
+        public IEnumerator GetEnumerator() => list.GetEnumerator();
+    }
+
+    /// <summary>An editor window, shown as a form of its own.</summary>
+    public class Window
+    {
+        readonly VBE vbe;
+        internal System.Windows.Forms.Form Form;
+
+        internal Window(VBE vbe, string caption, vbext_WindowType type)
+        {
+            this.vbe = vbe;
+            Caption = caption;
+            Type = type;
+        }
+
+        public string Caption { get; set; }
+        public vbext_WindowType Type { get; }
+
+        System.Windows.Forms.Form EnsureForm()
+        {
+            if (Form == null || Form.IsDisposed) Form = new System.Windows.Forms.Form { Text = Caption };
+            return Form;
+        }
+
+        public int HWnd => EnsureForm().Handle.ToInt32();
+
+        public bool Visible
+        {
+            get => Form != null && !Form.IsDisposed && Form.Visible;
+            set { if (value) EnsureForm().Show(); else Form?.Hide(); }
+        }
+
+        public void SetFocus()
+        {
+            Visible = true;
+            Form.Activate();
+        }
+
+        public void Close() => Form?.Close();
+    }
+
+    public class Windows : IEnumerable
+    {
+        readonly VBE vbe;
+        readonly List<Window> list = new List<Window>();
+        internal Windows(VBE vbe) { this.vbe = vbe; }
+
+        public int Count => list.Count;
+
+        /// <summary>Creates a dockable tool window holding a new control of the ProgId's class.</summary>
+        public Window CreateToolWindow(AddIn AddInInst, string ProgId, string Caption, string GuidPosition, ref object DocObj)
+        {
+            var type = AppDomain.CurrentDomain.GetAssemblies().SelectMany(a => { try { return a.GetTypes(); } catch (System.Reflection.ReflectionTypeLoadException e) { return e.Types.Where(t => t != null).ToArray(); } })
+                .First(t => t.GetCustomAttributes(typeof(ProgIdAttribute), false).Cast<ProgIdAttribute>().Any(p => p.Value == ProgId) || t.FullName == ProgId);
+            var control = (System.Windows.Forms.Control)Activator.CreateInstance(type);
+            var window = new Window(vbe, Caption, vbext_WindowType.vbext_wt_ToolWindow);
+            window.Form = new System.Windows.Forms.Form { Text = Caption, Width = 300, Height = 500 };
+            control.Dock = System.Windows.Forms.DockStyle.Fill;
+            window.Form.Controls.Add(control);
+            list.Add(window);
+            DocObj = control;
+            return window;
+        }
+
+        public IEnumerator GetEnumerator() => list.GetEnumerator();
+    }
+
+    /// <summary>The connection points of an event source, as COM's IConnectionPointContainer gives them.</summary>
+    internal class EventSource<TSink> : IConnectionPoint where TSink : class
+    {
+        readonly IConnectionPointContainer container;
+        readonly Dictionary<int, TSink> sinks = new Dictionary<int, TSink>();
+        int next = 1;
+
+        internal EventSource(IConnectionPointContainer container) { this.container = container; }
+
+        internal void Raise(Action<TSink> call)
+        {
+            foreach (var sink in sinks.Values.ToList()) call(sink);
+        }
+
+        public void Advise(object pUnkSink, out int pdwCookie)
+        {
+            pdwCookie = next++;
+            sinks[pdwCookie] = (TSink)pUnkSink;
+        }
+
+        public void Unadvise(int dwCookie) => sinks.Remove(dwCookie);
+        public void GetConnectionInterface(out Guid pIID) => pIID = typeof(TSink).GUID;
+        public void GetConnectionPointContainer(out IConnectionPointContainer ppCPC) => ppCPC = container;
+        public void EnumConnections(out IEnumConnections ppEnum) => throw new NotSupportedException();
+    }
+
+    public class VBProjects : IEnumerable, IConnectionPointContainer
+    {
+        internal readonly EventSource<_dispVBProjectsEvents> Source;
+
+        public void FindConnectionPoint(ref Guid riid, out IConnectionPoint ppCP) => ppCP = riid == typeof(_dispVBProjectsEvents).GUID ? Source : throw new COMException("No such interface", unchecked((int)0x80040200));
+        public void EnumConnectionPoints(out IEnumConnectionPoints ppEnum) => throw new NotSupportedException();
+
         readonly List<VBProject> list = new List<VBProject>();
-        internal VBProjects(VBE vbe) { VBE = vbe; }
+        internal VBProjects(VBE vbe) { VBE = vbe; Source = new EventSource<_dispVBProjectsEvents>(this); }
 
         public VBE VBE { get; }
         public int Count => list.Count;
@@ -37,10 +225,17 @@ namespace Microsoft.Vbe.Interop
             var project = new VBProject(VBE, name, fileName);
             list.Add(project);
             VBE.ActiveVBProject = project;
+            Source.Raise(s => s.ItemAdded(project));
+            Source.Raise(s => s.ItemActivated(project));
             return project;
         }
 
-        public void Remove(VBProject project) => list.Remove(project);
+        public void Remove(VBProject project)
+        {
+            list.Remove(project);
+            if (VBE.ActiveVBProject == project) VBE.ActiveVBProject = list.LastOrDefault();
+            Source.Raise(s => s.ItemRemoved(project));
+        }
         public IEnumerator GetEnumerator() => list.GetEnumerator();
     }
 
@@ -58,12 +253,39 @@ namespace Microsoft.Vbe.Interop
         public string Name { get; set; }
         public string FileName { get; internal set; }
         public VBComponents VBComponents { get; }
+        public vbext_ProjectProtection Protection { get; set; }
+        public References References { get; } = new References();
     }
 
-    public class VBComponents : IEnumerable
+    public class Reference
+    {
+        public string Name { get; set; }
+        public string Description { get; set; }
+        public string FullPath { get; set; }
+        public string Guid { get; set; }
+        public bool BuiltIn { get; set; }
+    }
+
+    public class References : IEnumerable
+    {
+        readonly List<Reference> list = new List<Reference>();
+        public int Count => list.Count;
+        public Reference Item(object index) => index is string name ? list.First(r => r.Name == name) : list[Convert.ToInt32(index) - 1];
+
+        /// <summary>The host adds its built-in libraries; the user adds others.</summary>
+        public Reference Add(Reference reference) { list.Add(reference); return reference; }
+
+        public IEnumerator GetEnumerator() => list.GetEnumerator();
+    }
+
+    public class VBComponents : IEnumerable, IConnectionPointContainer
     {
         readonly List<VBComponent> list = new List<VBComponent>();
-        internal VBComponents(VBProject parent) { Parent = parent; }
+        internal readonly EventSource<_dispVBComponentsEvents> Source;
+        internal VBComponents(VBProject parent) { Parent = parent; Source = new EventSource<_dispVBComponentsEvents>(this); }
+
+        public void FindConnectionPoint(ref Guid riid, out IConnectionPoint ppCP) => ppCP = riid == typeof(_dispVBComponentsEvents).GUID ? Source : throw new COMException("No such interface", unchecked((int)0x80040200));
+        public void EnumConnectionPoints(out IEnumConnectionPoints ppEnum) => throw new NotSupportedException();
 
         public VBProject Parent { get; }
         public int Count => list.Count;
@@ -82,6 +304,7 @@ namespace Microsoft.Vbe.Interop
             for (int n = 1; free == null || list.Any(c => string.Equals(c.Name, free, StringComparison.OrdinalIgnoreCase)); n++) free = stem + n;
             var component = new VBComponent(this, free, type);
             list.Add(component);
+            Source.Raise(sink => sink.ItemAdded(component));
             return component;
         }
 
@@ -100,7 +323,11 @@ namespace Microsoft.Vbe.Interop
             return component;
         }
 
-        public void Remove(VBComponent VBComponent) => list.Remove(VBComponent);
+        public void Remove(VBComponent VBComponent)
+        {
+            list.Remove(VBComponent);
+            Source.Raise(sink => sink.ItemRemoved(VBComponent));
+        }
         public IEnumerator GetEnumerator() => list.GetEnumerator();
     }
 
@@ -125,6 +352,17 @@ namespace Microsoft.Vbe.Interop
 
         public VBComponents Collection { get; }
         public string Name { get; set; }
+
+        /// <summary>Opens the component's code window and makes it the active one, as a double click does.</summary>
+        public void Activate()
+        {
+            var vbe = Collection.Parent.VBE;
+            vbe.ActiveVBProject = Collection.Parent;
+            vbe.SelectedVBComponent = this;
+            CodeModule.CodePane.Show();
+            Collection.Source.Raise(sink => sink.ItemSelected(this));
+            Collection.Source.Raise(sink => sink.ItemActivated(this));
+        }
         public vbext_ComponentType Type { get; }
         public CodeModule CodeModule { get; }
         /// <summary>The form designer of a UserForm; null for other components.</summary>
@@ -179,13 +417,79 @@ namespace Microsoft.Vbe.Interop
             AllLines.InsertRange(Line - 1, Split(String));
         }
 
+        static readonly Regex procLine = new Regex(@"^\s*(?:(?:Public|Private|Friend)\s+)?(?:Static\s+)?(Sub|Function|Property\s+(Get|Let|Set))\s+([\w\u4e00-\u9fa5]+)", RegexOptions.IgnoreCase);
+        static readonly Regex procEnd = new Regex(@"^\s*End\s+(Sub|Function|Property)\b", RegexOptions.IgnoreCase);
+
+        /// <summary>Each procedure: name, kind, declaration line and last line.</summary>
+        IEnumerable<(string name, vbext_ProcKind kind, int body, int end)> Procedures()
+        {
+            for (int i = 0; i < AllLines.Count; i++)
+            {
+                var m = procLine.Match(AllLines[i]);
+                if (!m.Success) continue;
+                var kind = !m.Groups[2].Success ? vbext_ProcKind.vbext_pk_Proc
+                    : m.Groups[2].Value.Equals("Get", StringComparison.OrdinalIgnoreCase) ? vbext_ProcKind.vbext_pk_Get
+                    : m.Groups[2].Value.Equals("Let", StringComparison.OrdinalIgnoreCase) ? vbext_ProcKind.vbext_pk_Let : vbext_ProcKind.vbext_pk_Set;
+                int end = i;
+                while (end < AllLines.Count - 1 && !procEnd.IsMatch(AllLines[end])) end++;
+                yield return (m.Groups[3].Value, kind, i + 1, end + 1);
+                i = end;
+            }
+        }
+
+        /// <summary>A procedure starts with the blank and comment lines just above it.</summary>
+        (string name, vbext_ProcKind kind, int start, int body, int end)? Find(Func<(string name, vbext_ProcKind kind, int start, int body, int end), bool> match)
+        {
+            int previousEnd = 0;
+            foreach (var p in Procedures())
+            {
+                int start = p.body;
+                while (start - 1 > previousEnd && (AllLines[start - 2].Trim().Length == 0 || AllLines[start - 2].TrimStart().StartsWith("'"))) start--;
+                var found = (p.name, p.kind, start, p.body, p.end);
+                if (match(found)) return found;
+                previousEnd = p.end;
+            }
+            return null;
+        }
+
+        public string get_ProcOfLine(int Line, out vbext_ProcKind ProcKind)
+        {
+            var p = Find(q => Line >= q.start && Line <= q.end);
+            ProcKind = p?.kind ?? vbext_ProcKind.vbext_pk_Proc;
+            return p?.name;
+        }
+
+        public int get_ProcStartLine(string ProcName, vbext_ProcKind ProcKind) => Proc(ProcName, ProcKind).start;
+        public int get_ProcBodyLine(string ProcName, vbext_ProcKind ProcKind) => Proc(ProcName, ProcKind).body;
+        public int get_ProcCountLines(string ProcName, vbext_ProcKind ProcKind) { var p = Proc(ProcName, ProcKind); return p.end - p.start + 1; }
+
+        (string name, vbext_ProcKind kind, int start, int body, int end) Proc(string name, vbext_ProcKind kind)
+            => Find(q => string.Equals(q.name, name, StringComparison.OrdinalIgnoreCase) && q.kind == kind) ?? throw new ArgumentException("Sub or Function not defined");
+
         static IEnumerable<string> Split(string text) => text.Replace("\r\n", "\n").Replace('\r', '\n').Split('\n');
     }
 
     public class CodePane
     {
+        int startLine = 1, startColumn = 1, endLine = 1, endColumn = 1;
         internal CodePane(CodeModule module) { CodeModule = module; }
         public CodeModule CodeModule { get; }
+        public int TopLine { get; set; } = 1;
+        public int CountOfVisibleLines { get; set; } = 40;
+        public Window Window => window ?? (window = new Window(CodeModule.VBE, CodeModule.Parent.Collection.Parent.Name + " - " + CodeModule.Name + " (Code)", vbext_WindowType.vbext_wt_CodeWindow));
+        Window window;
+
+        public void GetSelection(out int StartLine, out int StartColumn, out int EndLine, out int EndColumn)
+        {
+            StartLine = startLine; StartColumn = startColumn; EndLine = endLine; EndColumn = endColumn;
+        }
+
+        /// <summary>Selects from the start to the end position; the caret stands at the end.</summary>
+        public void SetSelection(int StartLine, int StartColumn, int EndLine, int EndColumn)
+        {
+            startLine = StartLine; startColumn = StartColumn; endLine = EndLine; endColumn = EndColumn;
+            if (EndLine < TopLine || EndLine >= TopLine + CountOfVisibleLines) TopLine = Math.Max(EndLine - CountOfVisibleLines / 2, 1);
+        }
 
         /// <summary>Makes this the active code pane of its editor.</summary>
         public void Show() => CodeModule.VBE.ActiveCodePane = this;

@@ -23,6 +23,27 @@ internal static class AppConstants
     private static string _appDirectory;
     private static string _libDirectory;
 
+    /// <summary>
+    /// The add-in's folders, set once: its data under the user's application-data folder, its
+    /// temporary files under the system's temporary folder. Each directory ends in a separator.
+    /// </summary>
+    static AppConstants()
+    {
+        string sep = System.IO.Path.DirectorySeparatorChar.ToString();
+        AppdataDirectory = System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData), "VBACodeAssistantPro") + sep;
+        logDirectory = AppdataDirectory + "Log" + sep;
+        DefaultDbDirectory = AppdataDirectory + "DB" + sep;
+        DemoDirectory = AppdataDirectory + "Demo" + sep;
+        INIFullName = AppdataDirectory + "VBACodeAssistantPro.ini";
+        TempDirectory = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "VBACodeAssistantPro") + sep;
+        AppDirectory = System.IO.Path.GetDirectoryName(typeof(AppConstants).Assembly.Location) + sep;
+        LibDirectory = AppDirectory + "lib" + sep;
+        foreach (string directory in new[] { AppdataDirectory, logDirectory, DefaultDbDirectory, TempDirectory })
+        {
+            System.IO.Directory.CreateDirectory(directory);
+        }
+    }
+
     internal static string logDirectory
     {
         get

@@ -582,6 +582,85 @@ internal sealed class AppSettings
         this.locale = b;
     }
 
+    private AppSettings.IniSetting<bool> convertChinesePunctuation = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "ConvertChinesePunctuation", true);
+
+    private AppSettings.IniSetting<bool> autoCloseQuotes = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "AutoCloseQuotes", true);
+
+    private AppSettings.IniSetting<bool> autoCloseParentheses = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "AutoCloseParentheses", true);
+
+    private AppSettings.IniSetting<bool> autoCloseBrackets = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "AutoCloseBrackets", true);
+
+    private AppSettings.IniSetting<bool> autoLineContinuation = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "AutoLineContinuation", true);
+
+    private AppSettings.IniSetting<bool> spaceTriggersPanel = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "SpaceTriggersPanel", true);
+
+    private AppSettings.IniSetting<bool> smartTab = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "SmartTab", true);
+
+    private AppSettings.IniSetting<bool> wholeLineCopyCut = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "WholeLineCopyCut", true);
+
+    private AppSettings.IniSetting<bool> shortcutYq = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "yq", true);
+
+    private AppSettings.IniSetting<bool> shortcutCoi = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "coi", true);
+
+    private AppSettings.IniSetting<bool> shortcutXw = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "xw", true);
+
+    private AppSettings.IniSetting<bool> shortcutCoe = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "coe", true);
+
+    private AppSettings.IniSetting<bool> shortcutCoo = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "coo", true);
+
+    private AppSettings.IniSetting<bool> shortcutXy = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "xy", true);
+
+    private AppSettings.IniSetting<bool> shortcutYp = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "yp", true);
+
+    private AppSettings.IniSetting<bool> updateCheck = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "xz", true);
+
+    private AppSettings.IniSetting<bool> reformatAfterReplace = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "cod", true);
+
+    // The accessors under the names the add-in's editing aids call them by.
+    internal AppSettings.IniSetting<bool> ShowLineNumbers() => this.lineNumbers;
+
+    internal AppSettings.IniSetting<bool> ShowDetail() => this.showHints;
+
+    internal AppSettings.IniSetting<string> EditorFont() => this.theme;
+
+    internal AppSettings GetEditorConfig() => this;
+
+    internal float GetFontSize() => this.GetRatio();
+
+    internal AppSettings.IniSetting<bool> ConvertChinesePunctuation() => this.convertChinesePunctuation;
+
+    internal AppSettings.IniSetting<bool> AutoCloseQuotes() => this.autoCloseQuotes;
+
+    internal AppSettings.IniSetting<bool> AutoCloseParentheses() => this.autoCloseParentheses;
+
+    internal AppSettings.IniSetting<bool> AutoCloseBrackets() => this.autoCloseBrackets;
+
+    internal AppSettings.IniSetting<bool> AutoLineContinuation() => this.autoLineContinuation;
+
+    internal AppSettings.IniSetting<bool> SpaceTriggersPanel() => this.spaceTriggersPanel;
+
+    internal AppSettings.IniSetting<bool> SmartTab() => this.smartTab;
+
+    internal AppSettings.IniSetting<bool> WholeLineCopyCut() => this.wholeLineCopyCut;
+
+    internal AppSettings.IniSetting<bool> yq() => this.shortcutYq;
+
+    internal AppSettings.IniSetting<bool> coi() => this.shortcutCoi;
+
+    internal AppSettings.IniSetting<bool> xw() => this.shortcutXw;
+
+    internal AppSettings.IniSetting<bool> coe() => this.shortcutCoe;
+
+    internal AppSettings.IniSetting<bool> coo() => this.shortcutCoo;
+
+    internal AppSettings.IniSetting<bool> xy() => this.shortcutXy;
+
+    internal AppSettings.IniSetting<bool> yp() => this.shortcutYp;
+
+    internal AppSettings.IniSetting<bool> xz() => this.updateCheck;
+
+    internal bool cod() => this.reformatAfterReplace.ReadValue();
+
     /// <summary>
     /// Returns an empty string until SetDisplayName is called.
     /// </summary>
@@ -644,6 +723,16 @@ internal sealed class AppSettings
         {
             return (T0)((object)Convert.ChangeType(this.value, typeof(T0)));
         }
+
+        internal T0 GetValue() => this.ReadValue();
+
+        internal bool IsEnabled() => Convert.ToBoolean(this.value);
+
+        internal bool yx() => this.IsEnabled();
+
+        internal void SetEnabled(bool b) => this.WriteValue((T0)(object)b);
+
+        internal void yy(bool b) => this.SetEnabled(b);
 
         internal void WriteValue(T0 b)
         {

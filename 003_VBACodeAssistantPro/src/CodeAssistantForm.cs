@@ -6,8 +6,8 @@ using System.Windows.Forms;
 using FreeControls;
 using ICSharpCode.TextEditor;
 using VBACodeAssistantPro;
-using VBACodeAssistantPro.DBEnum;
-using VBACodeAssistantPro.ExcelHelper;
+using static VBACodeAssistantPro.DBEnum;
+using static VBACodeAssistantPro.ExcelHelper;
 
 /// <summary>
 /// Form for the code-item tree and editor. Every non-trivial member packs its arguments into an

@@ -1,5 +1,5 @@
 using VBACodeAssistantPro;
-using VBACodeAssistantPro.DBEnum;
+using static VBACodeAssistantPro.DBEnum;
 
 /// <summary>
 /// One entry in the snippet library tree, placed under the node whose full path is ParentNodePath.

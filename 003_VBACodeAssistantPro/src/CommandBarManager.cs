@@ -1,5 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
+using TranslationFlag = Translator.TranslationFlag;
 
 /// <summary>
 /// The CommandBars collection and the translator are static, so every caller of the shared instance

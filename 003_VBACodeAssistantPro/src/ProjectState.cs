@@ -91,6 +91,15 @@ static partial class ProjectState
         internal List<VBACodeAssistantPro.ExcelHelper.InputItem> InputItems = new List<VBACodeAssistantPro.ExcelHelper.InputItem>();
         internal string ProjectName = string.Empty;
         bool released;
+
+        /// <summary>Lets go of the modules read; a released snapshot is empty.</summary>
+        internal void Release()
+        {
+            released = true;
+            ModulesByName.Clear();
+            InputItems.Clear();
+        }
+
         internal ProjectSnapshot()
         {
             // GetSnapshot compares against this name to detect a project switch.
@@ -127,6 +136,20 @@ static partial class ProjectState
         Dictionary<string, int> indexMap = new Dictionary<string, int>();
         public ScanContext()
         {
+        }
+
+        /// <summary>Takes the candidates anew from the active project's snapshot.</summary>
+        internal void Rebuild()
+        {
+            PreviousText = CurrentText;
+            lastIndex = 0;
+            lastProcInfo = null;
+            Items = new List<VBACodeAssistantPro.ExcelHelper.InputItem>(GetSnapshot().InputItems);
+            indexMap = new Dictionary<string, int>();
+            for (int i = 0; i < Items.Count; i++)
+            {
+                indexMap[Items[i].GetName()] = i;
+            }
         }
     }
     internal sealed partial class ModuleInfo
@@ -166,6 +189,30 @@ static partial class ProjectState
             ParseProcedures();
             System.Runtime.InteropServices.Marshal.ReleaseComObject(b);
             b = null;
+        }
+
+        /// <summary>Reads the module's procedures, each as a suggestion, public ones also for other modules.</summary>
+        internal void ParseProcedures()
+        {
+            Source = codeModule.CountOfLines > 0 ? codeModule[1, codeModule.CountOfLines] : string.Empty;
+            foreach (var proc in VBEHelper.GetInstance(null).getProcDic(codeModule).Values)
+            {
+                currentLine = proc.StartLine;
+                var builder = new InputItemBuilder();
+                builder.ItemIndex = Procedures.Count;
+                builder.Component = VBEHelper.HeaderKind.Procedure;
+                builder.ProjectItem = Kind;
+                builder.CodeBody = codeModule[proc.StartLine, 1];
+                builder.ItemName = proc.Name;
+                builder.ModuleName = ModuleName;
+                Procedures[proc.Name] = builder;
+                ProcedureIndex[proc.Name.ToLowerInvariant()] = builder;
+                if (Kind == VBEHelper.ScopeKind.StdModule && !builder.CodeBody.TrimStart().StartsWith("Private", StringComparison.OrdinalIgnoreCase))
+                {
+                    ExportItems.Add(builder.CreateInputItem());
+                }
+            }
+            parsed = true;
         }
 
     }

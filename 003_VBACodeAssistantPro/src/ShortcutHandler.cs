@@ -364,6 +364,7 @@ internal sealed class ShortcutHandler
     internal enum Edition
     {
         None = 0,
+        Free = 0,
         Professional = 1,
         Ultimate = 2,
         Finance = 4,
@@ -372,6 +373,8 @@ internal sealed class ShortcutHandler
         Manufacturing = 32,
         Commerce = 64,
         HumanResources = 128,
-        Other = 32768
+        Other = 32768,
+        Standard = 65536,
+        FrHGLyTmee = 131072
     }
 }

@@ -7,9 +7,9 @@ using System.Runtime.InteropServices;
 using System.Security;
 using System.Text;
 using OfficeOpenXml;
-using VBACodeAssistantPro.DBEnum;
-using VBACodeAssistantPro.ExcelHelper;
-using VBACodeAssistantPro.VBEHelper;
+using static VBACodeAssistantPro.DBEnum;
+using static VBACodeAssistantPro.ExcelHelper;
+using static VBACodeAssistantPro.VBEHelper;
 
 
 /// <summary>
@@ -638,9 +638,9 @@ internal sealed class BooleanValue : DataValue
 
 	public override void SetObjectValue(object newValue) => SetBool(Convert.ToBoolean(newValue));
 
-	public override int Kind()
+	public override int Kind
 	{
-		return 19;
+		get { return 19; }
 	}
 
 	/// <summary>
@@ -650,7 +650,7 @@ internal sealed class BooleanValue : DataValue
 	public override DataValue CopyFrom(DataValue other)
 	{
 		bno(other.bno());
-		switch (other.Kind())
+		switch (other.Kind)
 		{
 			case 19:
 				SetBool(((BooleanValue) other).GetBool());
@@ -770,9 +770,9 @@ internal sealed class IntegerValue : DataValue
 		return copy;
 	}
 
-	public override int Kind()
+	public override int Kind
 	{
-		return 8;
+		get { return 8; }
 	}
 
 	/// <summary>
@@ -782,7 +782,7 @@ internal sealed class IntegerValue : DataValue
 	public override DataValue CopyFrom(DataValue other)
 	{
 		bno(other.bno());
-		switch (other.Kind())
+		switch (other.Kind)
 		{
 			case 19:
 				// bool maps to 0 or 1 via Convert.ToByte.

@@ -3,6 +3,7 @@ using FastLogAsync;
 using Microsoft.Office.Core;
 using Microsoft.Vbe.Interop;
 using System;
+using VBACodeAssistantPro.Extentions;
 using System.ComponentModel;
 using System.Diagnostics;
 using System.IO;
