@@ -1389,5 +1389,44 @@ internal sealed partial class CodeLibraryMenu
         menuItemStack.Push(new ToolStripMenuItem());
     }
 
+        /// <summary>
+    /// Builds the menu when there is none: the commands, then the library's top level; each
+    /// folder fills its submenu when it first opens.
+    /// </summary>
+    private void rv()
+    {
+        if (ContextMenu != null && !ContextMenu.IsDisposed) return;
+        ContextMenu = new ContextMenuStrip();
+        ContextMenu.Opened += OnContextMenuOpened;
+        menuItemStack.Clear();
+        for (var index = 0; index <= TreeNodeHelper.Instance.DicNodePath.Count; index++)
+        {
+            PushMenuItem(index);
+        }
+        BuildMenu();
+        var topLevel = new ToolStripMenuItem();
+        AddSubMenuItems(topLevel, TreeNodeHelper.Instance.DlistAllTreeNodes);
+        ContextMenu.Items.AddRange(topLevel.DropDownItems.Cast<ToolStripItem>().ToArray());
+    }
+
+    /// <summary>Builds the menu ahead of its first use, once the library has loaded.</summary>
+    private void sa()
+    {
+        rv();
+    }
+
+    /// <summary>The library was (re)loaded: the menu is built anew from it on next use.</summary>
+    internal void Wb_Open()
+    {
+        ContextMenu = null;
+    }
+
+    /// <summary>Reads the library from the database again, and the menu with it.</summary>
+    internal static void Reload(bool rebuildMenu)
+    {
+        TreeNodeHelper.Instance.BindingNodeTable2DList();
+        if (rebuildMenu) LoadResources().rv();
+    }
+
     #endregion
 }

@@ -319,6 +319,7 @@ internal sealed class PayloadResult
     public static explicit operator ShortcutHandler.Edition(PayloadResult r) => default;
     public static explicit operator List<VBACodeAssistantPro.ExcelHelper.InputItem>(PayloadResult r) => default;
     public static explicit operator VBACodeAssistantPro.TreeNodeInfo(PayloadResult r) => default;
+    public static explicit operator Dictionary<string, VBACodeAssistantPro.TreeNodeInfo>(PayloadResult r) => default;
 }
 
 internal static class AppResources

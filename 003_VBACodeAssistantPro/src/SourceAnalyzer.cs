@@ -4,6 +4,7 @@ using System.IO;
 using System.Text.RegularExpressions;
 using System.Windows.Forms;
 using VBACodeAssistantPro;
+using ModuleInfo = ProjectState.ModuleInfo;
 
 internal sealed class SourceAnalyzer
 {

@@ -774,6 +774,71 @@ namespace VBACodeAssistantPro
             MessageBox.Show(string.Format(StringResources.GetString(523243793), parentId.ToString(), parent.ProcessName));
         }
 
+                #region 加载与卸载
+        /// <summary>
+        /// What the editor hands over at load: the editor itself and this add-in. Primes the
+        /// helpers that later code reaches without an editor (GetInstance(null), Initialize(null)).
+        /// Loaded after the editor has started, the add-in starts at once, since no
+        /// OnStartupComplete follows.
+        /// </summary>
+        private void OnConnection(object Application, ext_ConnectMode ConnectMode, object AddInInst)
+        {
+            instance = this;
+            _VBE = (Microsoft.Vbe.Interop.VBE)Application;
+            _AddInInstance = AddInInst as AddIn;
+            _AllowTestAddIn = true;
+            VBEHelper.GetInstance(_VBE);
+            VbeAddinManager.GetInstance(_VBE);
+            CommandBarManager.Initialize(_VBE.CommandBars);
+            VbeProjectWatcher.GetInstance(_VBE);
+            if (ConnectMode == ext_ConnectMode.ext_cm_AfterStartup)
+            {
+                InitializeStartup();
+            }
+        }
+
+        /// <summary>
+        /// Undoes the load: the menus go, the hooks and click handlers are released, the tool
+        /// window closes. Safe to call more than once.
+        /// </summary>
+        internal void DisposeVBEAddin()
+        {
+            RemoveMenus();
+            mouseHook?.Stop();
+            _CBControlManager?.StopWatching();
+            ShortcutHandler.GetInstance().UninstallHook();
+            KeyboardHookHandler.UnhookAll();
+            VbeAddinManager.GetInstance(null)?.Dispose();
+            HideToolWindow();
+            ShowEArrowsTimer?.Stop();
+            _AllowTestAddIn = true;
+        }
+
+        /// <summary>The mouse hook of the editor's window, which the tool window pauses while it has the mouse.</summary>
+        internal MouseHook GetMouseHook() => mouseHook;
+
+        /// <summary>
+        /// The start's slow part, off the editor's thread: the code hints are read, the global
+        /// shortcuts are hooked and the update check runs.
+        /// </summary>
+        private void BackgroundInit()
+        {
+            ExcelHelper.后台载入智能提示();
+            ShortcutHandler.GetInstance().InstallHook();
+            UpdateChecker.RunStartupCheck();
+        }
+
+        /// <summary>The code library's own command bar in the editor.</summary>
+        internal static class DirListLoader
+        {
+            /// <summary>Sets up the library's command bar, whose controls the library keeps.</summary>
+            internal static void AddDirList()
+            {
+                CodeLibraryMenu.LoadResources().InitializeResources();
+            }
+        }
+        #endregion
+
         #endregion
     }
 }

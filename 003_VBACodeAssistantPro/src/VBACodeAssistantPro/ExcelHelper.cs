@@ -29,6 +29,16 @@ namespace VBACodeAssistantPro
         /// </summary>
         private static bool IsInputTipLoaded = false;
 
+        /// <summary>A Sub, Function or Property declaration, as the library menu recognises one.</summary>
+        private static readonly string LUBAN_SPECIFY_CODE = Properties.Resources.FunctionOrSub_Match;
+
+        /// <summary>The hint workbook in the database folder: sheet "提示", names in B and code in C.</summary>
+        internal const string DefaultTableFile = "VBA代码提示.xlsx";
+
+        /// <summary>The marks around the caret place in a hint's code; they are no part of the code.</summary>
+        private const string sFunctionMin = "<$";
+        private const string sFunctionEnd = "$>";
+
         /// <summary>
         /// The single shared instance is created here, and GetInstance always returns it.
         /// </summary>

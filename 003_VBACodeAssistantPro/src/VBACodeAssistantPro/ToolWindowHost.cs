@@ -10,6 +10,7 @@ namespace VBACodeAssistantPro
     using System.Windows.Forms;
     using Microsoft.Vbe.Interop;
     using System.Linq;
+    using AppContext = global::AppContext;
 
 
     [ComVisible(true)]
