@@ -136,7 +136,7 @@ Public Class UserFormDesignerTests
         mVBABuild.延迟导入(book, book.VBProject)
         Dim until = Now.AddMilliseconds(2500)
         While Now < until
-            Windows.Forms.Application.DoEvents()
+            System.Windows.Forms.Application.DoEvents()
         End While
         Assert.Equal(1, calls)
         Assert.Equal(2, book.VBProject.VBComponents.Count)
