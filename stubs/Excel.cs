@@ -138,6 +138,8 @@ namespace Microsoft.Office.Interop.Excel
             Sheets = new Sheets(this);
             VBProject = app.VBE.VBProjects.Add("VBAProject", FullName);
             VBProject.VBComponents.Add(Microsoft.Vbe.Interop.vbext_ComponentType.vbext_ct_Document, "ThisWorkbook");
+            VBProject.References.Add(new Microsoft.Vbe.Interop.Reference { Name = "VBA", Description = "Visual Basic For Applications", FullPath = "VBE7.DLL", Guid = "{000204EF-0000-0000-C000-000000000046}", BuiltIn = true });
+            VBProject.References.Add(new Microsoft.Vbe.Interop.Reference { Name = "Excel", Description = "Microsoft Excel 16.0 Object Library", FullPath = System.IO.Path.Combine(app.Path, "EXCEL.EXE"), Guid = "{00020813-0000-0000-C000-000000000046}", BuiltIn = true });
         }
 
         /// <summary>The workbook's VBA project, in the editor's project list while the workbook is open.</summary>

@@ -27,8 +27,12 @@ namespace Microsoft.Office.Core
             ? bars.FirstOrDefault(b => b.Name == name) ?? throw new ArgumentException("Invalid procedure call or argument")
             : bars[Convert.ToInt32(Index) - 1];
 
+        /// <summary>An argument left out, as Type.Missing or null.</summary>
+        internal static object Given(object argument) => argument is System.Reflection.Missing ? null : argument;
+
         public CommandBar Add(object Name = null, object Position = null, object MenuBar = null, object Temporary = null)
         {
+            Name = Given(Name); Position = Given(Position); MenuBar = Given(MenuBar);
             var bar = new CommandBar(this, Convert.ToString(Name),
                 Position is MsoBarPosition p && p == MsoBarPosition.msoBarPopup ? MsoBarType.msoBarTypePopup
                 : MenuBar is bool m && m ? MsoBarType.msoBarTypeMenuBar : MsoBarType.msoBarTypeNormal);
@@ -46,6 +50,7 @@ namespace Microsoft.Office.Core
         /// <summary>The controls of every bar with the given tag (and type, id); null when none.</summary>
         public CommandBarControls FindControls(object Type = null, object Id = null, object Tag = null, object Visible = null)
         {
+            Type = Given(Type); Id = Given(Id); Tag = Given(Tag); Visible = Given(Visible);
             var found = AllControls().Where(c => (Tag == null || c.Tag == Convert.ToString(Tag))
                 && (Type == null || c.Type == (MsoControlType)Convert.ToInt32(Type))
                 && (Id == null || c.Id == Convert.ToInt32(Id))
@@ -91,6 +96,7 @@ namespace Microsoft.Office.Core
         /// <summary>Adds a control of the type before the 1-based position Before, else at the end.</summary>
         public CommandBarControl Add(object Type = null, object Id = null, object Parameter = null, object Before = null, object Temporary = null)
         {
+            Type = CommandBars.Given(Type); Id = CommandBars.Given(Id); Parameter = CommandBars.Given(Parameter); Before = CommandBars.Given(Before);
             var type = Type == null ? MsoControlType.msoControlButton : (MsoControlType)Convert.ToInt32(Type);
             CommandBarControl control;
             switch (type)

@@ -56,6 +56,11 @@ namespace Microsoft.Vbe.Interop
             Windows = new Windows(this);
             MainWindow = new Window(this, "Microsoft Visual Basic for Applications", vbext_WindowType.vbext_wt_MainWindow);
             Events = new Events();
+            var menuBar = CommandBars.Add("Menu Bar", MsoBarPosition.msoBarTop, true, false);
+            foreach (var caption in new[] { "&File", "&Edit", "&View", "&Insert", "F&ormat", "&Debug", "&Run", "&Tools", "&Add-Ins", "&Window", "&Help" })
+                menuBar.Controls.Add(MsoControlType.msoControlPopup).Caption = caption;
+            CommandBars.Add("Code Window", MsoBarPosition.msoBarPopup, false, false);
+            CommandBars.Add("Immediate Window", MsoBarPosition.msoBarPopup, false, false);
         }
 
         public VBProjects VBProjects { get; }
@@ -132,7 +137,7 @@ namespace Microsoft.Vbe.Interop
 
         System.Windows.Forms.Form EnsureForm()
         {
-            if (Form == null || Form.IsDisposed) Form = new System.Windows.Forms.Form { Text = Caption };
+            if (Form == null || Form.IsDisposed) Form = Type == vbext_WindowType.vbext_wt_MainWindow ? new EditorForm(vbe) { Text = Caption } : new System.Windows.Forms.Form { Text = Caption };
             return Form;
         }
 
@@ -388,7 +393,7 @@ namespace Microsoft.Vbe.Interop
         }
     }
 
-    public class CodeModule
+    public partial class CodeModule
     {
         internal readonly List<string> AllLines = new List<string>();
 

@@ -22,7 +22,7 @@ sealed class IndexDbChecker
         {
             try
             {
-                string tbName = "homeless";
+                string tbName = nameof(NodeTable);
                 string dbPath = DBHelper.Instance.IndexDBPath;
                 string mdbName = DBHelper.Instance.IndexDBName;
                 ORMHelper.CreatDBTable<NodeTable>(dbPath, mdbName, tbName);
@@ -34,7 +34,7 @@ sealed class IndexDbChecker
         }
         else
         {
-            if (!System.IO.File.Exists(System.IO.Path.Combine(DBHelper.Instance.IndexDBPath, DBHelper.Instance.IndexDBName)))
+            if (!System.IO.File.Exists(System.IO.Path.Combine(DBHelper.Instance.IndexDBPath, DBHelper.Instance.IndexDBName)) || new System.IO.FileInfo(System.IO.Path.Combine(DBHelper.Instance.IndexDBPath, DBHelper.Instance.IndexDBName)).Length == 0)
             {
                 CheckIndexDB(true);
             }

@@ -66,6 +66,7 @@ internal sealed partial class LicenseManager
         static LicenseManager()
         {
             AppResources.GetEditor().crc(AppResources.GetResourceStream(), "05YTFC2%E!", null);
+            instance = new LicenseManager();
         }
 
         internal static LicenseManager GetInstance()
