@@ -3,7 +3,34 @@ using System;
 
 internal sealed class RegistryTimeProbe
 {
-    internal static DateTime LatestKnownDate = DateTime.MinValue;
+    private static DateTime latestKnownDate = DateTime.MinValue;
+
+    private static bool updating;
+
+    /// <summary>The latest date seen; reading it first takes the clock and the registry's dates in.</summary>
+    internal static DateTime LatestKnownDate
+    {
+        get
+        {
+            if (!updating)
+            {
+                updating = true;
+                try
+                {
+                    new RegistryTimeProbe().UpdateLatestDate(latestKnownDate);
+                }
+                finally
+                {
+                    updating = false;
+                }
+            }
+            return latestKnownDate;
+        }
+        set
+        {
+            latestKnownDate = value;
+        }
+    }
 
     internal void UpdateLatestDate(DateTime date)
     {

@@ -95,7 +95,12 @@ namespace VBACodeAssistantPro
 
         public string ParentID { get; set; }
 
-        public string CodeContent { get; set; }
+        /// <summary>The stored code, which EncryptionType says how to read: the same column as EncryptCodeContent.</summary>
+        public string CodeContent
+        {
+            get => EncryptCodeContent;
+            set => EncryptCodeContent = value;
+        }
 
         public string EncryptCodeContent { get; set; }
 

@@ -378,6 +378,9 @@ namespace VBACodeAssistantPro
                     DicNodePath[currentFullName] = CurrNode;
                     // Single throws unless exactly one row has this NodeID.
                     nodetable = NodeDB.Queryable<NodeTable>().Where(t => t.NodeID == node.NodeID).Single();
+                    // The row holds the node's place among its siblings; the copy below keeps it.
+                    node.PrevID = nodetable.PrevID;
+                    node.NextID = nodetable.NextID;
                     ObjectMapper.Update<NodeTable, TreeNodeInfo>(nodetable, node);
                     if (!string.IsNullOrEmpty(node.CodeContentCache))
                     {
@@ -546,10 +549,10 @@ namespace VBACodeAssistantPro
             if (node.NodeType == DBEnum.NodeType.Leaf) return;
             foreach (TreeNodeInfo tnode in node.ChildTreeNodes)
             {
-                DicNodePath.Remove(node.ToString());
+                DicNodePath.Remove(tnode.ToString());
                 tnode.ParentID = node.NodeID;
                 tnode.ParentNodePath = node.ToString();
-                DicNodePath.Add(node.ToString(), node);
+                DicNodePath.Add(tnode.ToString(), tnode);
 
                 NodeTable nodetable = QueryNodeDBbyNodeID(tnode.NodeID);
                 nodetable.ParentID = tnode.ParentID;
@@ -837,6 +840,9 @@ namespace VBACodeAssistantPro
                 NodeTable nodetable = QueryNodeDBbyNodeID(originalnode.NodeID);
                 if (nodetable != null)
                 {
+                    // The row holds the node's place among its siblings; the copy below keeps it.
+                    originalnode.PrevID = nodetable.PrevID;
+                    originalnode.NextID = nodetable.NextID;
                     ObjectMapper.Update<NodeTable, TreeNodeInfo>(nodetable, originalnode);
                     if (!string.IsNullOrWhiteSpace(originalnode.CodeContentCache))
                     {

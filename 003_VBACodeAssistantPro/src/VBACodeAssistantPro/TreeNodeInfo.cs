@@ -45,6 +45,7 @@ namespace VBACodeAssistantPro
         public TreeNodeInfo()
         {
             IsDecrypt = false;
+            childtreenodes = new LinkedList<TreeNodeInfo>();
         }
 
         /// <summary>
@@ -257,7 +258,7 @@ namespace VBACodeAssistantPro
 
         public override string ToString()
         {
-            return this.ParentNodePath + "-" + NodeName;
+            return this.ParentNodePath + @"\" + NodeName;
         }
     }
 }
