@@ -13,7 +13,7 @@ internal static class DatabaseBackup
 	private static string Str当前DB修改日期 = string.Empty;
 
 	//路径永不改变
-	private static string ODBPath = AppConstants.DefaultDbDirectory + "\\Code8\\DB\\codepro.db";
+	private static string ODBPath = AppConstants.DefaultDbDirectory + DBHelper.Instance.IndexDBName;
 
 	private static string BackupDir = AppConstants.AppdataDirectory + "\\Code8\\DB备份";
 
@@ -57,7 +57,7 @@ internal static class DatabaseBackup
 			// The database is compacted before it is copied.
 			TreeNodeHelper.Instance.NodeDB.ExecuteCommand("vacuum", (SQLiteParameter[])null);
 			
-			text = AppConstants.AppdataDirectory + "\\数据库备份\\" + name + File.GetLastWriteTime(DatabaseBackup.ODBPath).ToString(" yyyy.MM.dd_HH-mm-ss-ff") + ".db";
+			text = BackupDir + "\\" + name + File.GetLastWriteTime(DatabaseBackup.ODBPath).ToString(" yyyy.MM.dd_HH-mm-ss-ff") + ".db";
 			File.Copy(DatabaseBackup.ODBPath, text);
 		}
 		catch
@@ -94,7 +94,7 @@ internal static class DatabaseBackup
 	{
 		OpenFileDialog openFileDialog = new OpenFileDialog();
 		openFileDialog.Reset();
-		openFileDialog.InitialDirectory = DatabaseBackup.BackupDir + "\\数据库备份";
+		openFileDialog.InitialDirectory = DatabaseBackup.BackupDir;
 		openFileDialog.Filter = "Db4X File(.Db)|*.db";
 		openFileDialog.RestoreDirectory = false;
 		//导入按钮点击

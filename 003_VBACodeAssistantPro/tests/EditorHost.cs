@@ -42,6 +42,13 @@ public sealed class EditorHost
         Pump(() => TreeNodeHelper.Instance.IsCompleted && ExcelHelper.InputList != null);
     }
 
+    /// <summary>A library with no rows, whose row ids start at 1 again, loaded into the tree.</summary>
+    internal void EmptyLibrary()
+    {
+        TreeNodeHelper.Instance.NodeDB.ExecuteCommand("DELETE FROM NodeTable; DELETE FROM sqlite_sequence");
+        TreeNodeHelper.Instance.BindingNodeTable2DList();
+    }
+
     internal void Unload() => Connect.OnDisconnection(ext_DisconnectMode.ext_dm_UserClosed, ref custom);
 
     /// <summary>Runs the message loop until the condition holds, or five seconds pass.</summary>

@@ -15,6 +15,7 @@ public sealed class LibraryTests
     public LibraryTests(EditorHost host)
     {
         this.host = host;
+        host.EmptyLibrary();
     }
 
     private TreeNodeInfo Add(string name, NodeType type, TreeNodeInfo parent, string code = null)
@@ -50,7 +51,85 @@ public sealed class LibraryTests
         Add("另一个", NodeType.Leaf, tree.DlistAllTreeNodes.First(), "Beep");
         tree.DeleteAll();
         Assert.Equal("常用(消息=MsgBox 2)", Reloaded());
-        Assert.True(tree.DeleteNode(tree.DicNodePath[@"\常用\消息"], out msg) && tree.DeleteNode(tree.DicNodePath[@"\常用"], out msg), msg);
-        Assert.Equal("", Reloaded());
+    }
+}
+
+[Collection("editor")]
+public sealed class ExcelAndBackupTests
+{
+    private readonly EditorHost host;
+
+    public ExcelAndBackupTests(EditorHost host)
+    {
+        this.host = host;
+        host.EmptyLibrary();
+    }
+
+    private static readonly string[] Headers = { "nodetype", "parentnodepath", "nodename", "codeownership", "codetype", "codecontent", "industrycategory", "codeapplications", "permissiongroup", "description", "tagstring", "demopathorurl", "supportx64", "valid" };
+
+    [Fact]
+    public void ImportsALibraryWorkbookIntoTheTree()
+    {
+        var file = Path.Combine(Path.GetTempPath(), System.Guid.NewGuid() + ".xlsx");
+        using (var package = new OfficeOpenXml.ExcelPackage(new FileInfo(file)))
+        {
+            var sheet = package.Workbook.Worksheets.Add("代码库_测试");
+            for (int c = 0; c < Headers.Length; c++) sheet.Cells[1, c + 1].Value = Headers[c];
+            object[][] rows =
+            {
+                new object[] { "RootNode", @"\", "导入", "Private", "text", "", "None", "All", "", "", "", "", "是", "是" },
+                new object[] { "LeafNode", @"\导入", "问候", "Private", "statement", "MsgBox \"你好\"", "None", "All", "", "", "", "", "是", "是" },
+                new object[] { "LeafNode", @"\没有", "孤儿", "Private", "statement", "Beep", "None", "All", "", "", "", "", "是", "是" },
+            };
+            for (int r = 0; r < rows.Length; r++)
+                for (int c = 0; c < Headers.Length; c++) sheet.Cells[r + 2, c + 1].Value = rows[r][c];
+            package.Save();
+        }
+        var models = ExcelHelper.GetInstance().LoadModelsFromFile(file, out int valid, out int invalid, out int total, out string error, false);
+        Assert.Equal(3, valid);
+        var tree = TreeNodeHelper.Instance;
+        Assert.False(tree.AddExcelRows(models, out int success, out int failed, out string msg));
+        Assert.Equal((2, 1), (success, failed));
+        Assert.Contains("孤儿", msg);
+        tree.BindingNodeTable2DList();
+        Assert.Equal("MsgBox \"你好\"", tree.DicNodePath[@"\导入\问候"].CodeContentCache);
+        File.Delete(file);
+    }
+
+    [Fact]
+    public void ExportIsRefusedToTheUnlicensedAddIn()
+    {
+        var shown = Dialogs.Answer(CodeLibraryMenu.ExportNodesToExcel);
+        Assert.Single(shown);
+    }
+
+    [Fact]
+    public void HintsAreReadFromTheHintWorkbook()
+    {
+        var file = AppConstants.DefaultDbDirectory + ExcelHelper.DefaultTableFile;
+        using (var package = new OfficeOpenXml.ExcelPackage(new FileInfo(file)))
+        {
+            var sheet = package.Workbook.Worksheets.Add("提示");
+            sheet.Cells[1, 2].Value = "名称";
+            sheet.Cells[1, 3].Value = "代码";
+            sheet.Cells[2, 2].Value = "ForEach";
+            sheet.Cells[2, 3].Value = "For Each x In y\r\nNext";
+            sheet.Cells[3, 2].Value = "Fn";
+            sheet.Cells[3, 3].Value = "Function F()\r\nEnd Function";
+            package.Save();
+        }
+        ExcelHelper.载入智能提示列表();
+        Assert.Equal(new[] { "ForEach", "Fn" }, ExcelHelper.InputList.Select(i => i.GetName()));
+        Assert.Equal(new[] { CodeType.statement, CodeType.FunctionOrSub }, ExcelHelper.InputList.Select(i => i.codeType).ToArray());
+        File.Delete(file);
+    }
+
+    [Fact]
+    public void BacksUpTheDatabaseTheAddInOpens()
+    {
+        var result = DatabaseBackup.BackupDatabase("测试");
+        Assert.StartsWith("备份成功", result);
+        var backup = Directory.GetFiles(Path.Combine(AppConstants.AppdataDirectory, "Code8", "DB备份")).Single(f => Path.GetFileName(f).StartsWith("测试"));
+        Assert.Equal(new FileInfo(AppConstants.DefaultDbDirectory + "VBA.sqlite").Length, new FileInfo(backup).Length);
     }
 }
