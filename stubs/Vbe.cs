@@ -124,6 +124,7 @@ namespace Microsoft.Vbe.Interop
     {
         readonly VBE vbe;
         internal System.Windows.Forms.Form Form;
+        internal CodePane Pane;
 
         internal Window(VBE vbe, string caption, vbext_WindowType type)
         {
@@ -137,7 +138,11 @@ namespace Microsoft.Vbe.Interop
 
         System.Windows.Forms.Form EnsureForm()
         {
-            if (Form == null || Form.IsDisposed) Form = Type == vbext_WindowType.vbext_wt_MainWindow ? new EditorForm(vbe) { Text = Caption } : new System.Windows.Forms.Form { Text = Caption };
+            if (Form == null || Form.IsDisposed)
+            {
+                Form = Type == vbext_WindowType.vbext_wt_MainWindow ? new EditorForm(vbe) { Text = Caption } : new System.Windows.Forms.Form { Text = Caption };
+                Pane?.RegisterWindow(Form);
+            }
             return Form;
         }
 
@@ -153,6 +158,7 @@ namespace Microsoft.Vbe.Interop
         {
             Visible = true;
             Form.Activate();
+            User32.stub_set_foreground(Form.Handle);
         }
 
         public void Close() => Form?.Close();
@@ -474,14 +480,14 @@ namespace Microsoft.Vbe.Interop
         static IEnumerable<string> Split(string text) => text.Replace("\r\n", "\n").Replace('\r', '\n').Split('\n');
     }
 
-    public class CodePane
+    public partial class CodePane
     {
         int startLine = 1, startColumn = 1, endLine = 1, endColumn = 1;
         internal CodePane(CodeModule module) { CodeModule = module; }
         public CodeModule CodeModule { get; }
         public int TopLine { get; set; } = 1;
         public int CountOfVisibleLines { get; set; } = 40;
-        public Window Window => window ?? (window = new Window(CodeModule.VBE, CodeModule.Parent.Collection.Parent.Name + " - " + CodeModule.Name + " (Code)", vbext_WindowType.vbext_wt_CodeWindow));
+        public Window Window => window ?? (window = new Window(CodeModule.VBE, CodeModule.Parent.Collection.Parent.Name + " - " + CodeModule.Name + " (Code)", vbext_WindowType.vbext_wt_CodeWindow) { Pane = this });
         Window window;
 
         public void GetSelection(out int StartLine, out int StartColumn, out int EndLine, out int EndColumn)
@@ -494,6 +500,7 @@ namespace Microsoft.Vbe.Interop
         {
             startLine = StartLine; startColumn = StartColumn; endLine = EndLine; endColumn = EndColumn;
             if (EndLine < TopLine || EndLine >= TopLine + CountOfVisibleLines) TopLine = Math.Max(EndLine - CountOfVisibleLines / 2, 1);
+            ShowCaret();
         }
 
         /// <summary>Makes this the active code pane of its editor.</summary>

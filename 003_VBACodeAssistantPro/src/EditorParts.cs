@@ -396,18 +396,23 @@ internal sealed class WindowWatcher
     }
 }
 
-/// <summary>The mouse events of one window (the editor's), while started and enabled.</summary>
+/// <summary>The mouse events of one window (the editor's) and the windows in it, while started and enabled.</summary>
 internal sealed class MouseHook
 {
-    private readonly Control window;
     private MouseEventHandler handler;
     private bool running;
     private bool enabled = true;
 
     internal MouseHook(IntPtr hwnd)
     {
-        window = Control.FromHandle(hwnd) ?? throw new ArgumentException("No window with this handle in this process.");
-        window.MouseDown += OnMouse;
+        Hook(Control.FromHandle(hwnd) ?? throw new ArgumentException("No window with this handle in this process."));
+    }
+
+    private void Hook(Control control)
+    {
+        control.MouseDown += OnMouse;
+        control.ControlAdded += (s, e) => Hook(e.Control);
+        foreach (Control child in control.Controls) Hook(child);
     }
 
     internal void Start(MouseEventHandler onMouse)
