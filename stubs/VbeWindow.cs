@@ -44,10 +44,11 @@ namespace Microsoft.Vbe.Interop
             Controls.Add(menu);
             MainMenuStrip = menu;
             refresh.Tick += (s, e) => ShowActive();
-            Shown += (s, e) => { BuildMenu(); refresh.Start(); };
+            Shown += (s, e) => { BuildMenu(); refresh.Start(); User32.stub_set_foreground(Handle); };
             Activated += (s, e) => User32.stub_set_foreground(Handle);
             HandleCreated += (s, e) => User32.stub_register_window(Handle, IntPtr.Zero, "wndclass_desked_gsk", vbe.MainWindow.Caption, Left, Top, Width, Height);
-            foreach (Control c in new Control[] { this, code }) c.MouseDown += (s, e) => { var p = ((Control)s).PointToScreen(e.Location); User32.stub_set_cursor(p.X, p.Y); };
+            foreach (Control c in new Control[] { this, code }) c.MouseDown += (s, e) => { var p = ((Control)s).PointToScreen(e.Location); User32.stub_set_cursor(p.X, p.Y); User32.stub_set_foreground(Handle); };
+            code.MouseUp += (s, e) => PlaceCaret();
             code.KeyDown += OnKeyDown;
             code.KeyPress += OnKeyPress;
         }
@@ -90,6 +91,16 @@ namespace Microsoft.Vbe.Interop
         }
 
         void OnKeyPress(object sender, KeyPressEventArgs e) => e.Handled = true;
+
+        /// <summary>A click in the code puts the code pane's caret where it landed.</summary>
+        void PlaceCaret()
+        {
+            var pane = vbe.ActiveCodePane;
+            if (pane == null) return;
+            int line = code.GetLineFromCharIndex(code.SelectionStart);
+            int column = code.SelectionStart - code.GetFirstCharIndexFromLine(line);
+            pane.SetSelection(line + 1, column + 1, line + 1, column + 1);
+        }
 
         /// <summary>The character a key types, as Windows would send it in WM_CHAR.</summary>
         static int? KeyChar(KeyEventArgs e)

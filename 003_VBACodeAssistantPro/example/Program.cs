@@ -28,6 +28,7 @@ internal static class Program
         Array custom = new object[0];
         connect.OnConnection(vbe, ext_ConnectMode.ext_cm_Startup, addIn, ref custom);
         connect.OnStartupComplete(ref custom);
+        ImportLibrary();
 
         var window = (Form)Control.FromHandle(new IntPtr(vbe.MainWindow.HWnd));
         window.FormClosing += (s, e) =>
@@ -36,5 +37,35 @@ internal static class Program
             connect.OnDisconnection(ext_DisconnectMode.ext_dm_HostShutdown, ref custom);
         };
         Application.Run(window);
+    }
+
+    /// <summary>
+    /// Gives the code library some content made for the run, through the add-in's own Excel import:
+    /// a folder with two snippets, which the middle-click menu and the caret search then offer.
+    /// </summary>
+    private static void ImportLibrary()
+    {
+        while (!VBACodeAssistantPro.TreeNodeHelper.Instance.IsCompleted) Application.DoEvents();
+        if (VBACodeAssistantPro.TreeNodeHelper.Instance.DicNodePath.ContainsKey(@"\示例")) return;
+        var file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "示例代码库.xlsx");
+        System.IO.File.Delete(file);
+        using (var package = new OfficeOpenXml.ExcelPackage(new System.IO.FileInfo(file)))
+        {
+            var sheet = package.Workbook.Worksheets.Add("代码库_示例");
+            string[][] rows =
+            {
+                new[] { "nodetype", "parentnodepath", "nodename", "codeownership", "codetype", "codecontent", "industrycategory", "codeapplications", "permissiongroup", "description", "tagstring", "demopathorurl", "supportx64", "valid" },
+                new[] { "RootNode", @"\", "示例", "Private", "text", "", "None", "All", "", "", "", "", "是", "是" },
+                new[] { "LeafNode", @"\示例", "问候", "Private", "statement", "MsgBox \"你好\"", "None", "All", "", "", "", "", "是", "是" },
+                new[] { "LeafNode", @"\示例", "遍历单元格", "Private", "FunctionOrSub", "Sub 遍历单元格()\r\n    Dim c As Range\r\n    For Each c In Selection\r\n        Debug.Print c.Value\r\n    Next\r\nEnd Sub", "None", "All", "", "", "", "", "是", "是" },
+            };
+            for (int r = 0; r < rows.Length; r++)
+                for (int c = 0; c < rows[r].Length; c++) sheet.Cells[r + 1, c + 1].Value = rows[r][c];
+            package.Save();
+        }
+        var models = VBACodeAssistantPro.ExcelHelper.GetInstance().LoadModelsFromFile(file, out _, out _, out _, out _, false);
+        VBACodeAssistantPro.TreeNodeHelper.Instance.AddExcelRows(models, out int added, out _, out _);
+        VBACodeAssistantPro.TreeNodeHelper.Instance.BindingNodeTable2DList();
+        Console.WriteLine("Library: imported " + added + " rows from " + file);
     }
 }
