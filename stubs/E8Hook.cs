@@ -35,18 +35,11 @@ namespace E8Hook
         /// </summary>
         public bool Deliver(Keys key, Keys modifiers = Keys.None)
         {
-            KeyboardInfo.Held = modifiers;
-            KeyboardInfo.Down = key;
-            try
+            using (KeyboardInfo.Press(key, modifiers))
             {
                 bKillKey = false;
                 if (hooks.TryGetValue(HookType.WH_KEYBOARD, out var hook)) hook(0, (IntPtr)(int)key, IntPtr.Zero);
                 return bKillKey;
-            }
-            finally
-            {
-                KeyboardInfo.Held = Keys.None;
-                KeyboardInfo.Down = Keys.None;
             }
         }
     }
@@ -61,6 +54,22 @@ namespace E8Hook
     public static class KeyboardInfo
     {
         internal static Keys Held, Down;
+
+        /// <summary>The key and modifiers are held down until the result is disposed.</summary>
+        public static IDisposable Press(Keys key, Keys modifiers)
+        {
+            var saved = (Held, Down);
+            Held = modifiers;
+            Down = key;
+            return new Release(() => (Held, Down) = saved);
+        }
+
+        sealed class Release : IDisposable
+        {
+            readonly Action action;
+            public Release(Action action) { this.action = action; }
+            public void Dispose() => action();
+        }
 
         public static KeyStateInfo GetKeyState(Keys key)
         {

@@ -82,11 +82,16 @@ namespace Microsoft.Vbe.Interop
         void OnKeyDown(object sender, KeyEventArgs e)
         {
             e.SuppressKeyPress = true;
-            if (E8Hook.HookManager.Instance.Deliver(e.KeyCode, e.Modifiers)) return;
-            var pane = vbe.ActiveCodePane;
-            if (pane == null) return;
-            var ch = KeyChar(e);
-            User32.stub_send_message(new IntPtr(pane.Window.HWnd), ch.HasValue ? User32.WM_CHAR : User32.WM_KEYDOWN, new IntPtr(ch ?? (int)e.KeyCode), IntPtr.Zero);
+            using (E8Hook.KeyboardInfo.Press(e.KeyCode, e.Modifiers))
+            {
+                if (E8Hook.HookManager.Instance.Deliver(e.KeyCode, e.Modifiers)) return;
+                var pane = vbe.ActiveCodePane;
+                if (pane == null) return;
+                var window = new IntPtr(pane.Window.HWnd);
+                User32.stub_send_message(window, User32.WM_KEYDOWN, new IntPtr((int)e.KeyCode), IntPtr.Zero);
+                var ch = KeyChar(e);
+                if (ch.HasValue) User32.stub_send_message(window, User32.WM_CHAR, new IntPtr(ch.Value), IntPtr.Zero);
+            }
             ShowActive();
         }
 
@@ -222,7 +227,7 @@ namespace Microsoft.Vbe.Interop
             }
         }
 
-        /// <summary>A key that moves the caret or deletes.</summary>
+        /// <summary>A key that moves the caret or deletes; keys that type are left to WM_CHAR.</summary>
         void Key(Keys key)
         {
             var lines = CodeModule.AllLines;

@@ -121,7 +121,7 @@ static partial class ProjectState
                 }
                 // Every enumerated component is released, including those skipped for having no
                 // code module.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(com);
+                Marshal.ReleaseComObject(com);
             }
         }
 
@@ -168,7 +168,7 @@ static partial class ProjectState
         {
             if (codeModule != null)
             {
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(codeModule);
+                Marshal.ReleaseComObject(codeModule);
             }
             Owner = e;
             codeModule = b;
@@ -187,7 +187,7 @@ static partial class ProjectState
                     break;
             }
             ParseProcedures();
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(b);
+            Marshal.ReleaseComObject(b);
             b = null;
         }
 

@@ -184,11 +184,14 @@ namespace VBACodeAssistantPro
             GetActiveCodePane().SetSelection(SelectionState.StartLine + 1, indent.Length + 1, SelectionState.StartLine + 1, indent.Length + 1);
         }
 
-        /// <summary>Deletes the empty lines of the selection, or of the whole module when nothing is selected.</summary>
+        /// <summary>Deletes the empty lines of the selection, or of the procedure at the caret when nothing is selected.</summary>
         internal void 删除空行()
         {
             var module = ActiveCodeModule;
-            var lines = SelectionState.IsSelectionEmpty() ? Enumerable.Range(1, module.CountOfLines).ToList() : SelectedLines().ToList();
+            var lines = SelectedLines().ToList();
+            string name = module.get_ProcOfLine(SelectionState.StartLine, out vbext_ProcKind kind);
+            if (SelectionState.IsSelectionEmpty() && !string.IsNullOrEmpty(name))
+                lines = Enumerable.Range(module.get_ProcBodyLine(name, kind), module.get_ProcCountLines(name, kind) - (module.get_ProcBodyLine(name, kind) - module.get_ProcStartLine(name, kind))).ToList();
             foreach (int l in lines.AsEnumerable().Reverse())
             {
                 if (module[l, 1].Trim().Length == 0) module.DeleteLines(l, 1);
