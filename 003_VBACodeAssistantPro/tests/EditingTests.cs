@@ -104,4 +104,12 @@ public sealed class EditingTests
         Assert.StartsWith("    y = " + item.GetContent(), module[4, 1]);
         module.DeleteLines(4);
     }
+
+    [Fact]
+    public void LineNumberStripIsAttachedToTheCodeWindow()
+    {
+        EditorHost.Pump(() => KeyboardHookHandler.CurrentForm != null);
+        Assert.True(KeyboardHookHandler.CurrentForm.Visible);
+        Assert.Equal(99, KeyboardHookHandler.CurrentForm.Controls.OfType<FreeControls.MyListBox>().Single().Items.Count);
+    }
 }
