@@ -143,6 +143,13 @@ internal sealed class ShortcutHandler
                 this.ShowManager();
                 return;
             }
+            // Alt+D opens the code compressor on the procedure at the caret.
+            if (alt.IsPressed && keys == Keys.D)
+            {
+                HookManager.Instance.bKillKey = true;
+                WindowHelper.ShowMainForm();
+                return;
+            }
             if (keys == Keys.Oemtilde)
             {
                 if (keyUp.IsPressed)

@@ -82,6 +82,19 @@ internal static class WindowHelper
         f11.TopMost = true;
     }
 
+    /// <summary>
+    /// 代码压缩窗口: made once and shown again.
+    /// </summary>
+    internal static void ShowMainForm()
+    {
+        if (mainForm == null || mainForm.IsDisposed)
+        {
+            mainForm = new MainForm2();
+        }
+        mainForm.Show(WindowHandleWrapper.GetVbeOwner());
+        mainForm.Activate();
+    }
+
     internal static void ShowConfiguredOptions(bool b)
     {
 
