@@ -154,7 +154,8 @@ internal static class StringsConst
     internal const string msgRegEditDir = "/select,";
     internal const string msgCompressVariablesWarning = "压缩变量名后，请检查被其它模块引用的公共变量。";
     internal const string msgCompressProcWarning = "压缩过程名后，请检查被其它模块或按钮调用的过程。";
-    internal const string msgDatabaseLink = "https://localhost/";
+    /// <summary>What the DataBase button opens: the folder of the naming database.</summary>
+    internal static readonly string msgDatabaseLink = AppConstants.DefaultDbDirectory;
 }
 
 /// <summary>Renames the names of one code part by the analyzer's map.</summary>
