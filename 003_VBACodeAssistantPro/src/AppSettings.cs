@@ -606,7 +606,7 @@ internal sealed class AppSettings
 
     private AppSettings.IniSetting<bool> shortcutCoe = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "coe", true);
 
-    private AppSettings.IniSetting<bool> shortcutCoo = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "coo", true);
+    private AppSettings.IniSetting<bool> shortcutCoo = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "coo", false);
 
     private AppSettings.IniSetting<bool> shortcutXy = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "xy", true);
 

@@ -214,6 +214,9 @@ internal sealed class CodeSuggestForm : Form
         list.SelectedIndexChanged += (s, e) => { if (detail.Visible) UpdateDetail(); };
     }
 
+    /// <summary>The panel shows beside the caret without taking the keyboard from the code window.</summary>
+    protected override bool ShowWithoutActivation => true;
+
     internal bool IsPinned() => pinned;
 
     internal void SetLastKey(Keys key) => lastKey = key;
@@ -225,16 +228,17 @@ internal sealed class CodeSuggestForm : Form
         return Regex.Match(context.TextBeforeCursor, @"[\w\u4e00-\u9fa5]*$").Value;
     }
 
-    /// <summary>Lists the candidates for the word at the caret.</summary>
-    internal void SearchFromInput() => UpdateCandidates(string.Empty);
+    /// <summary>Lists the candidates for the word at the caret, or all of them when there is no word.</summary>
+    internal void SearchFromInput() => Fill(WordAtCaret(), true);
 
     /// <summary>Lists the candidates starting with the text (or the word at the caret); false when there are none.</summary>
-    internal bool UpdateCandidates(string text)
+    internal bool UpdateCandidates(string text) => Fill(string.IsNullOrEmpty(text) ? WordAtCaret() : text, false);
+
+    private bool Fill(string word, bool all)
     {
-        string word = string.IsNullOrEmpty(text) ? WordAtCaret() : text;
         VBEHelper.EditorState.LastToken = word;
         var candidates = ProjectState.GetSnapshot().InputItems.Concat(ExcelHelper.InputList)
-            .Where(i => word.Length == 0 || i.GetName().StartsWith(word, StringComparison.OrdinalIgnoreCase) || i.GetSearchKey().StartsWith(word, StringComparison.OrdinalIgnoreCase))
+            .Where(i => word.Length == 0 ? all : i.GetName().StartsWith(word, StringComparison.OrdinalIgnoreCase) || i.GetSearchKey().StartsWith(word, StringComparison.OrdinalIgnoreCase))
             .GroupBy(i => i.GetName()).Select(g => g.First()).ToList();
         list.BeginUpdate();
         list.Items.Clear();
