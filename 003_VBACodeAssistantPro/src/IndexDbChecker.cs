@@ -34,7 +34,9 @@ sealed class IndexDbChecker
         }
         else
         {
-            if (!System.IO.File.Exists(System.IO.Path.Combine(DBHelper.Instance.IndexDBPath, DBHelper.Instance.IndexDBName)) || new System.IO.FileInfo(System.IO.Path.Combine(DBHelper.Instance.IndexDBPath, DBHelper.Instance.IndexDBName)).Length == 0)
+            // The index file counts as missing while it is empty: opening the database makes the file before any table.
+            var indexFile = new System.IO.FileInfo(System.IO.Path.Combine(DBHelper.Instance.IndexDBPath, DBHelper.Instance.IndexDBName));
+            if (!indexFile.Exists || indexFile.Length == 0)
             {
                 CheckIndexDB(true);
             }

@@ -105,11 +105,7 @@ internal abstract class TypedCell<T> : DataValue
         return this;
     }
 
-    public override DataValue Clone()
-    {
-        var copy = (TypedCell<T>)MemberwiseClone();
-        return copy;
-    }
+    public override DataValue Clone() => (DataValue)MemberwiseClone();
 }
 
 internal sealed class DoubleValue2 : TypedCell<uint> { public DoubleValue2() : base(2) { } }
