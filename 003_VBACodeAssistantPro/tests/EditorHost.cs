@@ -85,6 +85,12 @@ internal static class Dialogs
                     shown.Add((string)form.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(form));
                     form.Close();
                 }
+                else if (form.GetType().Name == "DialogForm")
+                {
+                    shown.Add(form.Text);
+                    Descendants(form).OfType<ComboBox>().Last(c => c.GetType() == typeof(ComboBox)).Text = typed;
+                    Descendants(form).OfType<Button>().Single(b => b.Text == "Open").PerformClick();
+                }
                 else if (form.GetType() == typeof(Form) && form.AcceptButton != null)
                 {
                     shown.Add(form.Text);
@@ -105,4 +111,6 @@ internal static class Dialogs
         }
         return shown;
     }
+
+    private static IEnumerable<Control> Descendants(Control control) => control.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(Descendants(c)));
 }

@@ -127,9 +127,26 @@ public sealed class ExcelAndBackupTests
     [Fact]
     public void BacksUpTheDatabaseTheAddInOpens()
     {
+        // A backup is skipped when one has the database's write time to the second: the database is changed a second on.
+        System.Threading.Thread.Sleep(1100);
+        Assert.True(TreeNodeHelper.Instance.AddOrUpdateNode(new TreeNodeInfo { NodeName = "新", NodeType = NodeType.RootNode, ParentID = "ROOT8888-8888-8888-8888-888888888888", ParentNodePath = "" }, out _));
         var result = DatabaseBackup.BackupDatabase("测试");
         Assert.StartsWith("备份成功", result);
         var backup = Directory.GetFiles(Path.Combine(AppConstants.AppdataDirectory, "Code8", "DB备份")).Single(f => Path.GetFileName(f).StartsWith("测试"));
         Assert.Equal(new FileInfo(AppConstants.DefaultDbDirectory + "VBA.sqlite").Length, new FileInfo(backup).Length);
+    }
+
+    [Fact]
+    public void RestoresTheDatabaseFromABackup()
+    {
+        var tree = TreeNodeHelper.Instance;
+        Assert.True(tree.AddOrUpdateNode(new TreeNodeInfo { NodeName = "备份前", NodeType = NodeType.RootNode, ParentID = "ROOT8888-8888-8888-8888-888888888888", ParentNodePath = "" }, out _));
+        var backup = Path.Combine(Path.GetTempPath(), System.Guid.NewGuid() + ".db");
+        Assert.StartsWith("备份成功", DatabaseBackup.ExportDatabase(backup));
+        Assert.True(tree.AddOrUpdateNode(new TreeNodeInfo { NodeName = "备份后", NodeType = NodeType.RootNode, ParentID = "ROOT8888-8888-8888-8888-888888888888", ParentNodePath = "" }, out _));
+        var shown = Dialogs.Answer(DatabaseBackup.ImportDatabase, backup);
+        Assert.Contains("导入成功", shown);
+        Assert.Equal(new[] { "备份前" }, tree.DlistAllTreeNodes.Select(n => n.NodeName));
+        File.Delete(backup);
     }
 }
