@@ -27,7 +27,6 @@ namespace E8Hook
 
         public void Unregister(HookType type) => hooks.Remove(type);
 
-        public bool IsRegistered(HookType type) => hooks.ContainsKey(type);
 
         /// <summary>
         /// Delivers a key press to the keyboard hook while the modifiers are held, as Windows does;

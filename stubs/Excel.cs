@@ -312,9 +312,6 @@ namespace Microsoft.Office.Interop.Excel
             this.sheet = sheet; this.r1 = r1; this.c1 = c1; this.r2 = r2; this.c2 = c2;
         }
 
-        public Worksheet Worksheet => sheet;
-        public int Row => r1;
-        public int Column => c1;
         bool byRows, byColumns;
         public int Count => byRows ? r2 - r1 + 1 : byColumns ? c2 - c1 + 1 : (r2 - r1 + 1) * (c2 - c1 + 1);
         public Range Cells => new Range(sheet, r1, c1, r2, c2);
@@ -357,8 +354,6 @@ namespace Microsoft.Office.Interop.Excel
                 return m == null ? new Range(sheet, r1, c1, r1, c1) : new Range(sheet, m[0], m[1], m[2], m[3]);
             }
         }
-
-        public bool MergeCells => sheet.Merges.Any(a => r1 >= a[0] && r1 <= a[2] && c1 >= a[1] && c1 <= a[3]);
 
         public void Merge() => sheet.Merges.Add(new[] { r1, c1, r2, c2 });
 

@@ -6,7 +6,6 @@ namespace FreeControls
 {
     public class WatermarkTextBox : TextBox
     {
-        public string WatermarkText { get; set; }
     }
 
     public class MyListBox : ListBox

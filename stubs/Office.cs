@@ -132,7 +132,6 @@ namespace Microsoft.Office.Core
         public string TooltipText { get; set; } = "";
         public bool Visible { get; set; } = true;
         public bool Enabled { get; set; } = true;
-        public bool BeginGroup { get; set; }
         public CommandBar Parent { get; internal set; }
 
         public void Delete() => Parent.Controls.Remove(this);
@@ -179,6 +178,5 @@ namespace Microsoft.Office.Core
             set => items[Index - 1] = value;
         }
 
-        public void AddItem(string Text) => items.Add(Text);
     }
 }

@@ -161,7 +161,6 @@ namespace Microsoft.Vbe.Interop
             User32.stub_set_foreground(Form.Handle);
         }
 
-        public void Close() => Form?.Close();
     }
 
     public class Windows : IEnumerable
