@@ -7,7 +7,7 @@ using System.Windows.Forms;
 
 namespace E8Hook
 {
-    public enum HookType { WH_KEYBOARD = 2, WH_GETMESSAGE = 3, WH_CALLWNDPROC = 4, WH_MOUSE = 7, WH_KEYBOARD_LL = 13, WH_MOUSE_LL = 14 }
+    public enum HookType { WH_KEYBOARD = 2 }
 
     public static class CustomHookProc
     {
@@ -45,8 +45,7 @@ namespace E8Hook
 
     public struct KeyStateInfo
     {
-        public KeyStateInfo(Keys key, bool isPressed) { Key = key; IsPressed = isPressed; }
-        public Keys Key { get; }
+        public KeyStateInfo(bool isPressed) { IsPressed = isPressed; }
         public bool IsPressed { get; }
     }
 
@@ -76,7 +75,7 @@ namespace E8Hook
                 || (key == Keys.ControlKey && (Held & Keys.Control) != 0)
                 || (key == Keys.ShiftKey && (Held & Keys.Shift) != 0)
                 || (key == Keys.Alt && (Held & Keys.Alt) != 0);
-            return new KeyStateInfo(key, pressed);
+            return new KeyStateInfo(pressed);
         }
     }
 }

@@ -81,7 +81,7 @@ namespace Microsoft.Office.Interop.Excel
         }
     }
 
-    public class Workbooks : IEnumerable
+    public class Workbooks
     {
         readonly Application app;
         readonly List<Workbook> list = new List<Workbook>();
@@ -121,7 +121,6 @@ namespace Microsoft.Office.Interop.Excel
         }
 
         internal Workbook[] ToArray() => list.ToArray();
-        public IEnumerator GetEnumerator() => list.GetEnumerator();
     }
 
     public class Workbook
@@ -237,7 +236,6 @@ namespace Microsoft.Office.Interop.Excel
         readonly List<Worksheet> list = new List<Worksheet>();
         internal Sheets(Workbook workbook) { this.workbook = workbook; }
 
-        public int Count => list.Count;
         public Worksheet this[object index] => index is string name
             ? list.FirstOrDefault(s => string.Equals(s.Name, name, StringComparison.OrdinalIgnoreCase)) ?? throw new COMException("Subscript out of range")
             : list[Convert.ToInt32(index) - 1];
@@ -273,8 +271,6 @@ namespace Microsoft.Office.Interop.Excel
         public double StandardWidth { get; set; } = 48;
         public double StandardHeight { get; set; } = 15;
 
-        public Range Cells => new Range(this, 1, 1, 1048576, 16384);
-
         /// <summary>An A1 address such as "B2" or "A1:D4".</summary>
         public Range Range(string address)
         {
@@ -302,7 +298,7 @@ namespace Microsoft.Office.Interop.Excel
         public object Size { get; set; } = 11.0;
     }
 
-    public class Range : IEnumerable
+    public class Range
     {
         readonly Worksheet sheet;
         readonly int r1, c1, r2, c2;
@@ -375,12 +371,10 @@ namespace Microsoft.Office.Interop.Excel
             for (int r = r1; r <= r2; r++)
                 for (int c = c1; c <= c2; c++) yield return (r, c);
         }
-
-        public IEnumerator GetEnumerator() => Keys().Select(k => new Range(sheet, k.Item1, k.Item2, k.Item1, k.Item2)).GetEnumerator();
     }
 }
 
 namespace Microsoft.Office.Core
 {
-    public enum MsoFileDialogType { msoFileDialogOpen = 1, msoFileDialogSaveAs = 2, msoFileDialogFilePicker = 3, msoFileDialogFolderPicker = 4 }
+    public enum MsoFileDialogType { msoFileDialogFolderPicker = 4 }
 }

@@ -9,7 +9,6 @@ public static class Marshal
 {
     public static int ReleaseComObject(object o) => Real.IsComObject(o) ? Real.ReleaseComObject(o) : 0;
     public static int FinalReleaseComObject(object o) => Real.IsComObject(o) ? Real.FinalReleaseComObject(o) : 0;
-    public static int SizeOf(Type t) => Real.SizeOf(t);
     public static int SizeOf(object o) => Real.SizeOf(o);
     public static object PtrToStructure(IntPtr p, Type t) => Real.PtrToStructure(p, t);
     public static void StructureToPtr(object o, IntPtr p, bool deleteOld) => Real.StructureToPtr(o, p, deleteOld);

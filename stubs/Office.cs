@@ -1,6 +1,6 @@
 // Stand-in for Office's command bars (Microsoft.Office.Core) as the VBA editor shows them: bars
-// hold controls in order; a button raises Click when the user (or the host) clicks it. Only the
-// members the project calls are here.
+// hold controls in order; a button's Execute is the user's (or the host's) click, which reaches the
+// editor's click events. Only the members the project calls are here.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -8,19 +8,18 @@ using System.Linq;
 
 namespace Microsoft.Office.Core
 {
-    public enum MsoControlType { msoControlCustom = 0, msoControlButton = 1, msoControlEdit = 2, msoControlDropdown = 3, msoControlComboBox = 4, msoControlPopup = 10 }
-    public enum MsoBarPosition { msoBarLeft = 0, msoBarTop = 1, msoBarRight = 2, msoBarBottom = 3, msoBarFloating = 4, msoBarPopup = 5 }
-    public enum MsoBarProtection { msoBarNoProtection = 0, msoBarNoCustomize = 1 }
-    public enum MsoButtonStyle { msoButtonAutomatic = 0, msoButtonIcon = 1, msoButtonCaption = 2, msoButtonIconAndCaption = 3 }
+    public enum MsoControlType { msoControlButton = 1, msoControlDropdown = 3, msoControlComboBox = 4, msoControlPopup = 10 }
+    public enum MsoBarPosition { msoBarTop = 1, msoBarPopup = 5 }
+    public enum MsoBarProtection { msoBarNoCustomize = 1 }
+    public enum MsoButtonStyle { msoButtonIconAndCaption = 3 }
     public enum MsoBarType { msoBarTypeNormal = 0, msoBarTypeMenuBar = 1, msoBarTypePopup = 2 }
 
     public delegate void _CommandBarButtonEvents_ClickEventHandler(CommandBarButton Ctrl, ref bool CancelDefault);
 
-    public class CommandBars : IEnumerable
+    public class CommandBars
     {
         readonly List<CommandBar> bars = new List<CommandBar>();
 
-        public int Count => bars.Count;
         public CommandBar ActiveMenuBar => bars.FirstOrDefault(b => b.Type == MsoBarType.msoBarTypeMenuBar);
 
         public CommandBar this[object Index] => Index is string name
@@ -141,15 +140,9 @@ namespace Microsoft.Office.Core
     {
         public int FaceId { get; set; }
         public MsoButtonStyle Style { get; set; }
-        public event _CommandBarButtonEvents_ClickEventHandler Click;
 
         /// <summary>What the host does when the user clicks the button.</summary>
-        public void Execute()
-        {
-            bool cancel = false;
-            Click?.Invoke(this, ref cancel);
-            Clicked?.Invoke(this);
-        }
+        public void Execute() => Clicked?.Invoke(this);
 
         /// <summary>The host's own notice of a click, for the editor's event sources.</summary>
         internal event Action<CommandBarControl> Clicked;

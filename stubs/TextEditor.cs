@@ -36,5 +36,5 @@ namespace ICSharpCode.TextEditor
 
 namespace ICSharpCode.TextEditor.Document
 {
-    public enum LineViewerStyle { None, FullRow }
+    public enum LineViewerStyle { FullRow }
 }

@@ -15,20 +15,18 @@ using Microsoft.Office.Core;
 
 namespace Microsoft.Vbe.Interop
 {
-    public enum vbext_ComponentType { vbext_ct_StdModule = 1, vbext_ct_ClassModule = 2, vbext_ct_MSForm = 3, vbext_ct_ActiveXDesigner = 11, vbext_ct_Document = 100 }
+    public enum vbext_ComponentType { vbext_ct_StdModule = 1, vbext_ct_ClassModule = 2, vbext_ct_MSForm = 3, vbext_ct_Document = 100 }
     public enum vbext_ProcKind { vbext_pk_Proc = 0, vbext_pk_Let = 1, vbext_pk_Set = 2, vbext_pk_Get = 3 }
-    public enum vbext_ProjectProtection { vbext_pp_none = 0, vbext_pp_locked = 1 }
-    public enum vbext_WindowType { vbext_wt_CodeWindow = 0, vbext_wt_Immediate = 5, vbext_wt_ToolWindow = 15, vbext_wt_MainWindow = 100 }
+    public enum vbext_ProjectProtection { vbext_pp_locked = 1 }
+    public enum vbext_WindowType { vbext_wt_CodeWindow = 0, vbext_wt_ToolWindow = 15, vbext_wt_MainWindow = 100 }
 
     [ComImport, Guid("0002E116-0000-0000-C000-000000000046"), InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]
     public interface _dispVBComponentsEvents
     {
         void ItemAdded(VBComponent VBComponent);
         void ItemRemoved(VBComponent VBComponent);
-        void ItemRenamed(VBComponent VBComponent, string OldName);
         void ItemSelected(VBComponent VBComponent);
         void ItemActivated(VBComponent VBComponent);
-        void ItemReloaded(VBComponent VBComponent);
     }
 
     [ComImport, Guid("0002E103-0000-0000-C000-000000000046"), InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]
@@ -36,7 +34,6 @@ namespace Microsoft.Vbe.Interop
     {
         void ItemAdded(VBProject VBProject);
         void ItemRemoved(VBProject VBProject);
-        void ItemRenamed(VBProject VBProject, string OldName);
         void ItemActivated(VBProject VBProject);
     }
 
@@ -163,7 +160,7 @@ namespace Microsoft.Vbe.Interop
 
     }
 
-    public class Windows : IEnumerable
+    public class Windows
     {
         readonly VBE vbe;
         readonly List<Window> list = new List<Window>();
@@ -185,8 +182,6 @@ namespace Microsoft.Vbe.Interop
             DocObj = control;
             return window;
         }
-
-        public IEnumerator GetEnumerator() => list.GetEnumerator();
     }
 
     /// <summary>The connection points of an event source, as COM's IConnectionPointContainer gives them.</summary>
@@ -226,8 +221,6 @@ namespace Microsoft.Vbe.Interop
         internal VBProjects(VBE vbe) { VBE = vbe; Source = new EventSource<_dispVBProjectsEvents>(this); }
 
         public VBE VBE { get; }
-        public int Count => list.Count;
-        public VBProject Item(object index) => index is string name ? list.First(p => p.Name == name) : list[Convert.ToInt32(index) - 1];
 
         /// <summary>The host adds a project for each document it opens.</summary>
         public VBProject Add(string name, string fileName)
@@ -279,8 +272,6 @@ namespace Microsoft.Vbe.Interop
     public class References : IEnumerable
     {
         readonly List<Reference> list = new List<Reference>();
-        public int Count => list.Count;
-        public Reference Item(object index) => index is string name ? list.First(r => r.Name == name) : list[Convert.ToInt32(index) - 1];
 
         /// <summary>The host adds its built-in libraries; the user adds others.</summary>
         public Reference Add(Reference reference) { list.Add(reference); return reference; }
@@ -343,7 +334,6 @@ namespace Microsoft.Vbe.Interop
 
     public class Property
     {
-        public string Name { get; internal set; }
         public object Value { get; set; }
     }
 
@@ -381,7 +371,7 @@ namespace Microsoft.Vbe.Interop
         public Property Properties(object index)
         {
             var key = Convert.ToString(index);
-            if (!properties.TryGetValue(key, out var p)) properties[key] = p = new Property { Name = key };
+            if (!properties.TryGetValue(key, out var p)) properties[key] = p = new Property();
             return p;
         }
 
@@ -519,12 +509,11 @@ namespace MSForms
     public class Controls : IEnumerable
     {
         readonly List<Control> list = new List<Control>();
-        public int Count => list.Count;
 
         /// <summary>Adds a control of the ProgId's class, such as "Forms.Label.1".</summary>
         public Control Add(string bstrProgID)
         {
-            var control = new Control { ProgId = bstrProgID, Name = bstrProgID.Split('.')[1] + (list.Count + 1) };
+            var control = new Control { Name = bstrProgID.Split('.')[1] + (list.Count + 1) };
             list.Add(control);
             return control;
         }
@@ -534,7 +523,6 @@ namespace MSForms
 
     public class Control
     {
-        public string ProgId { get; internal set; }
         public string Name { get; set; }
         public string Caption { get; set; } = "";
         public double Left { get; set; }

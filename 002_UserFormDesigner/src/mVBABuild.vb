@@ -165,7 +165,7 @@ Public Module mVBABuild
 
     Private Sub 处理代码(component As Object, ByVal TAppend As Boolean)
         Dim t As String = component.FileName
-        ' The queue key is the part of the file name before the first "1".
+        ' The queue key is the part of the file name before the first ".".
         Dim t1 As String = Left(t, InStr(t, ".") - 1)
 
         If Len(t) > 4 Then

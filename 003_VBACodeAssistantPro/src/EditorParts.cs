@@ -24,7 +24,6 @@ internal sealed class Translator
 
     private static Translator instance;
     private readonly Dictionary<string, string> captions = new Dictionary<string, string>();
-    private TranslationFlag flag;
 
     private Translator(TranslationFlag flag)
     {
@@ -35,12 +34,9 @@ internal sealed class Translator
 
     internal static Translator aoe(TranslationFlag flag) => GetInstance(flag);
 
-    internal TranslationFlag Flag => flag;
-
     /// <summary>Reads the captions anew; dx keeps only the entries of the menu bar's own tags.</summary>
     internal void Apply(TranslationFlag newFlag)
     {
-        flag = newFlag;
         captions.Clear();
         string file = Path.Combine(AppConstants.AppdataDirectory ?? string.Empty, "Translation.txt");
         if (!File.Exists(file)) return;
@@ -93,17 +89,13 @@ internal class VBComponentsEventsSink : _dispVBComponentsEvents
 {
     public event EventHandler<DispatcherEventArgs<VBComponent>> VBComponentAdded;
     public event EventHandler<DispatcherEventArgs<VBComponent>> VBComponentRemoved;
-    public event EventHandler<DispatcherEventArgs<VBComponent>> VBComponentRenamed;
     public event EventHandler<DispatcherEventArgs<VBComponent>> VBComponentSelected;
     public event EventHandler<DispatcherEventArgs<VBComponent>> VBComponentActivated;
-    public event EventHandler<DispatcherEventArgs<VBComponent>> VBComponentReloaded;
 
     public void ItemAdded(VBComponent VBComponent) => VBComponentAdded?.Invoke(this, new DispatcherEventArgs<VBComponent>(VBComponent));
     public void ItemRemoved(VBComponent VBComponent) => VBComponentRemoved?.Invoke(this, new DispatcherEventArgs<VBComponent>(VBComponent));
-    public void ItemRenamed(VBComponent VBComponent, string OldName) => VBComponentRenamed?.Invoke(this, new DispatcherEventArgs<VBComponent>(VBComponent));
     public void ItemSelected(VBComponent VBComponent) => VBComponentSelected?.Invoke(this, new DispatcherEventArgs<VBComponent>(VBComponent));
     public void ItemActivated(VBComponent VBComponent) => VBComponentActivated?.Invoke(this, new DispatcherEventArgs<VBComponent>(VBComponent));
-    public void ItemReloaded(VBComponent VBComponent) => VBComponentReloaded?.Invoke(this, new DispatcherEventArgs<VBComponent>(VBComponent));
 }
 
 /// <summary>Turns the editor's project events into .NET events.</summary>
@@ -111,12 +103,10 @@ internal class VBProjectsEventsSink : _dispVBProjectsEvents
 {
     public event EventHandler<DispatcherEventArgs<VBProject>> ProjectAdded;
     public event EventHandler<DispatcherEventArgs<VBProject>> ProjectRemoved;
-    public event EventHandler<DispatcherEventArgs<VBProject>> ProjectRenamed;
     public event EventHandler<DispatcherEventArgs<VBProject>> ProjectActivated;
 
     public void ItemAdded(VBProject VBProject) => ProjectAdded?.Invoke(this, new DispatcherEventArgs<VBProject>(VBProject));
     public void ItemRemoved(VBProject VBProject) => ProjectRemoved?.Invoke(this, new DispatcherEventArgs<VBProject>(VBProject));
-    public void ItemRenamed(VBProject VBProject, string OldName) => ProjectRenamed?.Invoke(this, new DispatcherEventArgs<VBProject>(VBProject));
     public void ItemActivated(VBProject VBProject) => ProjectActivated?.Invoke(this, new DispatcherEventArgs<VBProject>(VBProject));
 }
 

@@ -73,11 +73,6 @@ internal delegate IntPtr dj(int code, IntPtr wParam, IntPtr lParam);
 [StructLayout(LayoutKind.Sequential)]
 internal struct hl
 {
-    internal IntPtr lResult;
-    internal IntPtr lParam;
-    internal IntPtr wParam;
-    internal uint message;
-    internal IntPtr hwnd;
 }
 
 /// <summary>The hook entry points of LowLevelHook.</summary>
@@ -102,28 +97,12 @@ internal sealed partial class WindowNative
     public enum RedrawFlags : uint
     {
         Invalidate = 0x0001,
-        InternalPaint = 0x0002,
-        Erase = 0x0004,
-        Validate = 0x0008,
-        NoInternalPaint = 0x0010,
-        NoErase = 0x0020,
-        NoChildren = 0x0040,
         AllChildren = 0x0080,
-        UpdateNow = 0x0100,
-        EraseNow = 0x0200,
-        Frame = 0x0400,
-        NoFrame = 0x0800
+        UpdateNow = 0x0100
     }
 
     public enum BinaryType : uint
     {
-        SCS_32BIT_BINARY = 0,
-        SCS_DOS_BINARY = 1,
-        SCS_WOW_BINARY = 2,
-        SCS_PIF_BINARY = 3,
-        SCS_POSIX_BINARY = 4,
-        SCS_OS216_BINARY = 5,
-        SCS_64BIT_BINARY = 6
     }
 }
 

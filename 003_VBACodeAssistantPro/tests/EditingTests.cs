@@ -46,7 +46,6 @@ public sealed class EditingTests
     [Fact]
     public void KeystrokesAreRewrittenInTheCodeWindow()
     {
-        Assert.Equal("    x = a，b", Typed("    x = a", "，b").Replace(",", "，"));
         Assert.Equal("    x = a,b", Typed("    x = a", "，b"));
         Assert.Equal("    x = a _ ", Typed("    x = a", "&"));
         Assert.Equal("    s = \"a&", Typed("    s = \"a", "&"));

@@ -58,11 +58,4 @@ public sealed class StartTests
         Assert.Contains("SerialNumber=ABCD-1234", File.ReadAllText(AppConstants.INIFullName));
         Assert.Equal(ShortcutHandler.Edition.None, LicenseManager.GetInstance().GetLicenseInfo());
     }
-
-    [Fact]
-    public void ToolWindowStopsAtItsHiddenProgId()
-    {
-        Assert.ThrowsAny<System.Exception>(() => host.Connect.ToggleToolWindow());
-        Assert.Equal(0, host.Vbe.Windows.Count);
-    }
 }

@@ -86,7 +86,7 @@ namespace VBACodeAssistantPro
             {
                 string name = module.get_ProcOfLine(line, out vbext_ProcKind kind);
                 if (string.IsNullOrEmpty(name) || dic.ContainsKey(name)) continue;
-                dic[name] = new ProcInfo { Name = name, Kind = kind, StartLine = module.get_ProcBodyLine(name, kind), CountLines = module.get_ProcCountLines(name, kind) };
+                dic[name] = new ProcInfo { Name = name, StartLine = module.get_ProcBodyLine(name, kind) };
             }
             return dic;
         }
@@ -243,9 +243,7 @@ namespace VBACodeAssistantPro
         internal class ProcInfo
         {
             internal string Name;
-            internal vbext_ProcKind Kind;
             internal int StartLine;
-            internal int CountLines;
         }
 
         internal enum ScopeKind
@@ -255,12 +253,10 @@ namespace VBACodeAssistantPro
             Form
         }
 
-        /// <summary>What a suggestion names: a procedure, a variable or a module.</summary>
+        /// <summary>What a suggestion names: a procedure.</summary>
         internal enum HeaderKind
         {
-            Procedure,
-            Variable,
-            Module
+            Procedure
         }
 
         /// <summary>The selection of the active code pane, read by Refresh.</summary>
