@@ -5,6 +5,7 @@
 // first to the keyboard hook (E8Hook), then as messages to the code window, as on Windows.
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using Microsoft.Office.Core;
@@ -28,9 +29,10 @@ namespace Microsoft.Vbe.Interop
 
     internal sealed class EditorForm : Form
     {
+        static readonly System.Reflection.PropertyInfo noActivation = typeof(Form).GetProperty("ShowWithoutActivation", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic);
         readonly VBE vbe;
         readonly MenuStrip menu = new MenuStrip();
-        readonly TextBox code = new TextBox { Multiline = true, Dock = DockStyle.Fill, ScrollBars = ScrollBars.Both, WordWrap = false, Font = new System.Drawing.Font("Monospace", 10), HideSelection = false };
+        readonly TextBox code = new TextBox { Multiline = true, Dock = DockStyle.Fill, ScrollBars = ScrollBars.Both, WordWrap = false, AcceptsTab = true, Font = new System.Drawing.Font("Monospace", 10), HideSelection = false };
         readonly Timer refresh = new Timer { Interval = 300 };
         CodePane shownPane;
         string shownText;
@@ -51,6 +53,11 @@ namespace Microsoft.Vbe.Interop
             code.MouseUp += (s, e) => PlaceCaret();
             code.KeyDown += OnKeyDown;
             code.KeyPress += OnKeyPress;
+            // Windows leaves the keyboard with the code when a window shows without activation; Mono's Form.Show takes it.
+            code.LostFocus += (s, e) => BeginInvoke(new Action(() =>
+            {
+                if (Application.OpenForms.Cast<Form>().Any(f => f.ContainsFocus && (bool)noActivation.GetValue(f, null))) code.Focus();
+            }));
         }
 
         /// <summary>The menu strip as the menu bar now stands; popups fill as they open.</summary>
@@ -81,62 +88,40 @@ namespace Microsoft.Vbe.Interop
         /// <summary>A key goes to the keyboard hook first; unless it swallows the key, the code window gets it.</summary>
         void OnKeyDown(object sender, KeyEventArgs e)
         {
-            e.SuppressKeyPress = true;
             using (E8Hook.KeyboardInfo.Press(e.KeyCode, e.Modifiers))
             {
-                if (E8Hook.HookManager.Instance.Deliver(e.KeyCode, e.Modifiers)) return;
-                var pane = vbe.ActiveCodePane;
-                if (pane == null) return;
-                var window = new IntPtr(pane.Window.HWnd);
-                User32.stub_send_message(window, User32.WM_KEYDOWN, new IntPtr((int)e.KeyCode), IntPtr.Zero);
-                var ch = KeyChar(e);
-                if (ch.HasValue) User32.stub_send_message(window, User32.WM_CHAR, new IntPtr(ch.Value), IntPtr.Zero);
+                e.SuppressKeyPress = E8Hook.HookManager.Instance.Deliver(e.KeyCode, e.Modifiers);
+                if (!e.SuppressKeyPress) Send(User32.WM_KEYDOWN, (int)e.KeyCode);
             }
-            ShowActive();
+            e.Handled = true;
         }
 
-        void OnKeyPress(object sender, KeyPressEventArgs e) => e.Handled = true;
+        /// <summary>The character the keyboard typed (through an input method too), as Windows sends it in WM_CHAR.</summary>
+        void OnKeyPress(object sender, KeyPressEventArgs e)
+        {
+            e.Handled = true;
+            // With Alt, Windows sends WM_SYSCHAR; Ctrl's control characters type nothing in the code.
+            if ((ModifierKeys & Keys.Alt) != 0 || char.IsControl(e.KeyChar) && "\r\b\t".IndexOf(e.KeyChar) < 0) return;
+            Send(User32.WM_CHAR, e.KeyChar);
+        }
+
+        void Send(int message, int wParam)
+        {
+            var pane = vbe.ActiveCodePane;
+            if (pane == null) return;
+            User32.stub_send_message(new IntPtr(pane.Window.HWnd), message, new IntPtr(wParam), IntPtr.Zero);
+            ShowActive();
+        }
 
         /// <summary>A click in the code puts the code pane's caret where it landed.</summary>
         void PlaceCaret()
         {
             var pane = vbe.ActiveCodePane;
             if (pane == null) return;
-            int line = code.GetLineFromCharIndex(code.SelectionStart);
-            int column = code.SelectionStart - code.GetFirstCharIndexFromLine(line);
-            pane.SetSelection(line + 1, column + 1, line + 1, column + 1);
-        }
-
-        /// <summary>The character a key types, as Windows would send it in WM_CHAR.</summary>
-        static int? KeyChar(KeyEventArgs e)
-        {
-            if (e.Control || e.Alt) return null;
-            if (e.KeyCode == Keys.Return) return '\r';
-            if (e.KeyCode == Keys.Back) return '\b';
-            if (e.KeyCode == Keys.Tab) return '\t';
-            if (e.KeyCode == Keys.Space) return ' ';
-            var text = KeyText(e);
-            return text == null ? (int?)null : text[0];
-        }
-
-        static string KeyText(KeyEventArgs e)
-        {
-            var keys = e.KeyCode;
-            if (keys >= Keys.A && keys <= Keys.Z) return ((char)(e.Shift ? keys : keys + 32)).ToString();
-            if (keys >= Keys.D0 && keys <= Keys.D9) return e.Shift ? ")!@#$%^&*("[(int)(keys - Keys.D0)].ToString() : ((char)keys).ToString();
-            switch (keys)
-            {
-                case Keys.OemPeriod: return e.Shift ? ">" : ".";
-                case Keys.Oemcomma: return e.Shift ? "<" : ",";
-                case Keys.OemQuotes: return e.Shift ? "\"" : "'";
-                case Keys.OemOpenBrackets: return e.Shift ? "{" : "[";
-                case Keys.OemCloseBrackets: return e.Shift ? "}" : "]";
-                case Keys.OemMinus: return e.Shift ? "_" : "-";
-                case Keys.Oemplus: return e.Shift ? "+" : "=";
-                case Keys.OemSemicolon: return e.Shift ? ":" : ";";
-                case Keys.OemQuestion: return e.Shift ? "?" : "/";
-                default: return null;
-            }
+            // Lines are counted in the text: Mono's GetLineFromCharIndex answers one line too many.
+            var before = code.Text.Substring(0, code.SelectionStart);
+            int line = before.Split('\n').Length, column = before.Length - before.LastIndexOf('\n');
+            pane.SetSelection(line, column, line, column);
         }
 
         void ShowActive()

@@ -212,11 +212,9 @@ internal sealed class CodeSuggestForm : Form
     internal void SetLastKey(Keys key) => lastKey = key;
 
     /// <summary>The word before the caret.</summary>
-    private static string WordAtCaret()
-    {
-        var context = new VBEHelper.SelectionContext(true);
-        return Regex.Match(context.TextBeforeCursor, @"[\w\u4e00-\u9fa5]*$").Value;
-    }
+    private static string WordAtCaret() => LastWord(new VBEHelper.SelectionContext(true).TextBeforeCursor);
+
+    private static string LastWord(string text) => Regex.Match(text, @"[\w\u4e00-\u9fa5]*$").Value;
 
     /// <summary>Lists the candidates for the word at the caret, or all of them when there is no word.</summary>
     internal void SearchFromInput() => Fill(WordAtCaret(), true);
@@ -274,7 +272,7 @@ internal sealed class CodeSuggestForm : Form
     /// <summary>Pins the panel open, or lets it close on the next click again.</summary>
     internal void bck() => pinned = !pinned;
 
-    /// <summary>Writes the chosen candidate in place of the word before the caret.</summary>
+    /// <summary>Writes the chosen candidate in place of the word before the caret; what follows the word stays.</summary>
     private void Choose()
     {
         if (!(list.SelectedItem is ExcelHelper.InputItem item)) return;
@@ -282,10 +280,12 @@ internal sealed class CodeSuggestForm : Form
         VBEHelper.SelectionState.Refresh();
         int line = VBEHelper.SelectionState.EndLine, column = VBEHelper.SelectionState.EndColumn;
         string text = pane.CodeModule[line, 1];
-        string word = VBEHelper.EditorState.LastToken ?? string.Empty;
-        int start = Math.Max(column - 1 - word.Length, 0);
+        string before = text.Substring(0, Math.Min(column - 1, text.Length));
+        // The panel opened on a word; the Space that opened it, and letters since, have gone on to the editor.
+        string word = string.IsNullOrEmpty(VBEHelper.EditorState.LastToken) ? string.Empty : LastWord(before.TrimEnd());
+        int end = word.Length == 0 ? before.Length : before.TrimEnd().Length, start = end - word.Length;
         string content = item.GetContent();
-        pane.CodeModule.ReplaceLine(line, text.Substring(0, start) + content + text.Substring(Math.Min(column - 1, text.Length)));
+        pane.CodeModule.ReplaceLine(line, text.Substring(0, start) + content + text.Substring(end));
         int caret = start + content.Replace("\r\n", "\n").Split('\n')[0].Length + 1;
         pane.SetSelection(line, caret, line, caret);
         Hide();

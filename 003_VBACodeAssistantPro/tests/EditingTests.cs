@@ -33,6 +33,17 @@ public sealed class EditingTests
 
     private IntPtr Window => new IntPtr(module.CodePane.Window.HWnd);
 
+    /// <summary>A key as the editor delivers it: to the keyboard hook, then, unless swallowed, to the code window.</summary>
+    private static void Press(Keys key, Keys modifiers, char typed, IntPtr window)
+    {
+        using (KeyboardInfo.Press(key, modifiers))
+        {
+            if (HookManager.Instance.Deliver(key, modifiers)) return;
+            stub_send_message(window, WM_KEYDOWN, new IntPtr((int)key), IntPtr.Zero);
+            stub_send_message(window, WM_CHAR, new IntPtr(typed), IntPtr.Zero);
+        }
+    }
+
     private string Typed(string line, string keys)
     {
         module.InsertLines(4, line);
@@ -81,8 +92,11 @@ public sealed class EditingTests
         Assert.Equal("    'x = 1", module[4, 1]);
         HookManager.Instance.Deliver(Keys.OemPipe, Keys.Control);
         Assert.Equal("    x = 1", module[4, 1]);
-        HookManager.Instance.Deliver(Keys.Return, Keys.Shift);
-        Assert.Equal(("    x = 1", "    "), (module[4, 1], module[5, 1]));
+        module.CodePane.SetSelection(4, 6, 4, 6);
+        Press(Keys.Return, Keys.Shift, '\r', Window);
+        EditorHost.Pump(() => module[5, 1] != "");
+        module.CodePane.GetSelection(out int line, out int column, out _, out _);
+        Assert.Equal(("    x = 1", "    ", "    Dim total As Long", 5, 5), (module[4, 1], module[5, 1], module[6, 1], line, column));
         Assert.True(HookManager.Instance.Deliver(Keys.OemMinus, Keys.Alt));
         Assert.Equal(("", "    Dim total As Long"), (module[2, 1], module[5, 1]));
         module.CodePane.SetSelection(4, 1, 4, 1);
@@ -95,13 +109,27 @@ public sealed class EditingTests
     {
         module.InsertLines(4, "    y = Add");
         module.CodePane.SetSelection(4, 12, 4, 12);
-        stub_send_message(Window, WM_KEYDOWN, new IntPtr((int)Keys.Space), IntPtr.Zero);
+        Press(Keys.Space, Keys.None, ' ', Window);
         var panel = WindowHelper.GetMainPanel();
         var item = panel.Controls.OfType<ListBox>().Single().Items.Cast<ExcelHelper.InputItem>().Single();
         Assert.Equal("AddTax", item.GetName());
-        panel.bcf(Keys.Return);
+        Press(Keys.Tab, Keys.None, '\t', Window);
+        Assert.False(panel.Visible);
         Assert.StartsWith("    y = " + item.GetContent(), module[4, 1]);
         module.DeleteLines(4);
+    }
+
+    [Fact]
+    public void CtrlMinusDeletesTheLineClickedInTheEditor()
+    {
+        var code = Control.FromHandle(new IntPtr(host.Vbe.MainWindow.HWnd)).Controls.OfType<TextBox>().Single();
+        EditorHost.Pump(() => code.Text == module[1, module.CountOfLines]);
+        code.SelectionStart = code.Text.IndexOf(module[4, 1], StringComparison.Ordinal) + 6;
+        typeof(Control).GetMethod("OnMouseUp", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(code, new object[] { new MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0) });
+        string next = module[5, 1];
+        Press(Keys.OemMinus, Keys.Control, '-', Window);
+        Assert.Equal(next, module[4, 1]);
+        module.InsertLines(4, "    Dim total As Long");
     }
 
     [Fact]

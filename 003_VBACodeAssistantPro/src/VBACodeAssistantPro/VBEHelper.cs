@@ -173,15 +173,29 @@ namespace VBACodeAssistantPro
             module.InsertLines(lines[0], joined);
         }
 
-        /// <summary>Opens a new line below the current one with the same indent and puts the caret there.</summary>
+        /// <summary>
+        /// Opens a new line below the current one with the same indent and puts the caret at its end. The
+        /// Enter goes on to the editor, which opens a line at the caret: the caret goes to the end of the
+        /// line first, and the new line takes the indent once the key has gone through.
+        /// </summary>
         internal void 回车换行()
         {
             SelectionState.Refresh();
-            var module = ActiveCodeModule;
-            string text = module[SelectionState.StartLine, 1];
+            var pane = GetActiveCodePane();
+            int line = SelectionState.StartLine;
+            string text = pane.CodeModule[line, 1];
             string indent = text.Substring(0, text.Length - text.TrimStart().Length);
-            module.InsertLines(SelectionState.StartLine + 1, indent);
-            GetActiveCodePane().SetSelection(SelectionState.StartLine + 1, indent.Length + 1, SelectionState.StartLine + 1, indent.Length + 1);
+            pane.SetSelection(line, text.Length + 1, line, text.Length + 1);
+            var timer = new Timer { Interval = 1 };
+            timer.Tick += (s, e) =>
+            {
+                timer.Dispose();
+                SelectionState.Refresh();
+                if (SelectionState.StartLine != line + 1) return;
+                pane.CodeModule.ReplaceLine(line + 1, indent);
+                pane.SetSelection(line + 1, indent.Length + 1, line + 1, indent.Length + 1);
+            };
+            timer.Start();
         }
 
         /// <summary>Deletes the empty lines of the selection, or of the procedure at the caret when nothing is selected.</summary>
