@@ -34,13 +34,13 @@ public sealed class EditingTests
     private IntPtr Window => new IntPtr(module.CodePane.Window.HWnd);
 
     /// <summary>A key as the editor delivers it: to the keyboard hook, then, unless swallowed, to the code window.</summary>
-    private static void Press(Keys key, Keys modifiers, char typed, IntPtr window)
+    private void Press(Keys key, Keys modifiers, char typed)
     {
         using (KeyboardInfo.Press(key, modifiers))
         {
             if (HookManager.Instance.Deliver(key, modifiers)) return;
-            stub_send_message(window, WM_KEYDOWN, new IntPtr((int)key), IntPtr.Zero);
-            stub_send_message(window, WM_CHAR, new IntPtr(typed), IntPtr.Zero);
+            stub_send_message(Window, WM_KEYDOWN, new IntPtr((int)key), IntPtr.Zero);
+            stub_send_message(Window, WM_CHAR, new IntPtr(typed), IntPtr.Zero);
         }
     }
 
@@ -93,7 +93,7 @@ public sealed class EditingTests
         HookManager.Instance.Deliver(Keys.OemPipe, Keys.Control);
         Assert.Equal("    x = 1", module[4, 1]);
         module.CodePane.SetSelection(4, 6, 4, 6);
-        Press(Keys.Return, Keys.Shift, '\r', Window);
+        Press(Keys.Return, Keys.Shift, '\r');
         EditorHost.Pump(() => module[5, 1] != "");
         module.CodePane.GetSelection(out int line, out int column, out _, out _);
         Assert.Equal(("    x = 1", "    ", "    Dim total As Long", 5, 5), (module[4, 1], module[5, 1], module[6, 1], line, column));
@@ -109,11 +109,11 @@ public sealed class EditingTests
     {
         module.InsertLines(4, "    y = Add");
         module.CodePane.SetSelection(4, 12, 4, 12);
-        Press(Keys.Space, Keys.None, ' ', Window);
+        Press(Keys.Space, Keys.None, ' ');
         var panel = WindowHelper.GetMainPanel();
         var item = panel.Controls.OfType<ListBox>().Single().Items.Cast<ExcelHelper.InputItem>().Single();
         Assert.Equal("AddTax", item.GetName());
-        Press(Keys.Tab, Keys.None, '\t', Window);
+        Press(Keys.Tab, Keys.None, '\t');
         Assert.False(panel.Visible);
         Assert.StartsWith("    y = " + item.GetContent(), module[4, 1]);
         module.DeleteLines(4);
@@ -127,7 +127,7 @@ public sealed class EditingTests
         code.SelectionStart = code.Text.IndexOf(module[4, 1], StringComparison.Ordinal) + 6;
         typeof(Control).GetMethod("OnMouseUp", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(code, new object[] { new MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0) });
         string next = module[5, 1];
-        Press(Keys.OemMinus, Keys.Control, '-', Window);
+        Press(Keys.OemMinus, Keys.Control, '-');
         Assert.Equal(next, module[4, 1]);
         module.InsertLines(4, "    Dim total As Long");
     }
