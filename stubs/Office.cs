@@ -56,8 +56,6 @@ namespace Microsoft.Office.Core
                 && (Visible == null || !Convert.ToBoolean(Visible) || c.Visible)).ToList();
             return found.Count == 0 ? null : new CommandBarControls(null, found);
         }
-
-        public IEnumerator GetEnumerator() => bars.GetEnumerator();
     }
 
     public class CommandBar
