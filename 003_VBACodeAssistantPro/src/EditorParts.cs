@@ -6,6 +6,7 @@ using System.IO;
 using System.Linq;
 using System.Text.RegularExpressions;
 using System.Windows.Forms;
+using E8Hook;
 using Microsoft.Office.Core;
 using Microsoft.Vbe.Interop;
 using VBACodeAssistantPro;
@@ -244,9 +245,10 @@ internal sealed class CodeSuggestForm : Form
         detail.Text = (list.SelectedItem as ExcelHelper.InputItem)?.remark ?? string.Empty;
     }
 
-    /// <summary>A key while the panel is open: arrows move, Return or Tab chooses, Escape closes.</summary>
+    /// <summary>A key while the panel is open: arrows move, Return or Tab chooses, Escape closes; those keys stop here.</summary>
     internal void bcf(Keys key)
     {
+        if (key == Keys.Down || key == Keys.Up || key == Keys.Return || key == Keys.Tab || key == Keys.Escape) HookManager.Instance.bKillKey = true;
         switch (key)
         {
             case Keys.Down:
@@ -272,7 +274,7 @@ internal sealed class CodeSuggestForm : Form
     /// <summary>Pins the panel open, or lets it close on the next click again.</summary>
     internal void bck() => pinned = !pinned;
 
-    /// <summary>Writes the chosen candidate in place of the word before the caret; what follows the word stays.</summary>
+    /// <summary>Writes the chosen candidate in place of the word before the caret; what follows the word stays, the caret too.</summary>
     private void Choose()
     {
         if (!(list.SelectedItem is ExcelHelper.InputItem item)) return;
@@ -286,7 +288,7 @@ internal sealed class CodeSuggestForm : Form
         int end = word.Length == 0 ? before.Length : before.TrimEnd().Length, start = end - word.Length;
         string content = item.GetContent();
         pane.CodeModule.ReplaceLine(line, text.Substring(0, start) + content + text.Substring(end));
-        int caret = start + content.Replace("\r\n", "\n").Split('\n')[0].Length + 1;
+        int caret = start + content.Replace("\r\n", "\n").Split('\n')[0].Length + before.Length - end + 1;
         pane.SetSelection(line, caret, line, caret);
         Hide();
     }

@@ -40,7 +40,7 @@ public sealed class EditingTests
         {
             if (HookManager.Instance.Deliver(key, modifiers)) return;
             stub_send_message(Window, WM_KEYDOWN, new IntPtr((int)key), IntPtr.Zero);
-            stub_send_message(Window, WM_CHAR, new IntPtr(typed), IntPtr.Zero);
+            if (typed != '\0') stub_send_message(Window, WM_CHAR, new IntPtr(typed), IntPtr.Zero);
         }
     }
 
@@ -111,11 +111,13 @@ public sealed class EditingTests
         module.CodePane.SetSelection(4, 12, 4, 12);
         Press(Keys.Space, Keys.None, ' ');
         var panel = WindowHelper.GetMainPanel();
-        var item = panel.Controls.OfType<ListBox>().Single().Items.Cast<ExcelHelper.InputItem>().Single();
-        Assert.Equal("AddTax", item.GetName());
+        var items = panel.Controls.OfType<ListBox>().Single().Items.Cast<ExcelHelper.InputItem>().ToList();
+        Assert.Equal(new[] { "AddTax", "AddRow" }, items.Select(i => i.GetName()));
+        Press(Keys.Down, Keys.None, '\0');
         Press(Keys.Tab, Keys.None, '\t');
         Assert.False(panel.Visible);
-        Assert.StartsWith("    y = " + item.GetContent(), module[4, 1]);
+        Press(Keys.Z, Keys.None, 'z');
+        Assert.Equal("    y = " + items[1].GetContent() + " z", module[4, 1]);
         module.DeleteLines(4);
     }
 

@@ -29,8 +29,8 @@ public sealed class ProjectToolsTests
         form.Controls.Add(tool);
         form.Show();
         var list = Field<ListBox>(tool, "listBox1");
-        EditorHost.Pump(() => list.Items.Count == 2);
-        Assert.Equal(new[] { "汇总数据", "AddTax" }, list.Items.Cast<string>());
+        EditorHost.Pump(() => list.Items.Count == 3);
+        Assert.Equal(new[] { "汇总数据", "AddTax", "AddRow" }, list.Items.Cast<string>());
         var filter = Field<TextBox>(tool, "textBox1");
         filter.Text = "hz";
         Assert.Equal(new[] { "汇总数据" }, list.Items.Cast<string>());
