@@ -248,7 +248,6 @@ internal sealed class CodeSuggestForm : Form
     /// <summary>A key while the panel is open: arrows move, Return or Tab chooses, Escape closes; those keys stop here.</summary>
     internal void bcf(Keys key)
     {
-        if (key == Keys.Down || key == Keys.Up || key == Keys.Return || key == Keys.Tab || key == Keys.Escape) HookManager.Instance.bKillKey = true;
         switch (key)
         {
             case Keys.Down:
@@ -267,8 +266,9 @@ internal sealed class CodeSuggestForm : Form
             default:
                 SetLastKey(key);
                 if (!UpdateCandidates(string.Empty)) Hide();
-                break;
+                return;
         }
+        HookManager.Instance.bKillKey = true;
     }
 
     /// <summary>Pins the panel open, or lets it close on the next click again.</summary>
