@@ -116,6 +116,7 @@ Public Class ExcelApplication
                 al.Add(tmpList)
                 If wks IsNot Nothing Then
                     Marshal.ReleaseComObject(wks)
+                    wks = Nothing
                 End If
             Next
         Catch
@@ -129,11 +130,6 @@ Public Class ExcelApplication
 
     Sub SaveAs(ByVal wbkname As String, ByVal newpath As String)
         XlsApp.workbooks(wbkname).Saveas(newpath)
-        ' After this call the wrapped object has been released, so further calls through this
-        ' instance reach a released object.
-        If XlsApp IsNot Nothing Then
-            Marshal.ReleaseComObject(XlsApp)
-        End If
     End Sub
 
 
@@ -224,17 +220,13 @@ Public Module ModuleGetExcelAPP
                 Return _excep
             Catch
                 Return Nothing
-            Finally
-                If _excep IsNot Nothing Then
-                    Marshal.ReleaseComObject(_excep.XlsApp)
-                End If
             End Try
 
         End Get
     End Property
 
     Public Function CheckAppEnable() As String
-        If Not _excep.IsEnable Then
+        If _excep Is Nothing OrElse Not _excep.IsEnable Then
             _appDic.Clear()
             _excep = GetExcelAppByPID(Process.GetCurrentProcess.Id)
         End If
@@ -254,7 +246,8 @@ Public Module ModuleGetExcelAPP
             Dim dg As Object = Nothing
             ' Asks the window for its native object model; on success dg is set, and its
             ' application property leads to the application object that owns the window.
-            AccessibleObjectFromWindow(hwnd, &HFFFFFFF0, Nothing, dg)
+            Dim IID_IDispatch As New Guid("00020400-0000-0000-C000-000000000046")
+            AccessibleObjectFromWindow(hwnd, &HFFFFFFF0, IID_IDispatch, dg)
             If dg IsNot Nothing Then
                 GetWindowThreadProcessId(hwnd, vt)
                 ' One entry per process id, so when a process has several main windows the first

@@ -69,7 +69,7 @@ Public Class UserFormDesigner
 
             生成新窗体(oSheet, oVBP, codLineHeight, LayoutSheetName, codLineHeightForNameLabel, codElementRightPadding)
 
-            If sheetList Is Nothing Then
+            If sheetList IsNot Nothing Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(sheetList)
             End If
             If oSheet Is Nothing Then
@@ -133,8 +133,8 @@ Public Class UserFormDesigner
                         .TextAlign = 1 '靠左对齐
 
                         .FontName = IIf(targetCell.Font.Name.ToString = String.Empty, "仿宋_GB2312", targetCell.Font.Name)
-                        ' The font size is Nothing when the cell mixes sizes, so 12 is used.
-                        .FontSize = IIf(targetCell.Font.size Is Nothing, 12, targetCell.Font.size)
+                        ' The font size is Null when the cell mixes sizes, so 12 is used.
+                        .FontSize = IIf(targetCell.Font.size Is Nothing OrElse IsDBNull(targetCell.Font.size), 12, targetCell.Font.size)
                         .TabIndex = 0
                         ' A repeated number makes Add throw, and the public overload reports the
                         ' error. Val gives a Double that becomes an Integer key, so 2 and 2.4 also
@@ -163,7 +163,7 @@ Public Class UserFormDesigner
                         .Caption = xls_sheet_active.Cells(rowindex, columnindex).value
                         .TextAlign = 3 ' fmTextAlignCenter = 3
                         .FontName = IIf(targetCell.Font.Name.ToString = String.Empty, "仿宋_GB2312", targetCell.Font.Name)
-                        .FontSize = IIf(targetCell.Font.size Is Nothing, 12, targetCell.Font.size)
+                        .FontSize = IIf(targetCell.Font.size Is Nothing OrElse IsDBNull(targetCell.Font.size), 12, targetCell.Font.size)
                         .TabIndex = 0
                     End With
                 End If
@@ -187,7 +187,7 @@ Public Class UserFormDesigner
         Next
 
         Try
-            oVBP.VBComponents.Item("UserForm1").CodeModule.CodePane.Show()   '打开Form代码
+            newFrm.CodeModule.CodePane.Show()   '打开Form代码
             newFrm.Designer.HasTitleBar = True
         Catch
         Finally

@@ -173,15 +173,15 @@ Public Module mVBABuild
             Dim TLastRight4 As String = Right(t, 4)
             Select Case TLastRight4
                 Case Is = ".bas"
-                    If (Len(t) > 10) And (Right(t, 10) = ".Designer.cls") Then
-                        TModuleRemove.Add(t1, component)
-                        Exit Sub
-                    End If
                     ' .bas files are queued only when TAppend is set, while .cls and .frm files
-                    ' are always queued.
+                    ' are always queued (a .Designer.cls file queues its module for removal).
                     If Not TAppend Then Exit Sub
                     TAddNewComponents.Add(t1, component.Path)
                 Case Is = ".cls", ".frm"
+                    If (Len(t) > 13) And (Right(t, 13) = ".Designer.cls") Then
+                        TModuleRemove.Add(t1, component)
+                        Exit Sub
+                    End If
                     TAddNewComponents.Add(t1, component.Path)
                 Case Else
                     Exit Sub
@@ -203,9 +203,8 @@ Public Module mVBABuild
         ' The Nothing check makes a repeated call do nothing, because the queue is cleared to
         ' Nothing once the import finishes.
         If TAddNewComponents IsNot Nothing Then
-            ' The project is found again by name when the import runs, not taken from
-            ' to_VBAProject.
-            to_VBAProject = GetVBEprojByName(TVBproject)
+            ' The project is found again by name when the import runs, unless one was handed in.
+            If to_VBAProject Is Nothing Then to_VBAProject = GetVBEprojByName(TVBproject)
 
             ' All queued files are imported before any queued removals run.
             For Each tcomkey In TAddNewComponents.Keys
@@ -213,7 +212,7 @@ Public Module mVBABuild
             Next
 
             For Each tcomkey In TModuleRemove.Keys
-                RemoveExistingComponent(to_VBAProject, TModuleRemove(tcomkey))
+                RemoveExistingComponent(to_VBAProject, tcomkey)
             Next
 
             If CurWorkbook IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(CurWorkbook)

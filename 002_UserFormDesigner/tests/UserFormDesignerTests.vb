@@ -107,11 +107,14 @@ Public Class UserFormDesignerTests
     Public Sub ImportsAPickedFolder()
         Dim folder = Export()
         Dim other = xls.Workbooks.Add()
+        other.VBProject.VBComponents.Add(vbext_ComponentType.vbext_ct_ClassModule)
+        File.WriteAllText(Path.Combine(folder, "Class1.Designer.cls"), "")
         xls.FolderDialogAnswer = folder
         Dim count As Integer
         Dim shown = Dialogs.Answer(Sub() count = mVBABuild.从文件夹导入(other, xls.VBE))
-        Assert.Equal(2, count)
-        Assert.Equal({"模块 2."}, shown)
+        Assert.Equal(3, count)
+        Assert.Equal({"模块 3."}, shown)
+        Assert.Throws(Of IndexOutOfRangeException)(Function() other.VBProject.VBComponents.Item("Class1"))
         Assert.Equal("Sub Hello()" & vbCrLf & "End Sub", other.VBProject.VBComponents.Item("Module1").CodeModule.Lines(1, 2))
         Assert.Equal(vbext_ComponentType.vbext_ct_ClassModule, other.VBProject.VBComponents.Item("Sheet11").Type)
         Directory.Delete(folder, True)

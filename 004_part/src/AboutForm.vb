@@ -14,7 +14,7 @@ Public NotInheritable Class AboutForm
         Else
             TitleLabel.Text = System.IO.Path.GetFileNameWithoutExtension(AppHost.Instance().Info.AssemblyName)
         End If
-        作者.Text = "By John Smith. " & AppHost.Instance().Info.Version.Minor
+        作者.Text = "By John Smith. " & AppHost.Instance().Info.Version.ToString
         CopyrightLabel.Text = AppHost.Instance().Info.Copyright
     End Sub
 

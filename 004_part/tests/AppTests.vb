@@ -8,7 +8,7 @@ Public Class AppTests
             splash.Show()
             Dim about = DirectCast(splash, AboutForm)
             Assert.Equal("Excel VBA Tools", about.TitleLabel.Text)
-            Assert.Equal("By John Smith. 2", about.作者.Text)
+            Assert.Equal("By John Smith. 1.2.0.0", about.作者.Text)
             Assert.Equal("Copyright © John Smith 2026", about.CopyrightLabel.Text)
         End Using
         Using main = AppHost.GetForms().GetMainForm()
