@@ -31,7 +31,7 @@ internal sealed class CharValueNode : DataValue
         switch (source.Kind)
         {
             case 19:
-                CharValue = System.Convert.ToChar(((BooleanValue)source).GetBool());
+                CharValue = (char)(((BooleanValue)source).GetBool() ? 1 : 0);
                 break;
 
             case 8:
@@ -61,7 +61,7 @@ internal sealed class CharValueNode : DataValue
                 break;
 
             case 15:
-                CharValue = (char)(int)((IntPtrValue)source).Value;
+                CharValue = (char)(int)((IntPtrValue)source).GetValue();
                 break;
 
             case 18:

@@ -213,7 +213,7 @@ internal sealed partial class CodeLibraryMenu
             // The vertical fallback puts the menu and search box 50 px above the bottom edge. On a
             // 1080 px screen with Top 0, a 400 px menu and a 30 px search box: Y = 0 + 1080 - 400
             // - 30 - 50 = 600.
-            location.Y = bounds.Top + bottom - ContextMenu.Height - PopupForm.GetSearchBoxHeight() - 50;
+            location.Y = bottom - ContextMenu.Height - PopupForm.GetSearchBoxHeight() - 50;
         }
 
         bounds = ContextMenu.Bounds;

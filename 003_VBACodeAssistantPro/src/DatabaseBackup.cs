@@ -78,7 +78,7 @@ internal static class DatabaseBackup
 		try
 		{
 			TreeNodeHelper.Instance.NodeDB.ExecuteCommand("vacuum", (SQLiteParameter[])null);
-			File.Copy(DatabaseBackup.ODBPath, targetPath);
+			File.Copy(DatabaseBackup.ODBPath, targetPath, true);
 		}
 		catch
 		{
@@ -100,11 +100,18 @@ internal static class DatabaseBackup
 		//导入按钮点击
 		if (openFileDialog.ShowDialog() == DialogResult.OK)
 		{
-			// The current database is backed up before it is overwritten.
+			// The current database is backed up before it is overwritten, and is not overwritten
+			// without a backup.
 			DatabaseBackup.BackupDatabase(string.Empty);
 			string sourcePath = openFileDialog.FileName;
 			string targetPath = DatabaseBackup.ODBPath;
-			File.Copy(sourcePath, targetPath, true);
+			try
+			{
+				if (DatabaseBackup.CheckBackupDir()) File.Copy(sourcePath, targetPath, true);
+			}
+			catch
+			{
+			}
 			DateTime lastWriteTime = File.GetLastWriteTime(openFileDialog.FileName);
 			DateTime lastWriteTime2 = File.GetLastWriteTime(DatabaseBackup.ODBPath);
 			// Relies on File.Copy carrying over the source's write time. Equal times, to the

@@ -156,7 +156,7 @@ internal static partial class KeyboardHookHandler
                             }
                         }
                         // No quote pairing inside a comment or string.
-                        if (index) return false;
+                        if (index || new VBEHelper.SelectionContext(true).IsInCommentOrString()) return false;
                         HookActive = true;
                         SendText(StringTable.GetString(523241923), hWnd);
                         VBEHelper.SelectionState.MoveCursor(-1);
@@ -307,13 +307,16 @@ internal static partial class KeyboardHookHandler
                 {
                     if (CurrentForm == null) return false;
                     var windowpos = (EditorWindowRect)Marshal.PtrToStructure(lParam, typeof(EditorWindowRect));
+                    // A change that neither moves nor sizes (SWP_NOSIZE | SWP_NOMOVE), such as an
+                    // activation, is left as it is.
+                    if ((windowpos.Flags & 3) == 3) break;
                     int cx1 = windowpos.X;
                     // Moves the left edge right by the panel width less 2 and shrinks the width to
                     // match, keeping the right edge. X=0, Width=800, FormWidth=40 gives X=38,
                     // Width=762.
                     windowpos.X = LineNumberForm.FormWidth + windowpos.X - 2;
                     windowpos.Width = windowpos.Width - windowpos.X + cx1;
-                    windowpos.Flags = 4;
+                    windowpos.Flags = windowpos.Flags & ~3u | 4;
                     // Writing back into lParam changes the position the editor applies.
                     Marshal.StructureToPtr(windowpos, lParam, true);
                     CurrentForm.Activate();

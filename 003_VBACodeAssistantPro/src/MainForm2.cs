@@ -257,7 +257,7 @@ internal sealed partial class MainForm2 : Form
 				{
 					//记录起始行和总共行数
 					startline = activeMod.get_ProcStartLine(procName, pkind);
-					countlines = activeMod.get_ProcCountLines(procName, VBE.vbext_ProcKind.vbext_pk_Proc);
+					countlines = activeMod.get_ProcCountLines(procName, pkind);
 					
 					selProcCode = activeMod[startline, countlines];
 				}
@@ -423,7 +423,7 @@ internal sealed partial class MainForm2 : Form
 				{
 					//记录起始行和总共行数
 					int startline = activeMod.get_ProcStartLine(procName, pkind);
-					int countlines = activeMod.get_ProcCountLines(procName, VBE.vbext_ProcKind.vbext_pk_Proc);
+					int countlines = activeMod.get_ProcCountLines(procName, pkind);
 					
 					selProcCode = activeMod[startline, countlines];
 				}
@@ -482,6 +482,8 @@ internal sealed partial class MainForm2 : Form
 	/// <param name="e"></param>
 	void button6_Click(object sender, EventArgs e)
 	{
+		// The placeholder left by a failed analysis is not code, so nothing is written back.
+		if (txtDestination.Text == StringsConst.msgImportProbably) return;
 		// The backup comes before the write-back. BackupWorkbook swallows its errors, so the
 		// write-back happens even if no copy was made.
 		BackupWorkbook();

@@ -29,12 +29,12 @@ internal sealed class PinyinConverter2
                     gt = (from a in new ChineseChar(c).Pinyins
                           where a != null && a.Length > 0
                           select a).ToList<string>();
+                    gt = gt.ConvertAll<string>((string a) => a.Substring(0, a.Length - 1));
                 }
                 else
                 {
                     gt.Add(c.ToString());
                 }
-                gt = gt.ConvertAll<string>((string a) => a.Substring(0, a.Length - 1));
                 gt = (from a in gt
                       where a.Length > 0
                       select a).Distinct<string>().ToList<string>();

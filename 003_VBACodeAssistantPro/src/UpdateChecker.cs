@@ -36,12 +36,12 @@ internal static class UpdateChecker
 		{
 			return false;
 		}
-		// The first space-separated token is the server's version; with the separator removed,
-		// both versions must parse as integers, and int.Parse throws FormatException to the caller
-		// otherwise.
+		// The first space-separated token is the server's version; its parts, between the
+		// separators, are compared in order with this assembly's, and a token that is not a
+		// version throws to the caller.
 		string text = latestVersionInfo.Split(new char[1] { ' ' })[0];
-		int num = int.Parse(text.Replace(gh.bir(523254862), string.Empty));
-		if (int.Parse(Assembly.GetExecutingAssembly().GetName().Version.ToString().Replace(gh.bir(523254862), string.Empty)) >= num)
+		Version num = new Version(text.Replace(gh.bir(523254862), "."));
+		if (Assembly.GetExecutingAssembly().GetName().Version >= num)
 		{
 			return false;
 		}

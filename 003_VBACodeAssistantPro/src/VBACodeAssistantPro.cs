@@ -187,7 +187,7 @@ internal sealed partial class WindowNative
 	[DllImport("user32", EntryPoint = "GetParent")]
 	public static extern int GetParent(int hWnd);
 
-	[DllImport("user32", EntryPoint = "FindWindow")]
+	[DllImport("user32", EntryPoint = "FindWindowEx")]
 	public static extern IntPtr FindWindow(IntPtr parent, IntPtr childAfter, string className, string windowName);
 
 	[DllImport("User32", EntryPoint = "OpenClipboard")]
@@ -237,18 +237,18 @@ internal sealed partial class WindowNative
 		var info = TryGetGuiThreadInfo();
 		// Bottom-left of the caret rectangle, i.e. just under the caret line, converted from
 		// client to screen coordinates.
-		var point = new Point(info.Value.CaretRect.Left, info.Value.CaretRect.Bottom);
-		_ = ClientToScreen(info.Value.FocusWindow, ref point);
+		var point = new Point(info.GetValueOrDefault().CaretRect.Left, info.GetValueOrDefault().CaretRect.Bottom);
+		_ = ClientToScreen(info.GetValueOrDefault().FocusWindow, ref point);
 		return point;
 	}
 
-	public static WindowNative.Rect GetGuiCaretRect() => TryGetGuiThreadInfo().Value.CaretRect;
+	public static WindowNative.Rect GetGuiCaretRect() => TryGetGuiThreadInfo().GetValueOrDefault().CaretRect;
 
 	public static Point GetCaretTopLeft()
 	{
 		var info = TryGetGuiThreadInfo();
-		var point = new Point(info.Value.CaretRect.Left, info.Value.CaretRect.Top);
-		_ = ClientToScreen(info.Value.FocusWindow, ref point);
+		var point = new Point(info.GetValueOrDefault().CaretRect.Left, info.GetValueOrDefault().CaretRect.Top);
+		_ = ClientToScreen(info.GetValueOrDefault().FocusWindow, ref point);
 		return point;
 	}
 
@@ -260,11 +260,14 @@ internal sealed partial class WindowNative
 		_ = TryGetGuiThreadInfo();
 	}
 
-	public static void SetClipboardText(string text)
+	public static void SetClipboardText(string text, int tries = 10)
 	{
 		if (!OpenClipboard(IntPtr.Zero))
 		{
-			SetClipboardText(text);
+			// Held by another process: tried again a little later, a few times.
+			if (tries <= 0) return;
+			System.Threading.Thread.Sleep(10);
+			SetClipboardText(text, tries - 1);
 		}
 		else
 		{
@@ -501,9 +504,9 @@ internal static partial class CodeListBuilder
 			int num2 = excelWorksheet.Dimension.End.Column;
 			for (int i = 1; i <= num2; i++)
 			{
-				// Row 1 holds column headers; columns with a blank header are skipped. A duplicate
-				// header makes Add throw, and the catch then abandons the remaining columns.
-				string text = excelWorksheet.Cells[1, i].Value.ToString().Trim();
+				// Row 1 holds column headers; columns with a blank or empty header are skipped. A
+				// duplicate header makes Add throw, and the catch then abandons the remaining columns.
+				string text = excelWorksheet.Cells[1, i].Value?.ToString().Trim() ?? string.Empty;
 				if (text != string.Empty)
 				{
 					SheetColumns.Add(text, new List<string>());
@@ -528,6 +531,7 @@ internal static partial class CodeListBuilder
 		}
 		catch
 		{
+			package?.Dispose();
 		}
 		IsLoaded = true;
 	}
@@ -674,10 +678,10 @@ internal sealed class BooleanValue : DataValue
 				SetBool(Convert.ToBoolean(((DecimalCell) other).ank()));
 				break;
 			case 15:
-				SetBool(Convert.ToBoolean((object) ((IntPtrValue) other).Value));
+				SetBool(((IntPtrValue) other).GetValue() != IntPtr.Zero);
 				break;
 			case 18:
-				SetBool(Convert.ToBoolean((object) ((UnsignedNativeValueNode) other).NativeValue));
+				SetBool(((UnsignedNativeValueNode) other).NativeValue != UIntPtr.Zero);
 				break;
 			case 5:
 				SetBool(Convert.ToBoolean(((ValueBox2) other).GetValue()));

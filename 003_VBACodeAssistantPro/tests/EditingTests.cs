@@ -66,6 +66,7 @@ public sealed class EditingTests
         try
         {
             Assert.Equal("    x = a，", Typed("    x = a", "，"));
+            Assert.Equal("    s = \"a\"", Typed("    s = \"a", "\""));
         }
         finally
         {

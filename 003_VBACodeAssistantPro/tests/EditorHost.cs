@@ -29,7 +29,7 @@ public sealed class EditorHost
         Vbe = Excel.VBE;
         var book = Excel.Workbooks.Add();
         Module = book.VBProject.VBComponents.Add(vbext_ComponentType.vbext_ct_StdModule);
-        Module.CodeModule.AddFromString("Option Explicit\r\n\r\nSub 汇总数据()\r\n    Dim total As Long\r\nEnd Sub\r\n\r\nFunction AddTax(ByVal price As Double) As Double\r\n    AddTax = price * 1.13\r\nEnd Function\r\n\r\nSub AddRow()\r\nEnd Sub");
+        Module.CodeModule.AddFromString("Option Explicit\r\n\r\nSub 汇总数据A()\r\n    Dim total As Long\r\nEnd Sub\r\n\r\nFunction AddTax(ByVal price As Double) As Double\r\n    AddTax = price * 1.13\r\nEnd Function\r\n\r\nSub AddRow()\r\nEnd Sub");
         Module.Activate();
         Load();
     }

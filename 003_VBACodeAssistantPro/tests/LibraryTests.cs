@@ -78,11 +78,11 @@ public sealed class ExcelAndBackupTests
             object[][] rows =
             {
                 new object[] { "RootNode", @"\", "导入", "Private", "text", "", "None", "All", "", "", "", "", "是", "是" },
-                new object[] { "LeafNode", @"\导入", "问候", "Private", "statement", "MsgBox \"你好\"", "None", "All", "", "", "", "", "是", "是" },
+                new object[] { "LeafNode", @"\导入", "问候", "Private", "statement", "MsgBox \"你好\"", "None", "All", "", "", "", "", "是", "是", "'续" },
                 new object[] { "LeafNode", @"\没有", "孤儿", "Private", "statement", "Beep", "None", "All", "", "", "", "", "是", "是" },
             };
             for (int r = 0; r < rows.Length; r++)
-                for (int c = 0; c < Headers.Length; c++) sheet.Cells[r + 2, c + 1].Value = rows[r][c];
+                for (int c = 0; c < rows[r].Length; c++) sheet.Cells[r + 2, c + 1].Value = rows[r][c];
             package.Save();
         }
         var models = ExcelHelper.GetInstance().LoadModelsFromFile(file, out int valid, out int invalid, out int total, out string error, false);
@@ -92,7 +92,27 @@ public sealed class ExcelAndBackupTests
         Assert.Equal((2, 1), (success, failed));
         Assert.Contains("孤儿", msg);
         tree.BindingNodeTable2DList();
-        Assert.Equal("MsgBox \"你好\"", tree.DicNodePath[@"\导入\问候"].CodeContentCache);
+        Assert.Equal("MsgBox \"你好\"'续", tree.DicNodePath[@"\导入\问候"].CodeContentCache);
+        File.Delete(file);
+    }
+
+    [Fact]
+    public void ConvertsAnOldFormatWorkbookAndSkipsAnEmptySheet()
+    {
+        var file = Path.Combine(Path.GetTempPath(), System.Guid.NewGuid() + ".xlsx");
+        using (var package = new OfficeOpenXml.ExcelPackage(new FileInfo(file)))
+        {
+            var sheet = package.Workbook.Worksheets.Add("旧表");
+            sheet.Cells[1, 1].Value = "路径";
+            sheet.Cells[1, 2].Value = "类型";
+            sheet.Cells[2, 1].Value = "udt_代码库";
+            sheet.Cells[3, 1].Value = @"udt_代码库\问候";
+            sheet.Cells[3, 2].Value = "子程序,sub,子函数,function";
+            package.Workbook.Worksheets.Add("代码库_空");
+            package.Save();
+        }
+        var models = ExcelHelper.GetInstance().LoadModelsFromFile(file, out _, out _, out _, out string error, false);
+        Assert.Equal(new[] { "非业界通用_旧版", "非业界通用_旧版-子菜单", "非业界通用_旧版", "问候" }, models.Select(m => m.NodeName));
         File.Delete(file);
     }
 
@@ -142,6 +162,7 @@ public sealed class ExcelAndBackupTests
         var tree = TreeNodeHelper.Instance;
         Assert.True(tree.AddOrUpdateNode(new TreeNodeInfo { NodeName = "备份前", NodeType = NodeType.RootNode, ParentID = "ROOT8888-8888-8888-8888-888888888888", ParentNodePath = "" }, out _));
         var backup = Path.Combine(Path.GetTempPath(), System.Guid.NewGuid() + ".db");
+        File.WriteAllText(backup, "older file at the chosen path");
         Assert.StartsWith("备份成功", DatabaseBackup.ExportDatabase(backup));
         Assert.True(tree.AddOrUpdateNode(new TreeNodeInfo { NodeName = "备份后", NodeType = NodeType.RootNode, ParentID = "ROOT8888-8888-8888-8888-888888888888", ParentNodePath = "" }, out _));
         var shown = Dialogs.Answer(DatabaseBackup.ImportDatabase, backup);

@@ -30,10 +30,12 @@ public sealed class ProjectToolsTests
         form.Show();
         var list = Field<ListBox>(tool, "listBox1");
         EditorHost.Pump(() => list.Items.Count == 3);
-        Assert.Equal(new[] { "汇总数据", "AddTax", "AddRow" }, list.Items.Cast<string>());
+        Assert.Equal(new[] { "汇总数据A", "AddTax", "AddRow" }, list.Items.Cast<string>());
         var filter = Field<TextBox>(tool, "textBox1");
         filter.Text = "hz";
-        Assert.Equal(new[] { "汇总数据" }, list.Items.Cast<string>());
+        Assert.Equal(new[] { "汇总数据A" }, list.Items.Cast<string>());
+        filter.Text = "sja";
+        Assert.Equal(new[] { "汇总数据A" }, list.Items.Cast<string>());
         filter.Text = "tax";
         Assert.Equal(new[] { "AddTax" }, list.Items.Cast<string>());
         list.SelectedIndex = 0;
@@ -48,6 +50,13 @@ public sealed class ProjectToolsTests
         host.Module.CodeModule.CodePane.SetSelection(8, 1, 8, 1);
         Assert.True(HookManager.Instance.Deliver(Keys.D, Keys.Alt));
         var compressor = Application.OpenForms.OfType<MainForm2>().Single();
+        int end = host.Module.CodeModule.CountOfLines + 1;
+        host.Module.CodeModule.InsertLines(end, "Property Get Rate() As Double\r\n    Rate = 1.13\r\nEnd Property");
+        host.Module.CodeModule.CodePane.SetSelection(end + 1, 1, end + 1, 1);
+        Dialogs.Answer(() => Field<Button>(compressor, "btnInfo").PerformClick());
+        Assert.StartsWith("Property Get Rate", Field<Control>(compressor, "txtSource").Text.TrimStart());
+        host.Module.CodeModule.DeleteLines(end, 3);
+        host.Module.CodeModule.CodePane.SetSelection(8, 1, 8, 1);
         // The renaming patterns are hidden strings: the analyzer reports that it cannot rename.
         Assert.NotEmpty(Dialogs.Answer(() => Field<Button>(compressor, "btnInfo").PerformClick()));
         Assert.StartsWith("Function AddTax", Field<Control>(compressor, "txtSource").Text.TrimStart());

@@ -42,8 +42,8 @@ namespace VBACodeAssistantPro
         [DllImport("user32.dll", CharSet = CharSet.Auto)]
         private static extern Int32 SendMessage(IntPtr tHwnd, int tMsg, int wParam, [MarshalAs(UnmanagedType.LPWStr)]string lParam);
 
-        [DllImport("user32.dll")]
-        private static extern bool SendMessage(IntPtr tHwnd, int tMsg, int wParam, StringBuilder s);
+        [DllImport("user32.dll", CharSet = CharSet.Unicode)]
+        private static extern bool SendMessage(IntPtr tHwnd, int tMsg, StringBuilder s, int lParam);
 
         [DllImport("user32.dll")]
         private static extern bool GetComboBoxInfo(IntPtr hWnd, ref ComboBoxInfo pcbi);
@@ -110,17 +110,17 @@ namespace VBACodeAssistantPro
         /// </summary>
         public static string GetCueText(Control control)
         {
-            StringBuilder sb = new StringBuilder();
+            StringBuilder sb = new StringBuilder(256);
             if (control is ComboBox)
             {
                 var CBinfo = new ComboBoxInfo();
                 CBinfo.CbSize = (uint)Marshal.SizeOf(CBinfo);
                 GetComboBoxInfo(control.Handle, ref CBinfo);
-                SendMessage(CBinfo.ItemHandle, CB_GETCUEBANNER, 0, sb);
+                SendMessage(CBinfo.ItemHandle, CB_GETCUEBANNER, sb, sb.Capacity);
             }
             else
             {
-                SendMessage(control.Handle, CB_GETCUEBANNER, 0, sb);
+                SendMessage(control.Handle, CB_GETCUEBANNER, sb, sb.Capacity);
             }
 
             return sb.ToString();

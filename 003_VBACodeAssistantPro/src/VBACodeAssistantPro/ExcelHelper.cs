@@ -68,7 +68,7 @@ namespace VBACodeAssistantPro
         internal void ConvertLegacySheet(ref ExcelWorkbook workbook)
         {
             // 判断是否是旧版工作表
-            if (workbook.Worksheets[1].Cells[1, 1].Value.ToString() == "路径")
+            if (workbook.Worksheets[1].Cells[1, 1].Value?.ToString() == "路径")
             {
                 // The new sheet's name starts with "代码库_", so the loader's sheet loop reads it
                 // along with the other library sheets. This method only adds it to the in-memory
@@ -83,7 +83,7 @@ namespace VBACodeAssistantPro
 
                 // There are fifteen titles, but only the first 14 columns are filled, so SaveDate
                 // stays empty.
-                var titleRow = "NodeType,ParentNodePath,NodeName,CodeOwnership,CodeType,CodeContent,IndustryCategory,CodeApplications,PermissionGroup,Description,TagString,DemoPathOrUrl,SupportX64,valid,SaveDate".Split(',');
+                var titleRow = "NodeType,ParentNodePath,NodeName,CodeOwnership,CodeType,CodeContent,IndustryCategory,CodeApplications,PermissionGroup,Description,TagString,DemoPathOrUrl,SupportX64,valid,SaveDate".ToLower().Split(',');
                 for (int i = 0; i <= titleRow.GetUpperBound(0); i++)
                 {
                     excelWorksheet.Cells[1, i + 1].Value = titleRow[i];
@@ -135,11 +135,11 @@ namespace VBACodeAssistantPro
                     }
 
                     // Splits at the last backslash: "非业界通用_旧版\A\B" gives parent "非业界通用_旧版\A" and
-                    // name "B".
+                    // name "B"; a path with no backslash is a root, under "\".
                     int wz = path.LastIndexOf('\\');
 
                     var newName = path.Substring(wz + 1);
-                    var newParentPath = path.Substring(0, wz);
+                    var newParentPath = wz < 0 ? "\\" : path.Substring(0, wz);
 
                     // The old type text is also written into the code content column below.
                     var CodeTypestr = 旧版代码类型(tmpsTring);
@@ -217,8 +217,8 @@ namespace VBACodeAssistantPro
                         d.Clear();
                         if (worksheet.Name.StartsWith("代码库_"))      // 专注读取该开头的sheet，非该开头的不读取
                         {
-                            int sheetDimEndRow = worksheet.Dimension.End.Row;       // 1  2(开始理论上节点数据)
-                            var sheetDimEndColumn = worksheet.Dimension.End.Column; //数据列数
+                            int sheetDimEndRow = worksheet.Dimension?.End.Row ?? 0;       // 1  2(开始理论上节点数据)
+                            var sheetDimEndColumn = worksheet.Dimension?.End.Column ?? 0; //数据列数
                             // A sheet needs a header row plus at least one data row.
                             if (sheetDimEndRow < 2)
                             {
@@ -243,9 +243,8 @@ namespace VBACodeAssistantPro
                                         // Header text is used as-is, so keys are case-sensitive. A
                                         // required name missing here makes the row lookups below
                                         // throw, and each row is then counted invalid. An empty
-                                        // header cell throws outside the row try, which ends the
-                                        // whole load.
-                                        d[worksheet.Cells[i, j].Value.ToString()] = j;
+                                        // header cell is skipped.
+                                        if (worksheet.Cells[i, j].Value != null) d[worksheet.Cells[i, j].Value.ToString()] = j;
                                     }
                                 }
                                 else        //开始读取每行数据
