@@ -1345,8 +1345,9 @@ internal sealed partial class CodeLibraryMenu
     /// </summary>
     internal void StartDelayTimer()
     {
-        // A new Windows Forms timer is created on each call; it ticks on the UI thread. The first
-        // tick stops it, so sa runs once per start.
+        // A new Windows Forms timer is created on each call, in place of the last one; it ticks
+        // on the UI thread. The first tick stops it, so sa runs once per start.
+        delayTimer?.Dispose();
         delayTimer = new System.Windows.Forms.Timer();
         delayTimer.Interval = 5;
         delayTimer.Tick += OnDelayTimerTick;

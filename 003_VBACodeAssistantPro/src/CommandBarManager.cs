@@ -166,7 +166,7 @@ internal sealed class CommandBarManager : IDisposable
     public void RemoveControlsAndBar(Microsoft.Office.Core.CommandBar bar, string caption, bool force)
     {
         caption = translator.aoe(caption, string.Empty);
-        for (int i = 1; i <= bar.Controls.Count; i++)
+        for (int i = bar.Controls.Count; i >= 1; i--)
         {
             Microsoft.Office.Core.CommandBarControl commandBarControl = bar.Controls[i];
             if (commandBarControl != null && commandBarControl.Caption == caption)
@@ -184,7 +184,7 @@ internal sealed class CommandBarManager : IDisposable
     {
         Microsoft.Office.Core.CommandBarPopup commandBarPopup = null;
         string text = translator.aoe(caption, string.Empty);
-        for (int i = 1; i <= bar.Controls.Count; i++)
+        for (int i = bar.Controls.Count; i >= 1; i--)
         {
             if (!(bar.Controls[i] is Microsoft.Office.Core.CommandBarPopup))
             {
@@ -214,7 +214,7 @@ internal sealed class CommandBarManager : IDisposable
     /// </summary>
     public void RefreshPopups(Microsoft.Office.Core.CommandBar bar, string tag)
     {
-        for (int i = 1; i <= bar.Controls.Count; i++)
+        for (int i = bar.Controls.Count; i >= 1; i--)
         {
             // The collection and the control are fetched anew on each pass because both are
             // released at the end of it.
@@ -253,7 +253,7 @@ internal sealed class CommandBarManager : IDisposable
 
     public void LocalizeBar(Microsoft.Office.Core.CommandBar bar)
     {
-        for (int i = 1; i <= bar.Controls.Count; i++)
+        for (int i = bar.Controls.Count; i >= 1; i--)
         {
             Microsoft.Office.Core.CommandBarControls controls = bar.Controls;
             Microsoft.Office.Core.CommandBarControl commandBarControl = controls[i];

@@ -61,7 +61,7 @@ internal sealed partial class LineNumberForm : Form
         int visibleLines = VBEHelper.GetInstance(null).GetActiveCodePane().CountOfVisibleLines;
         // The client height minus 50 is shared by the visible lines. A 650 px pane showing 30
         // lines gives (650 - 50) / 30 = 20 px rows.
-        lineHeight = (rect.Bottom - rect.Top - 50) / visibleLines;
+        lineHeight = (rect.Bottom - rect.Top - 50) / Math.Max(visibleLines, 1);
 
         headerPanel.Dock = DockStyle.None;
         lineList.Dock = DockStyle.None;
@@ -72,7 +72,9 @@ internal sealed partial class LineNumberForm : Form
             SetListTop(handleInfo.获取顶部高度());
         }
 
-        Point textSize = MeasureText(lineList.CreateGraphics(), StringTable.Get(523271013), lineList.Font);
+        Graphics graphics = lineList.CreateGraphics();
+        Point textSize = MeasureText(graphics, StringTable.Get(523271013), lineList.Font);
+        graphics.Dispose();
         textWidth = textSize.X;
         // If the sample text is taller than a row, the font shrinks once by 2 points. If the text
         // is wider than the list, the strip widens to the text width plus 20 px.
@@ -182,7 +184,11 @@ internal sealed partial class LineNumberForm : Form
         {
             font = new Font(font.FontFamily, font.Size - 2f);
         }
-        e.Graphics.DrawString(lineList.Items[e.Index].ToString(), font, new SolidBrush(e.ForeColor), e.Bounds, format);
+        SolidBrush brush = new SolidBrush(e.ForeColor);
+        e.Graphics.DrawString(lineList.Items[e.Index].ToString(), font, brush, e.Bounds, format);
+        brush.Dispose();
+        format.Dispose();
+        if (font != e.Font) font.Dispose();
     }
 
     protected Point MeasureText(Graphics graphics, string text, Font font)
@@ -281,8 +287,8 @@ internal sealed partial class LineNumberForm : Form
 
     private void LineNumberForm_Paint(object sender, PaintEventArgs e)
     {
-        Pen pen = new Pen(Color.Gray, 3f);
-        e.Graphics.DrawLine(pen, this.Width, 0, this.Width, this.Height);
+        using (Pen pen = new Pen(Color.Gray, 3f))
+            e.Graphics.DrawLine(pen, this.Width, 0, this.Width, this.Height);
     }
 
     private void LineTextBox_KeyDown(object sender, KeyEventArgs e)

@@ -32,7 +32,7 @@ internal static class WindowHelper
     {
         // Only the first top-level window of class "XLMAIN" is checked, and its handle is kept in
         // foundWindow.
-        foundWindow = WIN32API.FindWindowEx(IntPtr.Zero, IntPtr.Zero, "XLMAIN", string.Empty);
+        foundWindow = WIN32API.FindWindowEx(IntPtr.Zero, IntPtr.Zero, "XLMAIN", null);
         return WIN32API.IsWindowVisible(foundWindow);
     
     }

@@ -226,7 +226,7 @@ internal sealed class WindowLocator
         EnumChildWindows((int)obj, WindowEnumChild, ref hwnd);
         IDispatch ptr = null;
         AccessibleObjectFromWindow(hwnd, 4294967280u, IID_IDispatch.ToByteArray(), ref ptr);
-        return ptr.GetType().InvokeMember("Application", BindingFlags.GetProperty, null, ptr, null);
+        return ptr?.GetType().InvokeMember("Application", BindingFlags.GetProperty, null, ptr, null);
     }
     #endregion
     #region 辅助方法
@@ -242,7 +242,7 @@ internal sealed class WindowLocator
         EnumChildWindows((int)mainHandle, WindowEnumChild, ref hwnd);
         IDispatch ptr = null;
         AccessibleObjectFromWindow(hwnd, 4294967280u, IID_IDispatch.ToByteArray(), ref ptr);
-        return ptr.GetType().InvokeMember("Application", BindingFlags.GetProperty, null, ptr, null);
+        return ptr?.GetType().InvokeMember("Application", BindingFlags.GetProperty, null, ptr, null);
     }
 
     public static int GetChildWindowHandle(int obj)

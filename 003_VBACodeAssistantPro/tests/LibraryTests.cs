@@ -43,14 +43,20 @@ public sealed class LibraryTests
         Assert.Contains("消息", clash);
         Assert.True(tree.RenameNode(folder, "常用", out string msg), msg);
         Assert.Same(message, tree.DicNodePath[@"\常用\消息"]);
-        Assert.True(tree.UpdateNode(message, "消息", CodeType.statement, "", "MsgBox 2", false, out msg), msg);
+        Assert.True(tree.UpdateNode(message, "提示", CodeType.statement, "", "MsgBox 2", false, out msg), msg);
+        Assert.Same(message, tree.DicNodePath[@"\常用\提示"]);
         tree.MoveNode(exit, message);
-        Assert.Equal("常用(退出=Exit Sub,消息=MsgBox 2)", Reloaded());
+        Assert.Equal("常用(退出=Exit Sub,提示=MsgBox 2)", Reloaded());
         Assert.True(tree.DeleteNode(tree.DicNodePath[@"\常用\退出"], out msg), msg);
-        Assert.Equal("常用(消息=MsgBox 2)", Reloaded());
+        Assert.Equal("常用(提示=MsgBox 2)", Reloaded());
+        var temporary = Add("临时", NodeType.RootNode, null);
+        Add("项", NodeType.Leaf, temporary, "Beep");
+        Assert.True(tree.DeleteNode(temporary, out msg), msg);
+        Assert.False(tree.DicNodePath.ContainsKey(@"\临时\项"));
+        Assert.Empty(tree.NodeDB.Queryable<NodeTable>().Where(t => t.NodeName == "项").ToList());
         Add("另一个", NodeType.Leaf, tree.DlistAllTreeNodes.First(), "Beep");
         tree.DeleteAll();
-        Assert.Equal("常用(消息=MsgBox 2)", Reloaded());
+        Assert.Equal("常用(提示=MsgBox 2)", Reloaded());
     }
 }
 
@@ -91,6 +97,7 @@ public sealed class ExcelAndBackupTests
         Assert.False(tree.AddExcelRows(models, out int success, out int failed, out string msg));
         Assert.Equal((2, 1), (success, failed));
         Assert.Contains("孤儿", msg);
+        tree.压缩数据库取消加密保存();
         tree.BindingNodeTable2DList();
         Assert.Equal("MsgBox \"你好\"'续", tree.DicNodePath[@"\导入\问候"].CodeContentCache);
         File.Delete(file);

@@ -41,6 +41,21 @@ public sealed class ProjectToolsTests
         list.SelectedIndex = 0;
         host.Module.CodeModule.CodePane.GetSelection(out int line, out _, out _, out _);
         Assert.Equal(7, line);
+        var code = host.Module.CodeModule;
+        code.InsertLines(2, "Dim g As Long");
+        var tick = DateTime.Now.AddSeconds(1.5);
+        EditorHost.Pump(() => DateTime.Now > tick);
+        list.SelectedIndex = -1;
+        list.SelectedIndex = 0;
+        code.CodePane.GetSelection(out line, out _, out _, out _);
+        Assert.Equal(8, line);
+        code.CodePane.SetSelection(2, 5, 2, 5);
+        code.InsertLines(code.CountOfLines + 1, "Sub Added()\r\nEnd Sub");
+        EditorHost.Pump(() => list.Items.Count == 4);
+        code.CodePane.GetSelection(out line, out _, out _, out _);
+        Assert.Equal(2, line);
+        code.DeleteLines(code.CountOfLines - 1, 2);
+        code.DeleteLines(2);
         form.Close();
     }
 

@@ -226,6 +226,12 @@ namespace VBACodeAssistantPro
 
 
 
+        protected override void Dispose(bool disposing)
+        {
+            if (disposing) components?.Dispose();
+            base.Dispose(disposing);
+        }
+
         private void InitializeComponent()
         {
             this.components = new System.ComponentModel.Container();
@@ -392,31 +398,31 @@ namespace VBACodeAssistantPro
 
             // Only the sets of procedure names are compared. Adding, removing or renaming a
             // procedure rebuilds the list, and a list the user filtered then loses its filter.
-            // Edits that keep the names leave the list and dic untouched.
+            // Edits that keep the names leave the list untouched; dic takes the new start lines.
+            this.dic = activeDic;
             if (difOld.Count() > 0 || difNew.Count() > 0)
             {
-                this.dic = activeDic;
                 this.SafeInvoke(() =>
                 {
+                    // The selection set here does not move the code pane from where the user types.
+                    shouldJumpPosition = false;
                     this.listBox1.Items.Clear();
                     foreach (var p in this.dic.Keys)
                     {
                         this.listBox1.Items.Add(p);
                         if (p == olditemname)
                         {
-                            // Setting SelectedIndex raises SelectedIndexChanged, so restoring the
-                            // old selection also scrolls the code pane back to that procedure.
                             this.listBox1.SelectedIndex = this.listBox1.Items.Count - 1;
                         }
                     }
 
                     if (this.listBox1.Items.Count > 0 && this.listBox1.SelectedIndex < 0)
                     {
-                        // If the previously selected name is gone, the last item is selected,
-                        // which moves the code pane to that procedure.
+                        // If the previously selected name is gone, the last item is selected.
                         this.listBox1.SelectedIndex = this.listBox1.Items.Count - 1;
 
                     }
+                    shouldJumpPosition = true;
                 });
             }
         }
@@ -443,8 +449,7 @@ namespace VBACodeAssistantPro
                 // Clearing the list also fires this handler with no selected item. The resulting
                 // exception is caught and the code pane does not move.
                 var key = listBox1.SelectedItem.ToString();
-                // The jump uses StartLine from dic, which is refreshed only when the set of names
-                // changes.
+                // The jump uses StartLine from dic, which each tick refreshes.
                 module.CodePane.TopLine = this.dic[key].StartLine;
                 module.CodePane.SetSelection(this.dic[key].StartLine, 1, this.dic[key].StartLine, 1);
             }

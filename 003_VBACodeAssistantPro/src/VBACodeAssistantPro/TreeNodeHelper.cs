@@ -168,9 +168,6 @@ namespace VBACodeAssistantPro
                                 msg = data.NodeName + "节点的" + data.ParentNodePath + "为路径的父节点无法查询到;";
                             }
                         }
-                        // lt is the same object now held in the in-memory tree, so this also
-                        // clears its cached code there.
-                        lt.CodeContentCache = null;
                         break;
                     }
             }
@@ -828,7 +825,10 @@ namespace VBACodeAssistantPro
             }
             if (intheSameLevel)
             {
+                // The path map is keyed by the node's path, which takes the new name.
+                DicNodePath.Remove(originalnode.ToString());
                 originalnode.NodeName = nodename;
+                DicNodePath[originalnode.ToString()] = originalnode;
                 originalnode.CodeType = codetype;
                 originalnode.Tagstring = Tagstring;
                 // Both content fields take the new code.
@@ -919,6 +919,9 @@ namespace VBACodeAssistantPro
             bool isok = true;
             msg = string.Empty;
             NodeTable nodetable, prevnode, nextnode;
+            // A folder's descendants go first, from the database and the maps alike.
+            if (removednode.NodeType != DBEnum.NodeType.Leaf && removednode.ChildTreeNodes != null)
+                foreach (var child in removednode.ChildTreeNodes.ToList()) DeleteNode(child, out _);
             // The in-memory entries are removed before the database is touched.
             LinkedListNode<TreeNodeInfo> removeddlnode = DicNodeIDdListnode[removednode.NodeID];
             removeddlnode.List.Remove(removeddlnode);

@@ -220,9 +220,10 @@ namespace VBACodeAssistantPro
         /// <param name="icount"></param>
         public void 递归计算子节点数量(TreeNodeInfo t, ref int icount)
         {
-            // Leaves and empty folders count as one each. A folder with children adds only its
-            // descendants. The leaf test comes first, so a leaf's ChildTreeNodes is never read.
-            if (t.NodeType == DBEnum.NodeType.Leaf || t.ChildTreeNodes.Count == 0)
+            // Leaves and empty folders (no list, or an empty one) count as one each. A folder with
+            // children adds only its descendants. The leaf test comes first, so a leaf's
+            // ChildTreeNodes is never read.
+            if (t.NodeType == DBEnum.NodeType.Leaf || t.ChildTreeNodes == null || t.ChildTreeNodes.Count == 0)
             {
                 icount++;
                 return;
