@@ -482,8 +482,9 @@ internal sealed partial class MainForm2 : Form
 	/// <param name="e"></param>
 	void button6_Click(object sender, EventArgs e)
 	{
-		// The placeholder left by a failed analysis is not code, so nothing is written back.
-		if (txtDestination.Text == StringsConst.msgImportProbably) return;
+		// What a failed analysis leaves (the placeholder, or nothing) is not code, so nothing is
+		// written back.
+		if (txtDestination.Text == string.Empty || txtDestination.Text == StringsConst.msgImportProbably) return;
 		// The backup comes before the write-back. BackupWorkbook swallows its errors, so the
 		// write-back happens even if no copy was made.
 		BackupWorkbook();

@@ -75,6 +75,8 @@ public sealed class ProjectToolsTests
         // The renaming patterns are hidden strings: the analyzer reports that it cannot rename.
         Assert.NotEmpty(Dialogs.Answer(() => Field<Button>(compressor, "btnInfo").PerformClick()));
         Assert.StartsWith("Function AddTax", Field<Control>(compressor, "txtSource").Text.TrimStart());
+        Assert.Empty(Dialogs.Answer(() => Field<Button>(compressor, "button6").PerformClick()));
+        Assert.Equal("    AddTax = price * 1.13", host.Module.CodeModule[8, 1]);
         Field<Control>(compressor, "txtDestination").Text = "\r\nFunction AddTax(ByVal p As Double) As Double\r\n    AddTax = p * 1.13\r\nEnd Function";
         var shown = Dialogs.Answer(() => Field<Button>(compressor, "button6").PerformClick());
         Assert.Contains(StringsConst.msgWriteBackDone, shown);
