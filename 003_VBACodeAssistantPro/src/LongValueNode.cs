@@ -105,7 +105,7 @@ internal sealed class LongValueNode : DataValue
                 break;
 
             case 15:
-                LongValue = (long)((IntPtrValue)source).Value;
+                LongValue = (long)((IntPtrValue)source).GetValue();
                 break;
 
             case 18:

@@ -135,7 +135,7 @@ internal static class DataValueSpellings
     public static float bjj(this ExtendedCell cell) => cell.GetValue();
     public static double ani(this CharValue cell) => cell.GetValue();
     public static Enum bab(this DoubleValue cell) => cell.GetValue();
-    public static object Value(this IntPtrValue cell) => cell.Value;
+    public static IntPtr Value(this IntPtrValue cell) => cell.GetValue();
     public static long LongValue(this LongValueNode cell) => cell.LongValue;
 }
 

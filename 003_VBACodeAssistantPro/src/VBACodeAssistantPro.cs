@@ -821,7 +821,7 @@ internal sealed class IntegerValue : DataValue
 			case 15:
 				// Explicit IntPtr-to-int conversion throws OverflowException in a 64-bit process
 				// when the value does not fit.
-				SetInt((int) ((IntPtrValue) other).Value);
+				SetInt((int) ((IntPtrValue) other).GetValue());
 				break;
 			case 18:
 				SetInt((int) (uint) ((UnsignedNativeValueNode) other).NativeValue);
