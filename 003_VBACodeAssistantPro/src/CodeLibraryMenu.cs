@@ -1036,6 +1036,7 @@ internal sealed partial class CodeLibraryMenu
         }
 
         excelPackage.Save();
+        excelPackage.Dispose();
         MessageBox.Show(
             Resources.EncodingSequence);
     }

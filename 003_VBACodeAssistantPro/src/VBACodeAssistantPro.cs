@@ -542,9 +542,10 @@ internal static partial class CodeListBuilder
 	/// </summary>
 	internal static void CopySheetData(ExcelPackage package)
 	{
+		ExcelPackage package2 = null;
 		try
 		{
-			var package2 = new ExcelPackage(new FileInfo(AppConstants.AppdataDirectory + StringTable.bir(523282821)));
+			package2 = new ExcelPackage(new FileInfo(AppConstants.AppdataDirectory + StringTable.bir(523282821)));
 			var worksheet = package2.Workbook.Worksheets[StringTable.bir(523283324)];
 			var worksheet2 = package.Workbook.Worksheets.Add(StringTable.bir(523283324));
 			int row = worksheet.Dimension.End.Row;
@@ -564,6 +565,7 @@ internal static partial class CodeListBuilder
 		}
 		catch
 		{
+			package2?.Dispose();
 		}
 	}
 

@@ -600,13 +600,14 @@ namespace VBACodeAssistantPro
         public static void 载入智能提示列表()
         {
             IsInputTipLoaded = false;
+            ExcelPackage excelPackage = null;
             try
             {
                 //载入智能提示
                 InputList.Clear();
                 // Reads the "提示" sheet: column 2 is the hint name, column 3 the code, and row 1 is
                 // a header.
-                ExcelPackage excelPackage = new ExcelPackage(new FileInfo(AppConstants.DefaultDbDirectory + DefaultTableFile));
+                excelPackage = new ExcelPackage(new FileInfo(AppConstants.DefaultDbDirectory + DefaultTableFile));
                 ExcelWorksheet WorkSheet = excelPackage.Workbook.Worksheets["提示"];
                 int num = WorkSheet.Dimension.End.Row;
                 for (int i = 2; i <= num; i++)
@@ -641,6 +642,7 @@ namespace VBACodeAssistantPro
             }
             catch
             {
+                excelPackage?.Dispose();
             }
             // Set even after a failure, so 后台载入智能提示 never retries a failed load.
             IsInputTipLoaded=true;
