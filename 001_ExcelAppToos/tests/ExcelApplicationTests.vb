@@ -76,6 +76,11 @@ Public Class ExcelApplicationTests
     End Sub
 
     <Fact>
+    Public Sub CheckAppEnableBeforeAnyAppWasFoundSearchesAgain()
+        Assert.Null(ModuleGetExcelAPP.CheckAppEnable())
+    End Sub
+
+    <Fact>
     Public Sub DisposeReleasesOnce()
         app.Dispose()
         app.Dispose()
