@@ -214,7 +214,7 @@ internal sealed class CommandBarManager : IDisposable
     /// </summary>
     public void RefreshPopups(Microsoft.Office.Core.CommandBar bar, string tag)
     {
-        for (int i = bar.Controls.Count; i >= 1; i--)
+        for (int i = 1; i <= bar.Controls.Count; i++)
         {
             // The collection and the control are fetched anew on each pass because both are
             // released at the end of it.
@@ -253,7 +253,7 @@ internal sealed class CommandBarManager : IDisposable
 
     public void LocalizeBar(Microsoft.Office.Core.CommandBar bar)
     {
-        for (int i = bar.Controls.Count; i >= 1; i--)
+        for (int i = 1; i <= bar.Controls.Count; i++)
         {
             Microsoft.Office.Core.CommandBarControls controls = bar.Controls;
             Microsoft.Office.Core.CommandBarControl commandBarControl = controls[i];

@@ -234,11 +234,11 @@ internal sealed partial class WindowNative
 
 	public static Point GetCaretBottomLeft()
 	{
-		var info = TryGetGuiThreadInfo();
+		var info = TryGetGuiThreadInfo().GetValueOrDefault();
 		// Bottom-left of the caret rectangle, i.e. just under the caret line, converted from
 		// client to screen coordinates.
-		var point = new Point(info.GetValueOrDefault().CaretRect.Left, info.GetValueOrDefault().CaretRect.Bottom);
-		_ = ClientToScreen(info.GetValueOrDefault().FocusWindow, ref point);
+		var point = new Point(info.CaretRect.Left, info.CaretRect.Bottom);
+		_ = ClientToScreen(info.FocusWindow, ref point);
 		return point;
 	}
 
@@ -246,9 +246,9 @@ internal sealed partial class WindowNative
 
 	public static Point GetCaretTopLeft()
 	{
-		var info = TryGetGuiThreadInfo();
-		var point = new Point(info.GetValueOrDefault().CaretRect.Left, info.GetValueOrDefault().CaretRect.Top);
-		_ = ClientToScreen(info.GetValueOrDefault().FocusWindow, ref point);
+		var info = TryGetGuiThreadInfo().GetValueOrDefault();
+		var point = new Point(info.CaretRect.Left, info.CaretRect.Top);
+		_ = ClientToScreen(info.FocusWindow, ref point);
 		return point;
 	}
 
