@@ -48,7 +48,10 @@ Public Class UserFormDesigner
                 Runtime.InteropServices.Marshal.ReleaseComObject(xls_wb_origin_List)
             End If
             If Not (ExcelApp Is Nothing) Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(ExcelApp)
+                ' The events are unhooked while the object is still valid, then it is released.
+                Dim app As Excel.Application = ExcelApp
+                ExcelApp = Nothing
+                Runtime.InteropServices.Marshal.ReleaseComObject(app)
             End If
         End Try
     End Sub

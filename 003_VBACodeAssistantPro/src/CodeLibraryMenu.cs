@@ -839,17 +839,19 @@ internal sealed partial class CodeLibraryMenu
     /// <returns></returns>
     internal static string ShowSaveDialog(string fileName, string initialDirectory, string filter)
     {
-        SaveFileDialog saveFileDialog = new SaveFileDialog();
-        saveFileDialog.Filter = filter;
-        // FilterIndex is 1-based, so 2 selects the second entry in the filter string.
-        saveFileDialog.FilterIndex = 2;
-        saveFileDialog.RestoreDirectory = false;
-        saveFileDialog.FileName = fileName;
-        saveFileDialog.InitialDirectory = initialDirectory;
-        var dr = saveFileDialog.ShowDialog();
-        if (dr == DialogResult.OK)
+        using (SaveFileDialog saveFileDialog = new SaveFileDialog())
         {
-            return saveFileDialog.FileName;
+            saveFileDialog.Filter = filter;
+            // FilterIndex is 1-based, so 2 selects the second entry in the filter string.
+            saveFileDialog.FilterIndex = 2;
+            saveFileDialog.RestoreDirectory = false;
+            saveFileDialog.FileName = fileName;
+            saveFileDialog.InitialDirectory = initialDirectory;
+            var dr = saveFileDialog.ShowDialog();
+            if (dr == DialogResult.OK)
+            {
+                return saveFileDialog.FileName;
+            }
         }
 
         // A cancelled dialog returns an empty string, which callers check for.

@@ -367,9 +367,9 @@ internal sealed class CommandBarManager : IDisposable
         {
             return null;
         }
-        // Type.Missing leaves the type and tag criteria unused. recursive also searches the
-        // submenus of popups.
-        return commandBars.FindControl(Type.Missing, id, Type.Missing, recursive);
+        // Type.Missing leaves the type, tag and visibility criteria unused. recursive also
+        // searches the submenus of popups.
+        return commandBars.FindControl(Type.Missing, id, Type.Missing, Type.Missing, recursive);
     }
 
     public Microsoft.Office.Core.CommandBarControl FindControlByType(Microsoft.Office.Core.MsoControlType type, int id, bool recursive)
@@ -378,7 +378,7 @@ internal sealed class CommandBarManager : IDisposable
         {
             return null;
         }
-        return commandBars.FindControl(type, id, Type.Missing, recursive);
+        return commandBars.FindControl(type, id, Type.Missing, Type.Missing, recursive);
     }
 
     /// <summary>

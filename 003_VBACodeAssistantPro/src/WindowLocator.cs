@@ -141,12 +141,11 @@ internal sealed class WindowLocator
                 var progId = Convert.ToString(obj.GetType().InvokeMember(progIdKeyName, BindingFlags.GetProperty, null, obj, null));
                 var currentVersion = Convert.ToString(obj.GetType().InvokeMember(currentVersionKeyName, BindingFlags.GetProperty, null, obj, null));
                 // 检查对比版本
-                var selectedVersion = new Version(Version);
-                // Version(string) needs at least major.minor. A bare "16" or non-numeric text
-                // throws, and this branch has no catch. "16.0" and "16.1" match, since only Major
-                // is compared.
-                Version obtainedVersion = new Version(currentVersion);
-                if (selectedVersion.Major == obtainedVersion.Major)
+                // A version needs at least major.minor. A bare "16" or non-numeric text does not
+                // match. "16.0" and "16.1" match, since only Major is compared.
+                if (System.Version.TryParse(Version, out var selectedVersion)
+                    && System.Version.TryParse(currentVersion, out var obtainedVersion)
+                    && selectedVersion.Major == obtainedVersion.Major)
                 {
                     foundCorrectVersion = true;
                 }

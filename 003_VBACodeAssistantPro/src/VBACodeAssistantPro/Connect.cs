@@ -764,12 +764,16 @@ namespace VBACodeAssistantPro
         {
             int processId = Process.GetCurrentProcess().Id;
             string query = string.Format(StringResources.GetString(523243949), processId);
-            ManagementObjectSearcher searcher = new ManagementObjectSearcher(StringResources.GetString(523251570), query);
-            ManagementObjectCollection.ManagementObjectEnumerator enumerator = searcher.Get().GetEnumerator();
-            // Only the first match is read. The parent id comes back as uint and is cast to int
-            // for GetProcessById.
-            enumerator.MoveNext();
-            uint parentId = (uint)enumerator.Current[StringResources.GetString(523244011)];
+            uint parentId;
+            using (ManagementObjectSearcher searcher = new ManagementObjectSearcher(StringResources.GetString(523251570), query))
+            using (ManagementObjectCollection results = searcher.Get())
+            using (ManagementObjectCollection.ManagementObjectEnumerator enumerator = results.GetEnumerator())
+            {
+                // Only the first match is read. The parent id comes back as uint and is cast to
+                // int for GetProcessById.
+                enumerator.MoveNext();
+                parentId = (uint)enumerator.Current[StringResources.GetString(523244011)];
+            }
             Process parent = Process.GetProcessById((int)parentId);
             MessageBox.Show(string.Format(StringResources.GetString(523243793), parentId.ToString(), parent.ProcessName));
         }

@@ -43,8 +43,8 @@ namespace VBACodeAssistantPro
             }
             catch (Exception)
             {
-                // A failed first attempt is retried once after 100 ms. A second failure is only
-                // logged.
+                // A failed first attempt is retried once after 100 ms. A second failure is
+                // logged and thrown to the caller.
                 try
                 {
                     Thread.Sleep(100);
@@ -53,6 +53,7 @@ namespace VBACodeAssistantPro
                 catch (Exception e2)
                 {
                     FastLogAsync.Log.Info(e2.ToString());
+                    throw;
                 }
             }
             Log.Info($"数据库文件存于{AppConstants.DefaultDbDirectory}，索引使用数据库{IndexDBName}");

@@ -378,6 +378,8 @@ namespace VBACodeAssistantPro
                     // The row holds the node's place among its siblings; the copy below keeps it.
                     node.PrevID = nodetable.PrevID;
                     node.NextID = nodetable.NextID;
+                    var storedType = nodetable.EncryptionType;
+                    var storedCode = nodetable.EncryptCodeContent;
                     ObjectMapper.Update<NodeTable, TreeNodeInfo>(nodetable, node);
                     if (!string.IsNullOrEmpty(node.CodeContentCache))
                     {
@@ -387,8 +389,8 @@ namespace VBACodeAssistantPro
                     else
                     {
                         //当代码数据为空的情况下，保持已有节点的源代码数据不变
-                        nodetable.EncryptionType = DBEnum.EncryptionType.None;
-                        nodetable.EncryptCodeContent = string.Empty;
+                        nodetable.EncryptionType = storedType;
+                        nodetable.EncryptCodeContent = storedCode;
                     }
                     nodetable.ModifyDate = DateTime.Now;
                     if (!NodeDB.Update(nodetable))
