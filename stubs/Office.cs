@@ -46,7 +46,7 @@ namespace Microsoft.Office.Core
         /// <summary>Recursive false looks only at the controls that stand on a bar.</summary>
         public CommandBarControl FindControl(object Type = null, object Id = null, object Tag = null, object Visible = null, object Recursive = null)
             => FindControls(Type, Id, Tag, Visible)?.Cast<CommandBarControl>()
-                .FirstOrDefault(c => Given(Recursive) is bool r && r || bars.Any(b => b.Controls.Cast<CommandBarControl>().Contains(c)));
+                .FirstOrDefault(c => Given(Recursive) is bool r && r || bars.Contains(c.Parent));
 
         /// <summary>The controls of every bar with the given tag (and type, id); null when none.</summary>
         public CommandBarControls FindControls(object Type = null, object Id = null, object Tag = null, object Visible = null)
