@@ -64,13 +64,13 @@ Public Class ExcelApplication
 
         End If
     End Sub
-    Dim Rc1 = 0
+    Dim lastReferenceStyle = 0
     Public Sub 切换A1样式()
         Try
             If XlsApp.R1C1MODE Then
-                ' Switches to A1 only when the style last recorded in Rc1 was R1C1, so this never
+                ' Switches to A1 only when the style last recorded in lastReferenceStyle was R1C1, so this never
                 ' switches on its first call.
-                If Rc1 = -4150 Then
+                If lastReferenceStyle = -4150 Then
                     XlsApp.ReferenceStyle = 1
                 End If
 
@@ -78,8 +78,8 @@ Public Class ExcelApplication
         Catch
 
         End Try
-        ' Rc1 remembers the style seen after each switch for the next call.
-        Rc1 = XlsApp.ReferenceStyle
+        ' lastReferenceStyle remembers the style seen after each switch for the next call.
+        lastReferenceStyle = XlsApp.ReferenceStyle
     End Sub
 
     Public Sub 切换RC样式()
@@ -91,7 +91,7 @@ Public Class ExcelApplication
             End If
         Catch
         End Try
-        Rc1 = XlsApp.ReferenceStyle
+        lastReferenceStyle = XlsApp.ReferenceStyle
     End Sub
 
     Public Property PID As Long
@@ -159,13 +159,13 @@ End Class
 Public Module ModuleGetExcelAPP
     Private Delegate Function WindowEnumProc(hwnd As IntPtr, lParam As Integer) As Boolean
     Private Declare Function GetDesktopWindow Lib "user32" () As IntPtr
-    Private Declare Function EnumChildWindows Lib "user32.dll" (ByVal p0 As IntPtr, ByVal p1 As WindowEnumProc, ByVal p2 As IntPtr) As Boolean
-    Private Declare Function GetClassName Lib "user32.dll" Alias "GetClassNameA" (ByVal p0 As IntPtr, ByVal p1 As String, ByVal p2 As Integer) As Integer
+    Private Declare Function EnumChildWindows Lib "user32.dll" (ByVal hWndParent As IntPtr, ByVal lpEnumFunc As WindowEnumProc, ByVal lParam As IntPtr) As Boolean
+    Private Declare Function GetClassName Lib "user32.dll" Alias "GetClassNameA" (ByVal hWnd As IntPtr, ByVal lpClassName As String, ByVal nMaxCount As Integer) As Integer
 
 
     Private Declare Function AccessibleObjectFromWindow% Lib "oleacc" (ByVal hwnd As IntPtr, ByVal dw As Integer, ByRef riid As Guid, <MarshalAs(UnmanagedType.IUnknown)> ByRef ppvObject As Object)
 
-    Private Declare Auto Function GetWindowThreadProcessId Lib "user32.dll" (ByVal p0 As IntPtr, ByRef p1 As Integer) As Integer
+    Private Declare Auto Function GetWindowThreadProcessId Lib "user32.dll" (ByVal hWnd As IntPtr, ByRef lpdwProcessId As Integer) As Integer
 
     Dim _objList As New List(Of String)
     Dim _appDic As New Dictionary(Of Long, ExcelApplication)
@@ -212,12 +212,12 @@ Public Module ModuleGetExcelAPP
         End Try
 
     End Function
-    Dim _excep As ExcelApplication
+    Dim _currentApp As ExcelApplication
     Public ReadOnly Property CurrentExcelApp As ExcelApplication
         Get
             Try
-                _excep = GetExcelAppByPID(Process.GetCurrentProcess.Id)
-                Return _excep
+                _currentApp = GetExcelAppByPID(Process.GetCurrentProcess.Id)
+                Return _currentApp
             Catch
                 Return Nothing
             End Try
@@ -226,36 +226,34 @@ Public Module ModuleGetExcelAPP
     End Property
 
     Public Function CheckAppEnable() As String
-        If _excep Is Nothing OrElse Not _excep.IsEnable Then
+        If _currentApp Is Nothing OrElse Not _currentApp.IsEnable Then
             _appDic.Clear()
-            _excep = GetExcelAppByPID(Process.GetCurrentProcess.Id)
+            _currentApp = GetExcelAppByPID(Process.GetCurrentProcess.Id)
         End If
     End Function
 
     Function GetExcelWindows(ByVal hwnd As IntPtr, ByVal lParam As Integer) As Boolean
-        Dim i As Integer = 0
-        Dim sBuf As String = Space(255)
-        Dim vt As Integer = 0
-        i = GetClassName(hwnd, sBuf, 255)
+        Dim length As Integer = 0
+        Dim className As String = Space(255)
+        Dim processId As Integer = 0
+        length = GetClassName(hwnd, className, 255)
         ' GetClassName returns the number of characters copied, which trims the space padding; a
         ' failed call returns 0 and leaves an empty string.
-        sBuf = sBuf.Substring(0, i)
+        className = className.Substring(0, length)
         ' Only the main window class of the spreadsheet program is kept; every other window is
         ' skipped.
-        If sBuf = "XLMAIN" Then
-            Dim dg As Object = Nothing
-            ' Asks the window for its native object model; on success dg is set, and its
+        If className = "XLMAIN" Then
+            Dim windowObject As Object = Nothing
+            ' Asks the window for its native object model; on success windowObject is set, and its
             ' application property leads to the application object that owns the window.
             Dim IID_IDispatch As New Guid("00020400-0000-0000-C000-000000000046")
-            AccessibleObjectFromWindow(hwnd, &HFFFFFFF0, IID_IDispatch, dg)
-            If dg IsNot Nothing Then
-                GetWindowThreadProcessId(hwnd, vt)
+            AccessibleObjectFromWindow(hwnd, &HFFFFFFF0, IID_IDispatch, windowObject)
+            If windowObject IsNot Nothing Then
+                GetWindowThreadProcessId(hwnd, processId)
                 ' One entry per process id, so when a process has several main windows the first
                 ' one found is kept.
-                If Not _appDic.ContainsKey(CLng(vt)) Then
-                    Dim _app As ExcelApplication
-                    _app = New ExcelApplication(dg.application, vt)
-                    _appDic.Add(CLng(vt), _app)
+                If Not _appDic.ContainsKey(processId) Then
+                    _appDic.Add(processId, New ExcelApplication(windowObject.application, processId))
                 End If
             End If
         End If

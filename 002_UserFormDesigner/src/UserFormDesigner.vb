@@ -7,7 +7,7 @@ Imports System.Threading
 Public Class UserFormDesigner
 
     Public WithEvents ExcelApp As Excel.Application
-    Dim xls_wb_origin_List As Object
+    Dim databaseWorkbook As Object
     Dim dbpath As String
     ''' <summary>
     ''' 根据窗口Handle获取其线程ID
@@ -28,7 +28,7 @@ Public Class UserFormDesigner
             Me.dbpath = dbpath & "Database.xls"
 
             Threading.Thread.Sleep(500)
-            xls_wb_origin_List = ExcelApp.Workbooks.Open(Me.dbpath)
+            databaseWorkbook = ExcelApp.Workbooks.Open(Me.dbpath)
 
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -38,14 +38,14 @@ Public Class UserFormDesigner
 
     Public Sub Quit()
         Try
-            xls_wb_origin_List.Close()
-            xls_wb_origin_List.Quit(True)
+            databaseWorkbook.Close()
+            databaseWorkbook.Quit(True)
 
         Catch
             '可以关闭destroy后的xlsapp,虽然xlsapp看似没销毁，点是其对象已经无效了
         Finally
-            If Not (xls_wb_origin_List Is Nothing) Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(xls_wb_origin_List)
+            If Not (databaseWorkbook Is Nothing) Then
+                Runtime.InteropServices.Marshal.ReleaseComObject(databaseWorkbook)
             End If
             If Not (ExcelApp Is Nothing) Then
                 ' The events are unhooked while the object is still valid, then it is released.
@@ -58,10 +58,10 @@ Public Class UserFormDesigner
 
     Public Sub 生成新窗体(oVBP As VBProject)
         Try
-            Dim sheetList = xls_wb_origin_List.Sheets("List")
+            Dim sheetList = databaseWorkbook.Sheets("List")
             ' The selection must be a cell range, or the call into the private overload fails and
             ' the error is shown below.
-            Dim oSheet = ExcelApp.Selection
+            Dim selection = ExcelApp.Selection
             ''--------- 此处选择烧陈表的名字
             Dim codLineHeight As Double = sheetList.Range("B2").value
 
@@ -70,13 +70,13 @@ Public Class UserFormDesigner
 
             Dim codElementRightPadding As Double = sheetList.Range("B4").value
 
-            生成新窗体(oSheet, oVBP, codLineHeight, LayoutSheetName, codLineHeightForNameLabel, codElementRightPadding)
+            生成新窗体(selection, oVBP, codLineHeight, LayoutSheetName, codLineHeightForNameLabel, codElementRightPadding)
 
             If sheetList IsNot Nothing Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(sheetList)
             End If
-            If oSheet Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oSheet)
+            If selection Is Nothing Then
+                Runtime.InteropServices.Marshal.ReleaseComObject(selection)
             End If
             If oVBP Is Nothing Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(oVBP)
@@ -87,13 +87,13 @@ Public Class UserFormDesigner
         End Try
     End Sub
 
-    Private Sub 生成新窗体(xls_sheet_active As Excel.Range, oVBP As VBProject, codLineHeight As Double, LayoutSheetName As String, codLineHeightForNameLabel As Double, codElementRightPadding As Double)
+    Private Sub 生成新窗体(selection As Excel.Range, oVBP As VBProject, codLineHeight As Double, LayoutSheetName As String, codLineHeightForNameLabel As Double, codElementRightPadding As Double)
         Dim newFrm As Object = oVBP.VBComponents.Add(vbext_ComponentType.vbext_ct_MSForm)  ''VBP的里面的Form add
 
         '-----保证不会显示横向滚动条
-        newFrm.Properties("Width").Value = xls_sheet_active.Width * 1.5
+        newFrm.Properties("Width").Value = selection.Width * 1.5
         ' The height covers the range, the B2 spacing added per row and a 50-point margin.
-        newFrm.Properties("Height").Value = xls_sheet_active.Height + xls_sheet_active.Rows.Count * codLineHeight + 50
+        newFrm.Properties("Height").Value = selection.Height + selection.Rows.Count * codLineHeight + 50
 
         '采取数字index索引生成的新From的Item
         Dim rowindex, columnindex As Integer
@@ -104,11 +104,11 @@ Public Class UserFormDesigner
         Dim orderCtlDic As New Dictionary(Of Integer, Object)  '使用dictionary来按名排序
 
         '------------- 生成新窗体Items的逐个Add------
-        For rowindex = 1 To xls_sheet_active.Rows.Count
-            For columnindex = 1 To xls_sheet_active.Columns.Count
+        For rowindex = 1 To selection.Rows.Count
+            For columnindex = 1 To selection.Columns.Count
                 ' In a merged area only the top-left cell holds a value, so the other cells read
                 ' as empty and add no label.
-                targetCell = xls_sheet_active.Cells(rowindex, columnindex)
+                targetCell = selection.Cells(rowindex, columnindex)
                 If targetCell.value Is Nothing Then
                     tagString = String.Empty
                 Else
@@ -124,11 +124,11 @@ Public Class UserFormDesigner
                     With newLabel
                         ' Positions are relative to the first cell of the selection, plus a
                         ' 20-point margin.
-                        .Left = targetCell.Left - xls_sheet_active(1).Left + 20 '与上沿的预留部分 除去
+                        .Left = targetCell.Left - selection(1).Left + 20 '与上沿的预留部分 除去
                         ' Numeric labels are raised by the B5 height so they sit above the text
                         ' cell they name. Rows are spread apart by the B2 spacing; with B2 = 6,
                         ' row 3 moves down an extra 12 points, plus the 20-point margin.
-                        .Top = targetCell.Top - xls_sheet_active(1).Top + codLineHeight * (rowindex - 1) + 20 - codLineHeightForNameLabel
+                        .Top = targetCell.Top - selection(1).Top + codLineHeight * (rowindex - 1) + 20 - codLineHeightForNameLabel
                         ' This adds the B2 spacing once per extra merged row to match the gaps
                         ' inserted in Top. Three merged rows with B2 = 6 gain 12 points.
                         .Height = targetCell.MergeArea.Height + (targetCell.MergeArea.Rows.Count - 1) * codLineHeight  '如果合并N区域，则控件的高度就是合并部分
@@ -157,13 +157,13 @@ Public Class UserFormDesigner
                     newLabel = newFrm.Designer.Controls.Add("Forms.Label.1")
 
                     With newLabel
-                        .Left = targetCell.Left - xls_sheet_active(1).Left + 20 '与上沿的预留部分 除去
-                        .Top = targetCell.Top - xls_sheet_active(1).Top + codLineHeight * (rowindex - 1) + 20
+                        .Left = targetCell.Left - selection(1).Left + 20 '与上沿的预留部分 除去
+                        .Top = targetCell.Top - selection(1).Top + codLineHeight * (rowindex - 1) + 20
                         .Height = targetCell.MergeArea.Height   '如果合并N区域，则控件的高度就是合并部分
                         ' Only text labels are narrowed by the B4 padding; numeric labels keep the
                         ' full merge width.
                         .Width = targetCell.MergeArea.Width - codElementRightPadding  '如果合并N区域，则控件的宽度就是合并部分
-                        .Caption = xls_sheet_active.Cells(rowindex, columnindex).value
+                        .Caption = selection.Cells(rowindex, columnindex).value
                         .TextAlign = 3 ' fmTextAlignCenter = 3
                         .FontName = IIf(targetCell.Font.Name.ToString = String.Empty, "仿宋_GB2312", targetCell.Font.Name)
                         .FontSize = IIf(targetCell.Font.size Is Nothing OrElse IsDBNull(targetCell.Font.size), 12, targetCell.Font.size)
@@ -194,8 +194,8 @@ Public Class UserFormDesigner
             newFrm.Designer.HasTitleBar = True
         Catch
         Finally
-            If Not (xls_sheet_active Is Nothing) Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(xls_sheet_active)
+            If Not (selection Is Nothing) Then
+                Runtime.InteropServices.Marshal.ReleaseComObject(selection)
             End If
             If Not (newFrm Is Nothing) Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(newFrm)

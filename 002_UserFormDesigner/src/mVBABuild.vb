@@ -65,38 +65,37 @@ Public Module mVBABuild
         CurWorkbook = tActiveWorkbook
         App = CurWorkbook.Application
 
-        Dim t1 As String = tvbaProject.FileName
         导出所有模块 = exportComponents(tvbaProject)
         If CurWorkbook IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(CurWorkbook)
     End Function
 
     Private Function exportComponents(ByVal fName As String, ByVal ReturnWithDate As Boolean) As String
-        Dim pName1 As String = Nothing
-        Dim as2 As Object
-        Dim dateString As String
+        Dim parentFolder As String = Nothing
+        Dim fso As Object
+        Dim datedFolder As String
         Dim Ret As String
         ' A name without a backslash leaves Ret as Nothing.
         If InStr(fName, "\") > 0 Then
-            as2 = CreateObject("Scripting.FileSystemObject")
-            pName1 = as2.GetAbsolutePathName(fName) & "\"
+            fso = CreateObject("Scripting.FileSystemObject")
+            parentFolder = fso.GetAbsolutePathName(fName) & "\"
 
-            dateString = pName1 & "\" & System.IO.Path.GetFileNameWithoutExtension(fName) & "\" & "ExportedCode"
-            dateString = dateString & Now.ToString("yyyyMMdd_HHmmss") & "\"
+            datedFolder = parentFolder & "\" & System.IO.Path.GetFileNameWithoutExtension(fName) & "\" & "ExportedCode"
+            datedFolder = datedFolder & Now.ToString("yyyyMMdd_HHmmss") & "\"
             If ReturnWithDate Then
-                If Not (as2.FolderExists(pName1)) Then
-                    System.IO.Directory.CreateDirectory(pName1)
+                If Not (fso.FolderExists(parentFolder)) Then
+                    System.IO.Directory.CreateDirectory(parentFolder)
                 End If
-                If Not (as2.FolderExists(dateString)) Then
-                    System.IO.Directory.CreateDirectory(dateString)
+                If Not (fso.FolderExists(datedFolder)) Then
+                    System.IO.Directory.CreateDirectory(datedFolder)
                 End If
             Else
                 ' Without ReturnWithDate, nothing is created and an empty string means the dated
                 ' folder does not exist.
-                If Not (as2.FolderExists(dateString)) Then
-                    dateString = String.Empty
+                If Not (fso.FolderExists(datedFolder)) Then
+                    datedFolder = String.Empty
                 End If
             End If
-            Ret = dateString
+            Ret = datedFolder
         End If
 
 
@@ -111,7 +110,7 @@ Public Module mVBABuild
     Private Function exportComponents(ByVal tvbaProject As Microsoft.Vbe.Interop.VBProject) As String
         Dim pName As String = exportComponents(CurWorkbook.Path & "\" & System.IO.Path.GetFileNameWithoutExtension(CurWorkbook.Name), True)
         For Each tVBACom As Microsoft.Vbe.Interop.VBComponent In tvbaProject.VBComponents
-            If 是否空白模块(tVBACom) Then
+            If 是否有代码(tVBACom) Then
                 Select Case tVBACom.Type
                     Case Microsoft.Vbe.Interop.vbext_ComponentType.vbext_ct_StdModule : exportcomponent(pName, tVBACom, ".bas")
                     Case Microsoft.Vbe.Interop.vbext_ComponentType.vbext_ct_ClassModule : exportcomponent(pName, tVBACom, ".cls")
@@ -123,7 +122,7 @@ Public Module mVBABuild
         Return pName
     End Function
 
-    Private Function 是否空白模块(component As Microsoft.Vbe.Interop.VBComponent) As Boolean
+    Private Function 是否有代码(component As Microsoft.Vbe.Interop.VBComponent) As Boolean
         Dim res As Boolean
         res = True
         ' Modules with more than two lines return True, and shorter ones return False when the
@@ -138,19 +137,17 @@ Public Module mVBABuild
         Return res
     End Function
 
-    Private Sub exportcomponent(ByVal pName As String, ByVal tVBACom As Microsoft.Vbe.Interop.VBComponent, ByVal t As String)
+    Private Sub exportcomponent(ByVal pName As String, ByVal tVBACom As Microsoft.Vbe.Interop.VBComponent, ByVal extension As String)
 
-        tVBACom.Export((pName & "\" & tVBACom.Name & t))
+        tVBACom.Export(pName & "\" & tVBACom.Name & extension)
 
     End Sub
 
 
     Private Sub exportCodeText(ByVal pName As String, ByVal tVBACom As Microsoft.Vbe.Interop.VBComponent)
-        Dim 十 As String
-        十 = ".cls"
         ' Only the code module text is written, as UTF-8 with a .cls extension whatever the
         ' component type.
-        System.IO.File.WriteAllText(pName & "\" & tVBACom.Name & 十, tVBACom.CodeModule.Lines(1, tVBACom.CodeModule.CountOfLines), System.Text.Encoding.UTF8)
+        System.IO.File.WriteAllText(pName & "\" & tVBACom.Name & ".cls", tVBACom.CodeModule.Lines(1, tVBACom.CodeModule.CountOfLines), System.Text.Encoding.UTF8)
     End Sub
 
     ''' <summary>
@@ -164,25 +161,25 @@ Public Module mVBABuild
     End Sub
 
     Private Sub 处理代码(component As Object, ByVal TAppend As Boolean)
-        Dim t As String = component.FileName
+        Dim fileName As String = component.FileName
         ' The queue key is the part of the file name before the first ".".
-        Dim t1 As String = Left(t, InStr(t, ".") - 1)
+        Dim moduleName As String = Left(fileName, InStr(fileName, ".") - 1)
 
-        If Len(t) > 4 Then
+        If Len(fileName) > 4 Then
 
-            Dim TLastRight4 As String = Right(t, 4)
-            Select Case TLastRight4
+            Dim extension As String = Right(fileName, 4)
+            Select Case extension
                 Case Is = ".bas"
                     ' .bas files are queued only when TAppend is set, while .cls and .frm files
                     ' are always queued (a .Designer.cls file queues its module for removal).
                     If Not TAppend Then Exit Sub
-                    TAddNewComponents.Add(t1, component.Path)
+                    TAddNewComponents.Add(moduleName, component.Path)
                 Case Is = ".cls", ".frm"
-                    If (Len(t) > 13) And (Right(t, 13) = ".Designer.cls") Then
-                        TModuleRemove.Add(t1, component)
+                    If (Len(fileName) > 13) And (Right(fileName, 13) = ".Designer.cls") Then
+                        TModuleRemove.Add(moduleName, component)
                         Exit Sub
                     End If
-                    TAddNewComponents.Add(t1, component.Path)
+                    TAddNewComponents.Add(moduleName, component.Path)
                 Case Else
                     Exit Sub
             End Select
