@@ -9,13 +9,13 @@ Public NotInheritable Class AboutForm
     Private Sub AboutForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' An empty title falls back to the assembly name minus its extension, so the dialog never
         ' shows a blank heading.
-        If AppHost.Instance().Info.Title <> String.Empty Then
-            TitleLabel.Text = AppHost.Instance().Info.Title
+        If My.Application.Info.Title <> String.Empty Then
+            TitleLabel.Text = My.Application.Info.Title
         Else
-            TitleLabel.Text = System.IO.Path.GetFileNameWithoutExtension(AppHost.Instance().Info.AssemblyName)
+            TitleLabel.Text = System.IO.Path.GetFileNameWithoutExtension(My.Application.Info.AssemblyName)
         End If
-        作者.Text = "By John Smith. " & AppHost.Instance().Info.Version.ToString
-        CopyrightLabel.Text = AppHost.Instance().Info.Copyright
+        作者.Text = "By John Smith. " & My.Application.Info.Version.ToString
+        CopyrightLabel.Text = My.Application.Info.Copyright
     End Sub
 
 End Class

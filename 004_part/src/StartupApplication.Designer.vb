@@ -19,11 +19,11 @@ Friend NotInheritable Class StartupApplication
 
     <Global.System.Diagnostics.DebuggerStepThroughAttribute()> _
     Protected Overrides Sub OnCreateMainForm()
-        Me.MainForm = AppHost.GetForms().GetMainForm()
+        Me.MainForm = My.Forms.MainForm
     End Sub
 
     <Global.System.Diagnostics.DebuggerStepThroughAttribute()> _
     Protected Overrides Sub OnCreateSplashScreen()
-        Me.SplashScreen = AppHost.GetForms().GetSplashForm()
+        Me.SplashScreen = My.Forms.AboutForm
     End Sub
 End Class

@@ -4,14 +4,14 @@ Imports Xunit
 Public Class AppTests
     <Fact>
     Public Sub StartShowsTheSplashThenTheMainFormInTheSettingsColours()
-        Using splash = AppHost.GetForms().GetSplashForm()
+        Using splash = New AboutForm()
             splash.Show()
             Dim about = DirectCast(splash, AboutForm)
             Assert.Equal("Excel VBA Tools", about.TitleLabel.Text)
             Assert.Equal("By John Smith. 1.2.0.0", about.作者.Text)
             Assert.Equal("Copyright © John Smith 2026", about.CopyrightLabel.Text)
         End Using
-        Using main = AppHost.GetForms().GetMainForm()
+        Using main = New MainForm()
             Assert.Equal(ColorTranslator.FromHtml("#1E1E1E"), main.ForeColor)
             Assert.Equal(Color.LightSteelBlue, main.BackColor)
         End Using
