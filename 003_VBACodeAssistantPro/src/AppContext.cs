@@ -10,7 +10,7 @@ internal sealed class AppContext
     private static AppContext instance;
 
     /// <summary>The INI file, read once; AppSettings and VBAWSettings read and write through it.</summary>
-    internal static readonly SharpConfig.Configuration pb = File.Exists(AppConstants.INIFullName)
+    internal static readonly SharpConfig.Configuration IniConfig = File.Exists(AppConstants.INIFullName)
         ? SharpConfig.Configuration.LoadFromFile(AppConstants.INIFullName)
         : new SharpConfig.Configuration();
 
@@ -22,13 +22,7 @@ internal sealed class AppContext
 
     internal static AppContext GetInstance() => instance ?? (instance = new AppContext());
 
-    internal static AppContext GetCurrent() => GetInstance();
-
-    internal static AppContext pc() => GetInstance();
-
     internal AppSettings Settings { get; }
-
-    internal AppSettings pa => Settings;
 
     internal VBAWSettings VBAWSettings { get; }
 
@@ -39,7 +33,7 @@ internal sealed class AppContext
     internal void Save()
     {
         VBAWSettings.Store();
-        pb.SaveToFile(AppConstants.INIFullName);
+        IniConfig.SaveToFile(AppConstants.INIFullName);
     }
 }
 
@@ -66,7 +60,7 @@ internal sealed class VBAWSettings
 
     internal void Store()
     {
-        AppContext.pb[Section]["SerialNumber"].StringValue = SerialNumber ?? string.Empty;
+        AppContext.IniConfig[Section]["SerialNumber"].StringValue = SerialNumber ?? string.Empty;
     }
 
     /// <summary>One entry: a missing key is written with its default.</summary>
@@ -77,17 +71,17 @@ internal sealed class VBAWSettings
         internal Setting(string key, T defaultValue)
         {
             this.key = key;
-            if (!AppContext.pb.Contains(Section, key))
+            if (!AppContext.IniConfig.Contains(Section, key))
             {
                 Value = defaultValue;
-                AppContext.pb.SaveToFile(AppConstants.INIFullName);
+                AppContext.IniConfig.SaveToFile(AppConstants.INIFullName);
             }
         }
 
         internal T Value
         {
-            get => (T)System.Convert.ChangeType(AppContext.pb[Section][key].StringValue, typeof(T));
-            set => AppContext.pb[Section][key].StringValue = System.Convert.ToString(value);
+            get => (T)System.Convert.ChangeType(AppContext.IniConfig[Section][key].StringValue, typeof(T));
+            set => AppContext.IniConfig[Section][key].StringValue = System.Convert.ToString(value);
         }
     }
 }

@@ -123,7 +123,7 @@ internal sealed class AppSettings
     /// Shared by every IniSetting in every AppSettings. It must be non-null before the first
     /// setting is built, because every load and save goes through it.
     /// </summary>
-    private static SharpConfig.Configuration config = AppContext.pb;
+    private static SharpConfig.Configuration config = AppContext.IniConfig;
 
     internal string GetTitle()
     {
@@ -598,19 +598,19 @@ internal sealed class AppSettings
 
     private AppSettings.IniSetting<bool> wholeLineCopyCut = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "WholeLineCopyCut", true);
 
-    private AppSettings.IniSetting<bool> shortcutYq = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "yq", true);
+    private AppSettings.IniSetting<bool> topMostShortcut = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "yq", true);
 
-    private AppSettings.IniSetting<bool> shortcutCoi = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "coi", true);
+    private AppSettings.IniSetting<bool> ctrlTildeSwitch = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "coi", true);
 
-    private AppSettings.IniSetting<bool> shortcutXw = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "xw", true);
+    private AppSettings.IniSetting<bool> refreshManagerShortcut = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "xw", true);
 
-    private AppSettings.IniSetting<bool> shortcutCoe = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "coe", true);
+    private AppSettings.IniSetting<bool> tildeShowsPanel = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "coe", true);
 
-    private AppSettings.IniSetting<bool> shortcutCoo = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "coo", false);
+    private AppSettings.IniSetting<bool> enterShowsPanel = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "coo", false);
 
-    private AppSettings.IniSetting<bool> shortcutXy = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "xy", true);
+    private AppSettings.IniSetting<bool> tabShortcuts = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "xy", true);
 
-    private AppSettings.IniSetting<bool> shortcutYp = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "yp", true);
+    private AppSettings.IniSetting<bool> attachKeyboardHook = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "yp", true);
 
     private AppSettings.IniSetting<bool> updateCheck = new AppSettings.IniSetting<bool>(StringTable.bir(523271304), "xz", true);
 
@@ -643,23 +643,23 @@ internal sealed class AppSettings
 
     internal AppSettings.IniSetting<bool> WholeLineCopyCut() => this.wholeLineCopyCut;
 
-    internal AppSettings.IniSetting<bool> yq() => this.shortcutYq;
+    internal AppSettings.IniSetting<bool> TopMostShortcut() => this.topMostShortcut;
 
-    internal AppSettings.IniSetting<bool> coi() => this.shortcutCoi;
+    internal AppSettings.IniSetting<bool> CtrlTildeSwitch() => this.ctrlTildeSwitch;
 
-    internal AppSettings.IniSetting<bool> xw() => this.shortcutXw;
+    internal AppSettings.IniSetting<bool> RefreshManagerShortcut() => this.refreshManagerShortcut;
 
-    internal AppSettings.IniSetting<bool> coe() => this.shortcutCoe;
+    internal AppSettings.IniSetting<bool> TildeShowsPanel() => this.tildeShowsPanel;
 
-    internal AppSettings.IniSetting<bool> coo() => this.shortcutCoo;
+    internal AppSettings.IniSetting<bool> EnterShowsPanel() => this.enterShowsPanel;
 
-    internal AppSettings.IniSetting<bool> xy() => this.shortcutXy;
+    internal AppSettings.IniSetting<bool> TabShortcuts() => this.tabShortcuts;
 
-    internal AppSettings.IniSetting<bool> yp() => this.shortcutYp;
+    internal AppSettings.IniSetting<bool> AttachKeyboardHook() => this.attachKeyboardHook;
 
-    internal AppSettings.IniSetting<bool> xz() => this.updateCheck;
+    internal AppSettings.IniSetting<bool> UpdateCheck() => this.updateCheck;
 
-    internal bool cod() => this.reformatAfterReplace.ReadValue();
+    internal bool ReformatAfterReplace() => this.reformatAfterReplace.ReadValue();
 
     /// <summary>
     /// Returns an empty string until SetDisplayName is called.
@@ -728,11 +728,7 @@ internal sealed class AppSettings
 
         internal bool IsEnabled() => Convert.ToBoolean(this.value);
 
-        internal bool yx() => this.IsEnabled();
-
         internal void SetEnabled(bool b) => this.WriteValue((T0)(object)b);
-
-        internal void yy(bool b) => this.SetEnabled(b);
 
         internal void WriteValue(T0 b)
         {

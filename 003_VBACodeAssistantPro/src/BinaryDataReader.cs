@@ -209,7 +209,7 @@ internal sealed class BinaryDataReader : IDisposable
     {
         if (buffer == null)
         {
-            throw new ArgumentNullException(StringTable.Get(523254624), StringTable.Get(523254427));
+            throw new ArgumentNullException(StringTable.GetString(523254624), StringTable.GetString(523254427));
         }
         if (index < 0)
         {

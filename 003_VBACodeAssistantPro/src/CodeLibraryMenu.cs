@@ -818,7 +818,7 @@ internal sealed partial class CodeLibraryMenu
         {
             // Reformatting and restoring the caret share one try block. If reformatting throws,
             // the caret is not restored.
-            if (reformat && AppContext.pc().pa.cod())
+            if (reformat && AppContext.GetInstance().Settings.ReformatAfterReplace())
             {
                 helper.函数过程排版();
             }

@@ -23,7 +23,7 @@ internal sealed class CommandBarManager : IDisposable
     public static CommandBarManager Initialize(Microsoft.Office.Core.CommandBars bars)
     {
         disposed = false;
-        translator = Translator.aoe(TranslationFlag.dx);
+        translator = Translator.GetInstance(TranslationFlag.dx);
         if (commandBars == null && bars != null)
         {
             commandBars = bars;
@@ -66,7 +66,7 @@ internal sealed class CommandBarManager : IDisposable
         // caption.
         try
         {
-            commandBarControl.Caption = translator.aoe(tag, string.Empty);
+            commandBarControl.Caption = translator.GetCaption(tag, string.Empty);
         }
         catch (Exception)
         {
@@ -84,7 +84,7 @@ internal sealed class CommandBarManager : IDisposable
         // Before is missing, so the control goes at the end of the popup's own bar.
         Microsoft.Office.Core.CommandBarControl commandBarControl = popup.CommandBar.Controls.Add(type, Type.Missing, Type.Missing, Type.Missing, true);
         commandBarControl.Tag = tag;
-        commandBarControl.Caption = translator.aoe(tag, string.Empty);
+        commandBarControl.Caption = translator.GetCaption(tag, string.Empty);
         return commandBarControl;
     }
 
@@ -100,7 +100,7 @@ internal sealed class CommandBarManager : IDisposable
             return null;
         }
         commandBarButton.Tag = tag;
-        commandBarButton.Caption = translator.aoe(tag, string.Empty);
+        commandBarButton.Caption = translator.GetCaption(tag, string.Empty);
         commandBarButton.FaceId = faceId;
         return commandBarButton;
     }
@@ -165,7 +165,7 @@ internal sealed class CommandBarManager : IDisposable
     /// </summary>
     public void RemoveControlsAndBar(Microsoft.Office.Core.CommandBar bar, string caption, bool force)
     {
-        caption = translator.aoe(caption, string.Empty);
+        caption = translator.GetCaption(caption, string.Empty);
         for (int i = bar.Controls.Count; i >= 1; i--)
         {
             Microsoft.Office.Core.CommandBarControl commandBarControl = bar.Controls[i];
@@ -183,7 +183,7 @@ internal sealed class CommandBarManager : IDisposable
     public void RemovePopups(Microsoft.Office.Core.CommandBar bar, string caption, bool deleteChildren)
     {
         Microsoft.Office.Core.CommandBarPopup commandBarPopup = null;
-        string text = translator.aoe(caption, string.Empty);
+        string text = translator.GetCaption(caption, string.Empty);
         for (int i = bar.Controls.Count; i >= 1; i--)
         {
             if (!(bar.Controls[i] is Microsoft.Office.Core.CommandBarPopup))
@@ -235,7 +235,7 @@ internal sealed class CommandBarManager : IDisposable
                         case Microsoft.Office.Core.MsoControlType.msoControlButton:
                             {
                                 Microsoft.Office.Core.CommandBarButton commandBarButton = commandBarControl2 as Microsoft.Office.Core.CommandBarButton;
-                                commandBarButton.Caption = translator.aoe(commandBarButton.Tag, string.Empty);
+                                commandBarButton.Caption = translator.GetCaption(commandBarButton.Tag, string.Empty);
                                 break;
                             }
                     }
@@ -243,7 +243,7 @@ internal sealed class CommandBarManager : IDisposable
                 }
                 Marshal.ReleaseComObject(controls2);
                 commandBarPopup.Visible = false;
-                commandBarPopup.Caption = translator.aoe(commandBarPopup.Tag, string.Empty);
+                commandBarPopup.Caption = translator.GetCaption(commandBarPopup.Tag, string.Empty);
                 commandBarPopup.Visible = true;
             }
             Marshal.ReleaseComObject(commandBarControl);
@@ -265,9 +265,9 @@ internal sealed class CommandBarManager : IDisposable
                 case Microsoft.Office.Core.MsoControlType.msoControlButton:
                     {
                         Microsoft.Office.Core.CommandBarButton commandBarButton = commandBarControl as Microsoft.Office.Core.CommandBarButton;
-                        commandBarButton.Caption = translator.aoe(commandBarButton.Tag, string.Empty);
+                        commandBarButton.Caption = translator.GetCaption(commandBarButton.Tag, string.Empty);
                         // The tooltip key is the button's Tag plus a fixed suffix.
-                        commandBarButton.TooltipText = translator.aoe(commandBarButton.Tag + StringTable.bir(523263194), string.Empty);
+                        commandBarButton.TooltipText = translator.GetCaption(commandBarButton.Tag + StringTable.bir(523263194), string.Empty);
                         break;
                     }
                 case Microsoft.Office.Core.MsoControlType.msoControlComboBox:
@@ -281,7 +281,7 @@ internal sealed class CommandBarManager : IDisposable
                         // prefixes.
                         for (int j = 1; j <= commandBarComboBox.ListCount; j++)
                         {
-                            commandBarComboBox[j] = translator.aoe(StringTable.bir(523263181) + j, commandBarComboBox[j]);
+                            commandBarComboBox[j] = translator.GetCaption(StringTable.bir(523263181) + j, commandBarComboBox[j]);
                         }
                         break;
                     }
@@ -293,7 +293,7 @@ internal sealed class CommandBarManager : IDisposable
                         }
                         for (int k = 1; k <= commandBarComboBox2.ListCount; k++)
                         {
-                            commandBarComboBox2[k] = translator.aoe(StringTable.bir(523263221) + k, commandBarComboBox2[k]);
+                            commandBarComboBox2[k] = translator.GetCaption(StringTable.bir(523263221) + k, commandBarComboBox2[k]);
                         }
                         break;
                     }
@@ -325,7 +325,7 @@ internal sealed class CommandBarManager : IDisposable
                     case Microsoft.Office.Core.MsoControlType.msoControlButton:
                         {
                             Microsoft.Office.Core.CommandBarButton commandBarButton = commandBarControl as Microsoft.Office.Core.CommandBarButton;
-                            commandBarButton.Caption = translator.aoe(commandBarButton.Tag, string.Empty);
+                            commandBarButton.Caption = translator.GetCaption(commandBarButton.Tag, string.Empty);
                             break;
                         }
                     case Microsoft.Office.Core.MsoControlType.msoControlComboBox:
@@ -336,7 +336,7 @@ internal sealed class CommandBarManager : IDisposable
                             }
                             for (int i = 1; i <= commandBarComboBox.ListCount; i++)
                             {
-                                commandBarComboBox[i] = translator.aoe(StringTable.bir(523263181) + i, commandBarComboBox[i]);
+                                commandBarComboBox[i] = translator.GetCaption(StringTable.bir(523263181) + i, commandBarComboBox[i]);
                             }
                             break;
                         }
@@ -348,7 +348,7 @@ internal sealed class CommandBarManager : IDisposable
                             }
                             for (int j = 1; j <= commandBarComboBox2.ListCount; j++)
                             {
-                                commandBarComboBox2[j] = translator.aoe(StringTable.bir(523263221) + j, commandBarComboBox2[j]);
+                                commandBarComboBox2[j] = translator.GetCaption(StringTable.bir(523263221) + j, commandBarComboBox2[j]);
                             }
                             break;
                         }
@@ -358,7 +358,7 @@ internal sealed class CommandBarManager : IDisposable
             }
             Marshal.ReleaseComObject(controls);
         }
-        popup.Caption = translator.aoe(popup.Tag, string.Empty);
+        popup.Caption = translator.GetCaption(popup.Tag, string.Empty);
     }
 
     public Microsoft.Office.Core.CommandBarControl FindControlById(int id, bool recursive)

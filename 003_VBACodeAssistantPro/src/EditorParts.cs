@@ -33,8 +33,6 @@ internal sealed class Translator
 
     internal static Translator GetInstance(TranslationFlag flag) => instance ?? (instance = new Translator(flag));
 
-    internal static Translator aoe(TranslationFlag flag) => GetInstance(flag);
-
     /// <summary>Reads the captions anew; dx keeps only the entries of the menu bar's own tags.</summary>
     internal void Apply(TranslationFlag newFlag)
     {
@@ -49,7 +47,7 @@ internal sealed class Translator
     }
 
     /// <summary>The caption of a tag: its translation, else the default given, else the tag.</summary>
-    internal string aoe(string key, string dflt)
+    internal string GetCaption(string key, string dflt)
     {
         if (key != null && captions.TryGetValue(key, out string caption)) return caption;
         return string.IsNullOrEmpty(dflt) ? key : dflt;

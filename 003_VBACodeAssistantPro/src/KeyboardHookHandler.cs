@@ -48,7 +48,7 @@ internal static partial class KeyboardHookHandler
         KeyboardHookHandler.CurrentForm = null;
         KeyboardHookHandler.pendingCount = 0;
         KeyboardHookHandler.keysSent = false;
-        KeyboardHookHandler.EditorWindowHandle = WIN32API.FindWindowEx(VBEHelper.GetInstance(null).HWnd, IntPtr.Zero, StringTable.Get(523288197), string.Empty);
+        KeyboardHookHandler.EditorWindowHandle = WIN32API.FindWindowEx(VBEHelper.GetInstance(null).HWnd, IntPtr.Zero, StringTable.GetString(523288197), string.Empty);
         KeyboardHookHandler.hookManager.AddBeforeHandler(new WindowRestorer.MessageHandler(KeyboardHookHandler.HandleKeyHook));
     }
 

@@ -42,7 +42,7 @@ internal sealed partial class LineNumberForm : Form
         this.StartPosition = FormStartPosition.Manual;
         lineList.Enabled = false;
         headerPanel.BackColor = lineList.BackColor;
-        lineList.Font = new Font(StringTable.Get(523241414), (float)AppContext.GetCurrent().Settings.GetEditorConfig().GetFontSize());
+        lineList.Font = new Font(StringTable.GetString(523241414), (float)AppContext.GetInstance().Settings.GetEditorConfig().GetFontSize());
         lineTextBox.Font = lineList.Font;
         // Variable owner draw makes the list ask MeasureItem for every row height, and that
         // handler returns lineHeight.
@@ -73,7 +73,7 @@ internal sealed partial class LineNumberForm : Form
         }
 
         Graphics graphics = lineList.CreateGraphics();
-        Point textSize = MeasureText(graphics, StringTable.Get(523271013), lineList.Font);
+        Point textSize = MeasureText(graphics, StringTable.GetString(523271013), lineList.Font);
         graphics.Dispose();
         textWidth = textSize.X;
         // If the sample text is taller than a row, the font shrinks once by 2 points. If the text
@@ -92,7 +92,7 @@ internal sealed partial class LineNumberForm : Form
         lineList.BeginUpdate();
         for (int line = 1; line < 100; line++)
         {
-            lineList.Items.Add(line.ToString(StringTable.Get(523270808)));
+            lineList.Items.Add(line.ToString(StringTable.GetString(523270808)));
         }
         lineList.EndUpdate();
 
@@ -150,7 +150,7 @@ internal sealed partial class LineNumberForm : Form
             lineList.BeginUpdate();
             for (int line = 1; line <= itemCount; line++)
             {
-                lineList.Items.Add(line.ToString(StringTable.Get(523270808)));
+                lineList.Items.Add(line.ToString(StringTable.GetString(523270808)));
             }
             lineList.EndUpdate();
         }
@@ -226,7 +226,7 @@ internal sealed partial class LineNumberForm : Form
                     for (int i = 1; i < codePane.CodeModule.CountOfLines - lastNumber + 1000; i++)
                     {
                         lastNumber++;
-                        lineList.Items.Add(lastNumber.ToString(StringTable.Get(523270808)));
+                        lineList.Items.Add(lastNumber.ToString(StringTable.GetString(523270808)));
                     }
                     lineList.EndUpdate();
                     lineList.Refresh();
@@ -257,7 +257,7 @@ internal sealed partial class LineNumberForm : Form
             if (lineList.SelectedIndex != line - 1)
             {
                 lineList.SelectedIndex = line - 1;
-                lineTextBox.Text = line.ToString(StringTable.Get(523270808));
+                lineTextBox.Text = line.ToString(StringTable.GetString(523270808));
             }
         }
         catch (Exception)
@@ -396,7 +396,7 @@ internal sealed partial class LineNumberForm : Form
         this.headerPanel.Dock = DockStyle.Top;
         this.headerPanel.Location = new Point(0, 0);
         this.headerPanel.Margin = new Padding(0);
-        this.headerPanel.Name = StringTable.Get(523240908);
+        this.headerPanel.Name = StringTable.GetString(523240908);
         this.headerPanel.Size = new Size(109, 30);
         this.headerPanel.TabIndex = 3;
         // 
@@ -404,11 +404,11 @@ internal sealed partial class LineNumberForm : Form
         // 
         this.lineTextBox.BorderStyle = BorderStyle.None;
         this.lineTextBox.Dock = DockStyle.Fill;
-        this.lineTextBox.Font = new Font(StringTable.Get(523241414), 10.64348f, FontStyle.Regular, GraphicsUnit.Point, ((byte)(134)));
+        this.lineTextBox.Font = new Font(StringTable.GetString(523241414), 10.64348f, FontStyle.Regular, GraphicsUnit.Point, ((byte)(134)));
         this.lineTextBox.ForeColor = Color.FromArgb(0, 0, 64);
         this.lineTextBox.Location = new Point(0, 0);
         this.lineTextBox.Margin = new Padding(0);
-        this.lineTextBox.Name = StringTable.Get(523271155);
+        this.lineTextBox.Name = StringTable.GetString(523271155);
         this.lineTextBox.Size = new Size(109, 23);
         this.lineTextBox.TabIndex = 0;
         this.lineTextBox.TextAlign = HorizontalAlignment.Center;
@@ -426,17 +426,17 @@ internal sealed partial class LineNumberForm : Form
         // 
         this.lineList.BackColor = SystemColors.Menu;
         this.lineList.BorderStyle = BorderStyle.None;
-        this.lineList.Font = new Font(StringTable.Get(523249575), 10.01739f, FontStyle.Regular, GraphicsUnit.Point, ((byte)(134)));
+        this.lineList.Font = new Font(StringTable.GetString(523249575), 10.01739f, FontStyle.Regular, GraphicsUnit.Point, ((byte)(134)));
         this.lineList.ForeColor = Color.DimGray;
         this.lineList.FormattingEnabled = true;
         this.lineList.ItemHeight = 16;
         this.lineList.Items.AddRange(new object[] {
-            StringTable.Get(523240514),
-            StringTable.Get(523270801),
-            StringTable.Get(523270793)});
+            StringTable.GetString(523240514),
+            StringTable.GetString(523270801),
+            StringTable.GetString(523270793)});
         this.lineList.Location = new Point(0, 33);
         this.lineList.Margin = new Padding(0);
-        this.lineList.Name = StringTable.Get(523270785);
+        this.lineList.Name = StringTable.GetString(523270785);
         this.lineList.ShowScrollbar = false;
         this.lineList.Size = new Size(109, 448);
         this.lineList.TabIndex = 2;
@@ -452,8 +452,8 @@ internal sealed partial class LineNumberForm : Form
         this.Controls.Add(this.headerPanel);
         this.Controls.Add(this.lineList);
         this.FormBorderStyle = FormBorderStyle.None;
-        this.Name = StringTable.Get(523270832);
-        this.Text = StringTable.Get(523270819);
+        this.Name = StringTable.GetString(523270832);
+        this.Text = StringTable.GetString(523270819);
         this.Paint += new PaintEventHandler(this.LineNumberForm_Paint);
         this.headerPanel.ResumeLayout(false);
         this.headerPanel.PerformLayout();

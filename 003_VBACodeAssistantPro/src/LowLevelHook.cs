@@ -8,41 +8,40 @@ internal sealed class LowLevelHook
 {
     private bool enabled = true;
     internal IntPtr hookHandle = IntPtr.Zero;
-    internal dj hookDelegate;
-    private Action<hl> callbacks;
+    internal CallWndRetProc hookDelegate;
+    private Action<CWPRETSTRUCT> callbacks;
     internal bool isHooked;
 
     internal bool GetEnabled()
     {
-        bool result = enabled;
-        return result;
+        return enabled;
     }
 
-    private void SetEnabled(bool arg_value_0)
+    private void SetEnabled(bool value)
     {
-        this.enabled = arg_value_0;
+        this.enabled = value;
     }
 
-    internal void AddCallback(Action<hl> arg_callback_0)
+    internal void AddCallback(Action<CWPRETSTRUCT> callback)
     {
-        Action<hl> val = this.callbacks;
+        Action<CWPRETSTRUCT> val = this.callbacks;
         while (true)
         {
-            Action<hl> val4 = val;
-            Action<hl> val2 = (Action<hl>)Delegate.Combine(val4, arg_callback_0);
+            Action<CWPRETSTRUCT> val4 = val;
+            Action<CWPRETSTRUCT> val2 = (Action<CWPRETSTRUCT>)Delegate.Combine(val4, callback);
             val = Interlocked.CompareExchange(ref this.callbacks, val2, val4);
             if ((object)val == (object)val4)
                 break;
         }
     }
 
-    internal void RemoveCallback(Action<hl> arg_callback_0)
+    internal void RemoveCallback(Action<CWPRETSTRUCT> callback)
     {
-        Action<hl> val = this.callbacks;
+        Action<CWPRETSTRUCT> val = this.callbacks;
         while (true)
         {
-            Action<hl> val4 = val;
-            Action<hl> val2 = (Action<hl>)Delegate.Remove(val4, arg_callback_0);
+            Action<CWPRETSTRUCT> val4 = val;
+            Action<CWPRETSTRUCT> val2 = (Action<CWPRETSTRUCT>)Delegate.Remove(val4, callback);
             val = Interlocked.CompareExchange(ref this.callbacks, val2, val4);
             if ((object)val == (object)val4)
                 break;
@@ -54,43 +53,43 @@ internal sealed class LowLevelHook
         if (this.hookHandle == IntPtr.Zero)
         {
             this.SetEnabled(false);
-            this.hookDelegate = new dj(HookProc);
-            this.hookHandle = ez.bac(12, this.hookDelegate, IntPtr.Zero, ez.bac());
+            this.hookDelegate = new CallWndRetProc(HookProc);
+            this.hookHandle = HookNativeMethods.SetWindowsHookEx(12, this.hookDelegate, IntPtr.Zero, HookNativeMethods.GetCurrentThreadId());
             Thread.Sleep(1);
-            if (AppContext.pc().pa.yp().yx())
+            if (AppContext.GetInstance().Settings.AttachKeyboardHook().IsEnabled())
             {
                 KeyboardHookHandler.AttachToEditorWindow();
             }
         }
     }
 
-    private IntPtr HookProc(int p0, IntPtr p1, IntPtr p2)
+    private IntPtr HookProc(int nCode, IntPtr wParam, IntPtr lParam)
     {
         try
         {
-            if (p0 == 0)
+            if (nCode == 0)
             {
-                hl val2 = (hl)Marshal.PtrToStructure(p2, typeof(hl));
-                Action<hl> arg_callback_0 = this.callbacks;
-                if (arg_callback_0 != null)
+                CWPRETSTRUCT message = (CWPRETSTRUCT)Marshal.PtrToStructure(lParam, typeof(CWPRETSTRUCT));
+                Action<CWPRETSTRUCT> callback = this.callbacks;
+                if (callback != null)
                 {
-                    arg_callback_0.Invoke(val2);
+                    callback.Invoke(message);
                 }
             }
         }
         catch (Exception)
         {
-            return ez.bac(IntPtr.Zero, p0, p1, p2);
+            return HookNativeMethods.CallNextHookEx(IntPtr.Zero, nCode, wParam, lParam);
         }
 
-        return ez.bac(this.hookHandle, p0, p1, p2);
+        return HookNativeMethods.CallNextHookEx(this.hookHandle, nCode, wParam, lParam);
     }
 
     internal void Uninstall()
     {
         if (this.hookHandle != IntPtr.Zero)
         {
-            ez.bae(this.hookHandle);
+            HookNativeMethods.UnhookWindowsHookEx(this.hookHandle);
             this.hookHandle = IntPtr.Zero;
             this.SetEnabled(true);
         }

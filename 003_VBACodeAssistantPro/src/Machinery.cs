@@ -256,7 +256,6 @@ internal abstract class TreeNodeBase : TreeNode2
 
 /// <summary>
 /// The hidden strings: each id gives an opaque token of letters, never the text behind it.
-/// StringResources and gh are the same table under other names.
 /// </summary>
 internal static class StringTable
 {
@@ -268,19 +267,7 @@ internal static class StringTable
         return new string(token);
     }
 
-    public static string Get(int id) => bir(id);
-
     public static string GetString(int id) => bir(id);
-}
-
-internal static class StringResources
-{
-    public static string GetString(int id) => StringTable.bir(id);
-}
-
-internal static class gh
-{
-    public static string bir(int id) => StringTable.bir(id);
 }
 
 /// <summary>

@@ -10,8 +10,8 @@ internal sealed partial class NetworkStatus
     {
         return this.GetNetworkTime(new string[]
         {
-            StringTable.Get(523258150),
-            StringTable.Get(523258187)
+            StringTable.GetString(523258150),
+            StringTable.GetString(523258187)
         });
     }
 

@@ -40,10 +40,10 @@ internal sealed class RegistryTimeProbe
         }
         try
         {
-            RegistryKey registryKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, string.Empty).OpenSubKey(StringTable.Get(523267252), false);
+            RegistryKey registryKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, string.Empty).OpenSubKey(StringTable.GetString(523267252), false);
             if (registryKey != null)
             {
-                byte[] array = (byte[])registryKey.GetValue(StringTable.Get(523267275));
+                byte[] array = (byte[])registryKey.GetValue(StringTable.GetString(523267275));
                 if (array != null)
                 {
                     DateTime dateTime = DateTime.FromFileTime((long)BitConverter.ToUInt64(array, 0));
@@ -60,7 +60,7 @@ internal sealed class RegistryTimeProbe
         }
         try
         {
-            RegistryKey registryKey2 = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, string.Empty).OpenSubKey(StringTable.Get(523267318));
+            RegistryKey registryKey2 = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, string.Empty).OpenSubKey(StringTable.GetString(523267318));
             if (registryKey2 != null)
             {
                 string[] subKeyNames = registryKey2.GetSubKeyNames();
@@ -71,7 +71,7 @@ internal sealed class RegistryTimeProbe
                     if (registryKey3 != null)
                     {
                         registryKey3.GetValueNames();
-                        byte[] rawDate = (byte[])registryKey3.GetValue(StringTable.Get(523267118));
+                        byte[] rawDate = (byte[])registryKey3.GetValue(StringTable.GetString(523267118));
                         int year = (int)BitConverter.ToInt16(rawDate, 0);
                         int month = (int)BitConverter.ToInt16(rawDate, 2);
                         int day = (int)BitConverter.ToInt16(rawDate, 4);

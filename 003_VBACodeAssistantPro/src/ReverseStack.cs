@@ -124,15 +124,15 @@ internal sealed class ReverseStack<T> : IEnumerable<T>, IEnumerable, ICollection
     {
         if (array == null)
         {
-            throw new ArgumentNullException(StringTable.Get(523254530));
+            throw new ArgumentNullException(StringTable.GetString(523254530));
         }
         if (arrayIndex < 0 || arrayIndex > array.Length)
         {
-            throw new ArgumentOutOfRangeException(StringTable.Get(523254581), StringTable.Get(523254568));
+            throw new ArgumentOutOfRangeException(StringTable.GetString(523254581), StringTable.GetString(523254568));
         }
         if (array.Length - arrayIndex < count)
         {
-            throw new ArgumentException(StringTable.Get(523254650));
+            throw new ArgumentException(StringTable.GetString(523254650));
         }
         Array.Copy(items, 0, array, arrayIndex, count);
         // Elements are copied bottom first, then reversed in place, so pushes of 1, 2, 3 land as
@@ -276,7 +276,7 @@ internal sealed class ReverseStack<T> : IEnumerable<T>, IEnumerable, ICollection
         {
             if (version != stack.version)
             {
-                throw new InvalidOperationException(StringTable.Get(523254554));
+                throw new InvalidOperationException(StringTable.GetString(523254554));
             }
             if (index == -2)
             {

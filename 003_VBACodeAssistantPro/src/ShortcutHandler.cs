@@ -110,7 +110,7 @@ internal sealed class ShortcutHandler
                 }
                 if (key1 == Keys.F6)
                 {
-                    if (AppContext.pc().pa.yq().yx())
+                    if (AppContext.GetInstance().Settings.TopMostShortcut().IsEnabled())
                     {
                         HookManager.Instance.bKillKey = true;
                         VBEHelper.GetInstance(null).VBE设置置顶(true, true);
@@ -118,7 +118,7 @@ internal sealed class ShortcutHandler
                     return;
                 }
             }
-            else if (keys == Keys.F6 && AppContext.pc().pa.yq().yx())
+            else if (keys == Keys.F6 && AppContext.GetInstance().Settings.TopMostShortcut().IsEnabled())
             {
                 HookManager.Instance.bKillKey = true;
                 VBEHelper.GetInstance(null).VBE取消置顶();
@@ -160,13 +160,13 @@ internal sealed class ShortcutHandler
                 if (keyState.IsPressed)
                 {
                     HookManager.Instance.bKillKey = true;
-                    if (!AppContext.pc().pa.coi().yx())
+                    if (!AppContext.GetInstance().Settings.CtrlTildeSwitch().IsEnabled())
                     {
-                        AppContext.pc().pa.coi().yy(true);
+                        AppContext.GetInstance().Settings.CtrlTildeSwitch().SetEnabled(true);
                         FrmToolTipcs.ShowMsg(StringTable.bir(523243674));
                         return;
                     }
-                    AppContext.pc().pa.coi().yy(false);
+                    AppContext.GetInstance().Settings.CtrlTildeSwitch().SetEnabled(false);
                     FrmToolTipcs.ShowMsg(StringTable.bir(523243707));
                     return;
                 }
@@ -177,7 +177,7 @@ internal sealed class ShortcutHandler
                 }
                 if (alt.IsPressed)
                 {
-                    if (AppContext.pc().pa.xw().yx())
+                    if (AppContext.GetInstance().Settings.RefreshManagerShortcut().IsEnabled())
                     {
                         HookManager.Instance.bKillKey = true;
                         Connect.instance.RefreshCodeManager();
@@ -185,7 +185,7 @@ internal sealed class ShortcutHandler
                     }
                     return;
                 }
-                if (!AppContext.pc().pa.coe().yx())
+                if (!AppContext.GetInstance().Settings.TildeShowsPanel().IsEnabled())
                 {
                     HookManager.Instance.bKillKey = false;
                     return;
@@ -293,7 +293,7 @@ internal sealed class ShortcutHandler
                         WindowHelper.GetMainPanel().bcf(keys);
                         return;
                     }
-                    if (AppContext.pc().pa.coo().yx() && keyState2.IsPressed)
+                    if (AppContext.GetInstance().Settings.EnterShowsPanel().IsEnabled() && keyState2.IsPressed)
                     {
                         WindowHelper.ProcessKey(keys);
                     }
@@ -302,7 +302,7 @@ internal sealed class ShortcutHandler
             }
             else
             {
-                if (!AppContext.pc().pa.xy().yx())
+                if (!AppContext.GetInstance().Settings.TabShortcuts().IsEnabled())
                 {
                     return;
                 }
@@ -324,7 +324,7 @@ internal sealed class ShortcutHandler
                 }
                 if (ShortcutHandler.tabInterval > 0L && ShortcutHandler.tabInterval < 300L)
                 {
-                    if (!AppContext.pc().pa.cod())
+                    if (!AppContext.GetInstance().Settings.ReformatAfterReplace())
                     {
                         return;
                     }

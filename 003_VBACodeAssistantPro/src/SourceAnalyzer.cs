@@ -58,7 +58,7 @@ internal sealed class SourceAnalyzer
         {
             return false;
         }
-        if (this.context.ComponentName == StringTable.Get(523286196))
+        if (this.context.ComponentName == StringTable.GetString(523286196))
         {
             return false;
         }
@@ -67,7 +67,7 @@ internal sealed class SourceAnalyzer
 
     private void CollectAliases(string code)
     {
-        foreach (string text in AppSettings2.JoinMatches(code, StringTable.Get(523286183), StringTable.Get(523260903), false).Split(new char[]
+        foreach (string text in AppSettings2.JoinMatches(code, StringTable.GetString(523286183), StringTable.GetString(523260903), false).Split(new char[]
         {
             '\r'
         }))
@@ -102,40 +102,40 @@ internal sealed class SourceAnalyzer
             this.BuildResultMap();
             this.TransformParts();
             this.RunTransformation();
-            this.CleanedCode = Regex.Replace(this.CleanedCode, StringTable.Get(523286016), string.Empty);
+            this.CleanedCode = Regex.Replace(this.CleanedCode, StringTable.GetString(523286016), string.Empty);
         }
         catch (Exception ex)
         {
-            MessageBox.Show(StringTable.Get(523286070) + ex.Message);
+            MessageBox.Show(StringTable.GetString(523286070) + ex.Message);
         }
     }
 
     private void PrepareCode()
     {
         this.CleanedCode = VBEHelper.多行去注释(this.sourceCode);
-        this.declarationCode = Regex.Replace(this.CleanedCode, StringTable.Get(523260067), StringTable.Get(523286463));
-        this.declarationCode = Regex.Replace(this.declarationCode, StringTable.Get(523288042), StringTable.Get(523251011));
+        this.declarationCode = Regex.Replace(this.CleanedCode, StringTable.GetString(523260067), StringTable.GetString(523286463));
+        this.declarationCode = Regex.Replace(this.declarationCode, StringTable.GetString(523288042), StringTable.GetString(523251011));
         this.CollectAliases(this.declarationCode);
-        this.declarationCode = Regex.Replace(this.declarationCode, StringTable.Get(523286087), StringTable.Get(523251011));
-        this.declarationCode = Regex.Replace(this.declarationCode, StringTable.Get(523286122), string.Empty);
-        this.declarationCode = Regex.Replace(this.declarationCode, StringTable.Get(523285911), string.Empty);
-        this.CleanedCode = Regex.Replace(this.CleanedCode, StringTable.Get(523288042), StringTable.Get(523251011));
-        this.CleanedCode = Regex.Replace(this.CleanedCode, StringTable.Get(523287833), StringTable.Get(523249540));
+        this.declarationCode = Regex.Replace(this.declarationCode, StringTable.GetString(523286087), StringTable.GetString(523251011));
+        this.declarationCode = Regex.Replace(this.declarationCode, StringTable.GetString(523286122), string.Empty);
+        this.declarationCode = Regex.Replace(this.declarationCode, StringTable.GetString(523285911), string.Empty);
+        this.CleanedCode = Regex.Replace(this.CleanedCode, StringTable.GetString(523288042), StringTable.GetString(523251011));
+        this.CleanedCode = Regex.Replace(this.CleanedCode, StringTable.GetString(523287833), StringTable.GetString(523249540));
     }
 
     private string CleanCode(string code)
     {
-        return Regex.Replace(Regex.Replace(VBEHelper.多行去注释(code), StringTable.Get(523288042), StringTable.Get(523251011)), StringTable.Get(523287833), StringTable.Get(523249540));
+        return Regex.Replace(Regex.Replace(VBEHelper.多行去注释(code), StringTable.GetString(523288042), StringTable.GetString(523251011)), StringTable.GetString(523287833), StringTable.GetString(523249540));
     }
 
     private string ExtractStrings(string code)
     {
-        string text = Regex.Replace(code, StringTable.Get(523285889), string.Empty, RegexOptions.IgnoreCase);
+        string text = Regex.Replace(code, StringTable.GetString(523285889), string.Empty, RegexOptions.IgnoreCase);
         if (text == string.Empty)
         {
             return string.Empty;
         }
-        text = Regex.Replace(text, StringTable.Get(523285958), StringTable.Get(523286005));
+        text = Regex.Replace(text, StringTable.GetString(523285958), StringTable.GetString(523286005));
         return text;
     }
 
@@ -148,7 +148,7 @@ internal sealed class SourceAnalyzer
         {
             declarations += this.Ast.DecodeFun;
         }
-        string text2 = AppSettings2.JoinMatches(declarations, StringTable.Get(523285999), StringTable.Get(523249540), false);
+        string text2 = AppSettings2.JoinMatches(declarations, StringTable.GetString(523285999), StringTable.GetString(523249540), false);
         text2 = this.CleanCode(text2);
         if (AppSettings2.IncludeStrings)
         {
@@ -158,15 +158,15 @@ internal sealed class SourceAnalyzer
         {
             text2 = string.Empty;
         }
-        text = Regex.Replace(this.projectCode, StringTable.Get(523286087), StringTable.Get(523251011));
-        text = Regex.Replace(text, StringTable.Get(523285796), StringTable.Get(523241881));
-        MatchCollection matchCollection = Regex.Matches(Regex.Replace(Regex.Replace(Regex.Replace(AppSettings2.JoinMatches(Regex.Replace(Regex.Replace(Regex.Replace(Regex.Replace(Regex.Replace(Regex.Replace(text + StringTable.Get(523249540) + text2, StringTable.Get(523286122), string.Empty), StringTable.Get(523285846), string.Empty), StringTable.Get(523285876), string.Empty), StringTable.Get(523285861), StringTable.Get(523241881)), StringTable.Get(523285649), StringTable.Get(523241881)), StringTable.Get(523287918), StringTable.Get(523251011)), StringTable.Get(523285634), StringTable.Get(523249540), false), StringTable.Get(523241881), StringTable.Get(523285181)), StringTable.Get(523285414), StringTable.Get(523251011)), StringTable.Get(523285697), StringTable.Get(523251011)), StringTable.Get(523285583));
+        text = Regex.Replace(this.projectCode, StringTable.GetString(523286087), StringTable.GetString(523251011));
+        text = Regex.Replace(text, StringTable.GetString(523285796), StringTable.GetString(523241881));
+        MatchCollection matchCollection = Regex.Matches(Regex.Replace(Regex.Replace(Regex.Replace(AppSettings2.JoinMatches(Regex.Replace(Regex.Replace(Regex.Replace(Regex.Replace(Regex.Replace(Regex.Replace(text + StringTable.GetString(523249540) + text2, StringTable.GetString(523286122), string.Empty), StringTable.GetString(523285846), string.Empty), StringTable.GetString(523285876), string.Empty), StringTable.GetString(523285861), StringTable.GetString(523241881)), StringTable.GetString(523285649), StringTable.GetString(523241881)), StringTable.GetString(523287918), StringTable.GetString(523251011)), StringTable.GetString(523285634), StringTable.GetString(523249540), false), StringTable.GetString(523241881), StringTable.GetString(523285181)), StringTable.GetString(523285414), StringTable.GetString(523251011)), StringTable.GetString(523285697), StringTable.GetString(523251011)), StringTable.GetString(523285583));
         Dictionary<string, string> resultMap = new Dictionary<string, string>();
         Dictionary<string, string> dictionary = new Dictionary<string, string>();
         foreach (Match match in matchCollection)
         {
-            string text3 = AppSettings2.JoinMatches(match.Value, StringTable.Get(523283351), StringTable.Get(523241881), false);
-            string text4 = AppSettings2.JoinMatches(match.Value, StringTable.Get(523283333), StringTable.Get(523241881), false).Trim();
+            string text3 = AppSettings2.JoinMatches(match.Value, StringTable.GetString(523283351), StringTable.GetString(523241881), false);
+            string text4 = AppSettings2.JoinMatches(match.Value, StringTable.GetString(523283333), StringTable.GetString(523241881), false).Trim();
             if (text3 != string.Empty)
             {
                 text4 = text4.Substring(0, text4.Length - 1);
@@ -204,7 +204,7 @@ internal sealed class SourceAnalyzer
 
     private void TransformParts()
     {
-        string text = Regex.Replace(this.CleanedCode, StringTable.Get(523286122), string.Empty);
+        string text = Regex.Replace(this.CleanedCode, StringTable.GetString(523286122), string.Empty);
         List<string> list = new List<string>();
         if (this.context.Kind != ModuleInfo.ModuleKind.UserForm)
         {

@@ -8,7 +8,7 @@ internal static class TypeProbe
     {
         try
         {
-            TypeProbe.typeFound = Type.GetType(StringTable.Get(523254461)) != null;
+            TypeProbe.typeFound = Type.GetType(StringTable.GetString(523254461)) != null;
         }
         catch
         {

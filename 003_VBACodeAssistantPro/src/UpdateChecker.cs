@@ -9,9 +9,9 @@ using VBACodeAssistantPro;
 
 internal static class UpdateChecker
 {
-	internal static string updateUrl = gh.bir(523243567) + Assembly.GetExecutingAssembly().GetName().Version;
+	internal static string updateUrl = StringTable.bir(523243567) + Assembly.GetExecutingAssembly().GetName().Version;
 
-	internal static string downloadPage = gh.bir(523245462);
+	internal static string downloadPage = StringTable.bir(523245462);
 
 	private static string currentVersion = Assembly.GetExecutingAssembly().GetName().Version.ToString();
 
@@ -30,7 +30,7 @@ internal static class UpdateChecker
 	internal static bool IsUpdateAvailable()
 	{
 		LicenseManager.GetInstance().Commit();
-		latestVersionInfo = FetchText(gh.bir(523245476));
+		latestVersionInfo = FetchText(StringTable.bir(523245476));
 		// FetchText swallows errors, so a network failure also ends here as "no update".
 		if (!(latestVersionInfo != string.Empty))
 		{
@@ -40,12 +40,12 @@ internal static class UpdateChecker
 		// separators, are compared in order with this assembly's, and a token that is not a
 		// version throws to the caller.
 		string text = latestVersionInfo.Split(new char[1] { ' ' })[0];
-		Version num = new Version(text.Replace(gh.bir(523254862), "."));
+		Version num = new Version(text.Replace(StringTable.bir(523254862), "."));
 		if (Assembly.GetExecutingAssembly().GetName().Version >= num)
 		{
 			return false;
 		}
-		updateUrl = gh.bir(523245555) + Assembly.GetExecutingAssembly().GetName().Version.ToString() + gh.bir(523245324) + text + gh.bir(523245369);
+		updateUrl = StringTable.bir(523245555) + Assembly.GetExecutingAssembly().GetName().Version.ToString() + StringTable.bir(523245324) + text + StringTable.bir(523245369);
 		return true;
 	}
 
@@ -61,8 +61,8 @@ internal static class UpdateChecker
 		{
 			httpWebRequest = (HttpWebRequest)WebRequest.Create(url);
 			httpWebRequest.Timeout = 2000;
-			httpWebRequest.Method = gh.bir(523245402);
-			httpWebRequest.ContentType = gh.bir(523245388);
+			httpWebRequest.Method = StringTable.bir(523245402);
+			httpWebRequest.ContentType = StringTable.bir(523245388);
 		}
 		catch (Exception)
 		{
@@ -97,9 +97,9 @@ internal static class UpdateChecker
 		}
 		// When the reply contains the marker, the add-in unloads; errors from the unload are
 		// ignored, and the update prompt still runs afterwards.
-		if (FetchText(gh.bir(523245412)).Contains(gh.bir(523249494)))
+		if (FetchText(StringTable.bir(523245412)).Contains(StringTable.bir(523249494)))
 		{
-			MessageBox.Show(FromBase64Text(gh.bir(523245261)));
+			MessageBox.Show(FromBase64Text(StringTable.bir(523245261)));
 			try
 			{
 				Connect.instance.DisposeVBEAddin();
@@ -116,7 +116,7 @@ internal static class UpdateChecker
 	{
 		// The AppContext condition gates only this startup prompt; CheckAndPromptUpdate always
 		// asks.
-		if (IsUpdateAvailable() && AppContext.pc().pa.xz().yx() && MessageBox.Show(gh.bir(523245092) + Environment.NewLine + latestVersionInfo, gh.bir(523245121), MessageBoxButtons.YesNo) == DialogResult.Yes)
+		if (IsUpdateAvailable() && AppContext.GetInstance().Settings.UpdateCheck().IsEnabled() && MessageBox.Show(StringTable.bir(523245092) + Environment.NewLine + latestVersionInfo, StringTable.bir(523245121), MessageBoxButtons.YesNo) == DialogResult.Yes)
 		{
 			Process.Start(downloadPage);
 		}
@@ -126,7 +126,7 @@ internal static class UpdateChecker
 	{
 		if (IsUpdateAvailable())
 		{
-			if (MessageBox.Show(gh.bir(523245092) + Environment.NewLine + latestVersionInfo, gh.bir(523245121), MessageBoxButtons.YesNo) == DialogResult.Yes)
+			if (MessageBox.Show(StringTable.bir(523245092) + Environment.NewLine + latestVersionInfo, StringTable.bir(523245121), MessageBoxButtons.YesNo) == DialogResult.Yes)
 			{
 				Process.Start(downloadPage);
 			}
@@ -134,7 +134,7 @@ internal static class UpdateChecker
 		else
 		{
 			// Shown both when no update exists and when the server could not be reached.
-			MessageBox.Show(gh.bir(523245168));
+			MessageBox.Show(StringTable.bir(523245168));
 		}
 	}
 }

@@ -67,28 +67,28 @@ namespace WIN32
 }
 
 /// <summary>A WH_CALLWNDPROCRET hook procedure.</summary>
-internal delegate IntPtr dj(int code, IntPtr wParam, IntPtr lParam);
+internal delegate IntPtr CallWndRetProc(int code, IntPtr wParam, IntPtr lParam);
 
 /// <summary>What a WH_CALLWNDPROCRET hook is handed: a message and its result (CWPRETSTRUCT).</summary>
 [StructLayout(LayoutKind.Sequential)]
-internal struct hl
+internal struct CWPRETSTRUCT
 {
 }
 
 /// <summary>The hook entry points of LowLevelHook.</summary>
-internal static class ez
+internal static class HookNativeMethods
 {
-    [DllImport("user32.dll", EntryPoint = "SetWindowsHookEx")]
-    internal static extern IntPtr bac(int idHook, dj lpfn, IntPtr hMod, uint dwThreadId);
+    [DllImport("user32.dll")]
+    internal static extern IntPtr SetWindowsHookEx(int idHook, CallWndRetProc lpfn, IntPtr hMod, uint dwThreadId);
 
-    [DllImport("kernel32.dll", EntryPoint = "GetCurrentThreadId")]
-    internal static extern uint bac();
+    [DllImport("kernel32.dll")]
+    internal static extern uint GetCurrentThreadId();
 
-    [DllImport("user32.dll", EntryPoint = "CallNextHookEx")]
-    internal static extern IntPtr bac(IntPtr hhk, int nCode, IntPtr wParam, IntPtr lParam);
+    [DllImport("user32.dll")]
+    internal static extern IntPtr CallNextHookEx(IntPtr hhk, int nCode, IntPtr wParam, IntPtr lParam);
 
-    [DllImport("user32.dll", EntryPoint = "UnhookWindowsHookEx")]
-    internal static extern bool bae(IntPtr hhk);
+    [DllImport("user32.dll")]
+    internal static extern bool UnhookWindowsHookEx(IntPtr hhk);
 }
 
 internal sealed partial class WindowNative

@@ -15,7 +15,7 @@ public sealed class StartTests
     }
 
     private CommandBarPopup AddInMenu() => host.Vbe.CommandBars.ActiveMenuBar.Controls.Cast<CommandBarControl>()
-        .OfType<CommandBarPopup>().SingleOrDefault(c => c.Tag == StringResources.GetString(523246331));
+        .OfType<CommandBarPopup>().SingleOrDefault(c => c.Tag == StringTable.GetString(523246331));
 
     [Fact]
     public void LoadBuildsTheMenuSettingsDatabaseTreeAndLog()

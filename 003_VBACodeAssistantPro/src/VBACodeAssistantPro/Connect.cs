@@ -225,18 +225,18 @@ namespace VBACodeAssistantPro
         {
             // Stopped first so the remaining initialization runs exactly once.
             ShowEArrowsTimer.Stop();
-            Log.Info(StringResources.GetString(523248674));
+            Log.Info(StringTable.GetString(523248674));
             // Order: database checks and tree data, then indenter, hidden popup, mouse hook and
             // window watcher. Watching starts only after the tool window and background task are
             // under way.
             Init();
-            Log.Info(StringResources.GetString(523248763));
-            VBAIndenter.Instance.Init(_VBE, StringResources.GetString(523248738), StringResources.GetString(523246517), StringResources.GetString(523246551));
+            Log.Info(StringTable.GetString(523248763));
+            VBAIndenter.Instance.Init(_VBE, StringTable.GetString(523248738), StringTable.GetString(523246517), StringTable.GetString(523246551));
             CreateHiddenPopup();
             InstallMouseHook();
-            Log.Info(StringResources.GetString(523246534));
+            Log.Info(StringTable.GetString(523246534));
             _CBControlManager = new WindowWatcher();
-            Log.Info(StringResources.GetString(523246573));
+            Log.Info(StringTable.GetString(523246573));
             // The tool window opens at startup only when the setting asks for it.
             if (AppContext.GetInstance().VBAWSettings.ShowToolWindow.Value)
             {
@@ -322,8 +322,8 @@ namespace VBACodeAssistantPro
             {
                 VBEHelper vBEH = VBEHelper.GetInstance(null);
                 CommandBarManager cbh = CommandBarManager.Initialize(null);
-                cbh.RemovePopups(vBEH.ActiveMenuBar, StringResources.GetString(523246331), false);
-                cbh.RemovePopups(vBEH.CodeWindowBar, StringResources.GetString(523246109), false);
+                cbh.RemovePopups(vBEH.ActiveMenuBar, StringTable.GetString(523246331), false);
+                cbh.RemovePopups(vBEH.CodeWindowBar, StringTable.GetString(523246109), false);
             }
             catch (Exception)
             {
@@ -352,7 +352,7 @@ namespace VBACodeAssistantPro
             Translator.GetInstance(Translator.TranslationFlag.All);
             VbeAddinManager addinManager = VbeAddinManager.GetInstance(null);
             // addInMenu must exist before AddMenuButton, which adds into it.
-            addInMenu = cbh.AddControl(vBE.ActiveMenuBar, StringResources.GetString(523246331), MsoControlType.msoControlPopup, 10) as CommandBarPopup;
+            addInMenu = cbh.AddControl(vBE.ActiveMenuBar, StringTable.GetString(523246331), MsoControlType.msoControlPopup, 10) as CommandBarPopup;
 
             ccb = cbh.AddPopupButton(addInMenu, "条件编译", 1922);
             addinManager.HandleClickEvent(ccb);
@@ -372,10 +372,10 @@ namespace VBACodeAssistantPro
 
             AddMenuButton("配置项目", 502, "配置项目");
             AddMenuButton("更新目录", 702, "更新目录");
-            AddMenuButton("创建菜单", 477, StringResources.GetString(523246072));
-            AddMenuButton("FunctionManger", 1663, StringResources.GetString(523245850));
+            AddMenuButton("创建菜单", 477, StringTable.GetString(523246072));
+            AddMenuButton("FunctionManger", 1663, StringTable.GetString(523245850));
             AddMenuButton("中文本地化", 277, "中文本地化");
-            AddMenuButton("注释过程", 226, StringResources.GetString(523245863));
+            AddMenuButton("注释过程", 226, StringTable.GetString(523245863));
             AddMenuButton("导出变量", 659, "导出变量");
             AddMenuButton("计算器", 1964, "计算器");
             AddMenuButton("查备份文件", 1020, "查备份文件");
@@ -443,7 +443,7 @@ namespace VBACodeAssistantPro
         {
             Translator.GetInstance(Translator.TranslationFlag.All).Apply(flag);
             VBEHelper vBEH = VBEHelper.GetInstance(null);
-            CommandBarManager.Initialize(null).RefreshPopups(vBEH.Commandbars.ActiveMenuBar, StringResources.GetString(523246331));
+            CommandBarManager.Initialize(null).RefreshPopups(vBEH.Commandbars.ActiveMenuBar, StringTable.GetString(523246331));
         }
 
         private void ConnectEventsMonitor_Click(CommandBarButton button, ref bool cancelDefault)
@@ -462,7 +462,7 @@ namespace VBACodeAssistantPro
 
         private void ShowComboIndex(CommandBarComboBox combo)
         {
-            MessageBox.Show(StringResources.GetString(523245584) + combo.ListIndex.ToString() + StringResources.GetString(523245579));
+            MessageBox.Show(StringTable.GetString(523245584) + combo.ListIndex.ToString() + StringTable.GetString(523245579));
         }
 
         internal static void InvokeCommandHandler(CommandBarButton button, ref bool cancelDefault)
@@ -513,13 +513,13 @@ namespace VBACodeAssistantPro
         {
             // InputBox returns an empty string on cancel, so cancelling keeps the stored serial
             // number.
-            string serialNumber = Microsoft.VisualBasic.Interaction.InputBox(StringResources.GetString(523246711), StringResources.GetString(523246690), string.Empty, -1, -1);
+            string serialNumber = Microsoft.VisualBasic.Interaction.InputBox(StringTable.GetString(523246711), StringTable.GetString(523246690), string.Empty, -1, -1);
             if (!string.IsNullOrEmpty(serialNumber))
             {
                 AppContext.GetInstance().VBAWSettings.SerialNumber = serialNumber;
                 // Saved at once, before the confirmation message.
                 AppContext.GetInstance().Save();
-                MessageBox.Show(StringResources.GetString(523244435));
+                MessageBox.Show(StringTable.GetString(523244435));
             }
         }
 
@@ -543,7 +543,7 @@ namespace VBACodeAssistantPro
             if (manager == null)
             {
                 vBEH.ShowFrmManager();
-                MessageBox.Show(StringResources.GetString(523244331));
+                MessageBox.Show(StringTable.GetString(523244331));
                 return;
             }
             // A hidden manager is shown, but unlike above, insertion still goes ahead with its
@@ -551,7 +551,7 @@ namespace VBACodeAssistantPro
             if (!manager.Visible)
             {
                 vBEH.ShowFrmManager();
-                MessageBox.Show(StringResources.GetString(523244331));
+                MessageBox.Show(StringTable.GetString(523244331));
             }
             CodePane pane = vBEH.GetActiveCodePane();
             if (pane == null)
@@ -616,7 +616,7 @@ namespace VBACodeAssistantPro
             VBEHelper vBEH = VBEHelper.GetInstance(null);
             // CreateToolWindow hands back the hosted control through toolHost. It must be a
             // ToolWindowHost or the lines below throw.
-            _ToolWindow = vBEH.VBEWindows.CreateToolWindow(_AddInInstance, StringResources.GetString(523244217), "更新目录", StringResources.GetString(523244242), ref toolHost);
+            _ToolWindow = vBEH.VBEWindows.CreateToolWindow(_AddInInstance, StringTable.GetString(523244217), "更新目录", StringTable.GetString(523244242), ref toolHost);
             toolWindowHost = toolHost as ToolWindowHost;
             _ToolWindow.Visible = true;
             // Two levels up from the host is the frame whose class and size are checked.
@@ -628,7 +628,7 @@ namespace VBACodeAssistantPro
             WindowNative.GetWindowRect(frame, out frameRect);
             int width = frameRect.Right - frameRect.Left;
             int height = frameRect.Bottom - frameRect.Top;
-            if (className.ToString() == StringResources.GetString(523244261))
+            if (className.ToString() == StringTable.GetString(523244261))
             {
                 // A frame smaller than 300 px in either direction is moved to (400, 150) and
                 // resized to 580 × 530, without repainting.
@@ -649,7 +649,7 @@ namespace VBACodeAssistantPro
             WindowLocator locator = new WindowLocator();
             ReferenceEntry appInfo = vBEH.GetApplicationInfo();
             string caption = vBEH.MainWindow.Caption;
-            if (caption.Contains(StringResources.GetString(523244045)))
+            if (caption.Contains(StringTable.GetString(523244045)))
             {
                 // Only the first space-separated word after the first 42 characters is used as the
                 // caption to match.
@@ -659,11 +659,11 @@ namespace VBACodeAssistantPro
             object application;
             if (locator.FindRunningInstance(appInfo.FullPath, appInfo.Name, appInfo.Guid, caption, out application))
             {
-                object value = application.GetType().InvokeMember(StringResources.GetString(523244126), BindingFlags.GetProperty, null, application, null);
-                MessageBox.Show(StringResources.GetString(523244113) + value.ToString());
+                object value = application.GetType().InvokeMember(StringTable.GetString(523244126), BindingFlags.GetProperty, null, application, null);
+                MessageBox.Show(StringTable.GetString(523244113) + value.ToString());
                 return;
             }
-            MessageBox.Show(StringResources.GetString(523243926));
+            MessageBox.Show(StringTable.GetString(523243926));
         }
 
         /// <summary>
@@ -763,19 +763,19 @@ namespace VBACodeAssistantPro
         internal static void ShowProcessInfo()
         {
             int processId = Process.GetCurrentProcess().Id;
-            string query = string.Format(StringResources.GetString(523243949), processId);
+            string query = string.Format(StringTable.GetString(523243949), processId);
             uint parentId;
-            using (ManagementObjectSearcher searcher = new ManagementObjectSearcher(StringResources.GetString(523251570), query))
+            using (ManagementObjectSearcher searcher = new ManagementObjectSearcher(StringTable.GetString(523251570), query))
             using (ManagementObjectCollection results = searcher.Get())
             using (ManagementObjectCollection.ManagementObjectEnumerator enumerator = results.GetEnumerator())
             {
                 // Only the first match is read. The parent id comes back as uint and is cast to
                 // int for GetProcessById.
                 enumerator.MoveNext();
-                parentId = (uint)enumerator.Current[StringResources.GetString(523244011)];
+                parentId = (uint)enumerator.Current[StringTable.GetString(523244011)];
             }
             Process parent = Process.GetProcessById((int)parentId);
-            MessageBox.Show(string.Format(StringResources.GetString(523243793), parentId.ToString(), parent.ProcessName));
+            MessageBox.Show(string.Format(StringTable.GetString(523243793), parentId.ToString(), parent.ProcessName));
         }
 
                 #region 加载与卸载
