@@ -83,7 +83,7 @@ internal static partial class ProjectState
 }
 
 /// <summary>The compressor's options, shared by the form and the analyzer.</summary>
-internal static class AppSettings2
+internal static class CompressorSettings
 {
     internal static bool RemoveEmptyLines;
     internal static string CurPattern;

@@ -11,13 +11,13 @@ using Microsoft.VisualBasic.CompilerServices;
 using Microsoft.Win32;
 using VBACodeAssistantPro;
 
-/// <summary>The pinyin of a name, through PinyinConverter2's readings of each character.</summary>
-internal static class PinyinConverter
+/// <summary>The pinyin of a name, through the readings of each character.</summary>
+internal static partial class PinyinConverter
 {
     /// <summary>The first reading of the text: its initials, or the full pinyin.</summary>
     internal static string ToPinyin(string text, bool initials = false)
     {
-        var result = PinyinConverter2.ConvertToPinyinSegments(text ?? string.Empty);
+        var result = PinyinConverter.ConvertToPinyinSegments(text ?? string.Empty);
         var readings = initials ? result.GetAbbreviations() : result.GetFullPinyins();
         return readings.FirstOrDefault() ?? string.Empty;
     }
@@ -43,10 +43,10 @@ internal static class PinyinExtensions
     internal static bool MatchChinese(this string name, string typed)
         => name.Any(ChineseCharacter) && name.ToPinyin().GetAbbreviations().Any(a => a.IndexOf(typed, StringComparison.OrdinalIgnoreCase) >= 0);
 
-    internal static PinyinConverter2.PinyinResult ToPinyin(this string name) => PinyinConverter2.ConvertToPinyinSegments(name);
+    internal static PinyinConverter.PinyinResult ToPinyin(this string name) => PinyinConverter.ConvertToPinyinSegments(name);
 
     /// <summary>True when a full reading of the name holds the typed letters.</summary>
-    internal static bool Matchpinyin(this PinyinConverter2.PinyinResult readings, string typed)
+    internal static bool Matchpinyin(this PinyinConverter.PinyinResult readings, string typed)
         => readings.GetFullPinyins().Any(p => p.IndexOf(typed, StringComparison.OrdinalIgnoreCase) >= 0);
 
     private static bool ChineseCharacter(char c) => c >= '\u4e00' && c <= '\u9fa5';

@@ -147,7 +147,7 @@ internal sealed class ShortcutHandler
             if (alt.IsPressed && keys == Keys.D)
             {
                 HookManager.Instance.bKillKey = true;
-                WindowHelper.ShowMainForm();
+                WindowHelper.ShowCompressorForm();
                 return;
             }
             if (keys == Keys.Oemtilde)

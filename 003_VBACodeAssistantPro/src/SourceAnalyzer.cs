@@ -67,7 +67,7 @@ internal sealed class SourceAnalyzer
 
     private void CollectAliases(string code)
     {
-        foreach (string text in AppSettings2.JoinMatches(code, StringTable.GetString(523286183), StringTable.GetString(523260903), false).Split(new char[]
+        foreach (string text in CompressorSettings.JoinMatches(code, StringTable.GetString(523286183), StringTable.GetString(523260903), false).Split(new char[]
         {
             '\r'
         }))
@@ -97,7 +97,7 @@ internal sealed class SourceAnalyzer
     {
         try
         {
-            AppSettings2.Initialize();
+            CompressorSettings.Initialize();
             this.PrepareCode();
             this.BuildResultMap();
             this.TransformParts();
@@ -148,9 +148,9 @@ internal sealed class SourceAnalyzer
         {
             declarations += this.Ast.DecodeFun;
         }
-        string text2 = AppSettings2.JoinMatches(declarations, StringTable.GetString(523285999), StringTable.GetString(523249540), false);
+        string text2 = CompressorSettings.JoinMatches(declarations, StringTable.GetString(523285999), StringTable.GetString(523249540), false);
         text2 = this.CleanCode(text2);
-        if (AppSettings2.IncludeStrings)
+        if (CompressorSettings.IncludeStrings)
         {
             text2 = this.ExtractStrings(text2);
         }
@@ -160,13 +160,13 @@ internal sealed class SourceAnalyzer
         }
         text = Regex.Replace(this.projectCode, StringTable.GetString(523286087), StringTable.GetString(523251011));
         text = Regex.Replace(text, StringTable.GetString(523285796), StringTable.GetString(523241881));
-        MatchCollection matchCollection = Regex.Matches(Regex.Replace(Regex.Replace(Regex.Replace(AppSettings2.JoinMatches(Regex.Replace(Regex.Replace(Regex.Replace(Regex.Replace(Regex.Replace(Regex.Replace(text + StringTable.GetString(523249540) + text2, StringTable.GetString(523286122), string.Empty), StringTable.GetString(523285846), string.Empty), StringTable.GetString(523285876), string.Empty), StringTable.GetString(523285861), StringTable.GetString(523241881)), StringTable.GetString(523285649), StringTable.GetString(523241881)), StringTable.GetString(523287918), StringTable.GetString(523251011)), StringTable.GetString(523285634), StringTable.GetString(523249540), false), StringTable.GetString(523241881), StringTable.GetString(523285181)), StringTable.GetString(523285414), StringTable.GetString(523251011)), StringTable.GetString(523285697), StringTable.GetString(523251011)), StringTable.GetString(523285583));
+        MatchCollection matchCollection = Regex.Matches(Regex.Replace(Regex.Replace(Regex.Replace(CompressorSettings.JoinMatches(Regex.Replace(Regex.Replace(Regex.Replace(Regex.Replace(Regex.Replace(Regex.Replace(text + StringTable.GetString(523249540) + text2, StringTable.GetString(523286122), string.Empty), StringTable.GetString(523285846), string.Empty), StringTable.GetString(523285876), string.Empty), StringTable.GetString(523285861), StringTable.GetString(523241881)), StringTable.GetString(523285649), StringTable.GetString(523241881)), StringTable.GetString(523287918), StringTable.GetString(523251011)), StringTable.GetString(523285634), StringTable.GetString(523249540), false), StringTable.GetString(523241881), StringTable.GetString(523285181)), StringTable.GetString(523285414), StringTable.GetString(523251011)), StringTable.GetString(523285697), StringTable.GetString(523251011)), StringTable.GetString(523285583));
         Dictionary<string, string> resultMap = new Dictionary<string, string>();
         Dictionary<string, string> dictionary = new Dictionary<string, string>();
         foreach (Match match in matchCollection)
         {
-            string text3 = AppSettings2.JoinMatches(match.Value, StringTable.GetString(523283351), StringTable.GetString(523241881), false);
-            string text4 = AppSettings2.JoinMatches(match.Value, StringTable.GetString(523283333), StringTable.GetString(523241881), false).Trim();
+            string text3 = CompressorSettings.JoinMatches(match.Value, StringTable.GetString(523283351), StringTable.GetString(523241881), false);
+            string text4 = CompressorSettings.JoinMatches(match.Value, StringTable.GetString(523283333), StringTable.GetString(523241881), false).Trim();
             if (text3 != string.Empty)
             {
                 text4 = text4.Substring(0, text4.Length - 1);
@@ -190,14 +190,14 @@ internal sealed class SourceAnalyzer
                 }
                 else if (!this.context.ReservedNames.ContainsKey(text4) && !this.IsSpecialModule())
                 {
-                    resultMap.Add(match.Value, AppSettings2.NamePool[0]);
+                    resultMap.Add(match.Value, CompressorSettings.NamePool[0]);
                 }
             }
             else if (!resultMap.ContainsKey(match.Value))
             {
-                resultMap.Add(match.Value, AppSettings2.NamePool[0]);
+                resultMap.Add(match.Value, CompressorSettings.NamePool[0]);
             }
-            AppSettings2.NamePool.RemoveAt(0);
+            CompressorSettings.NamePool.RemoveAt(0);
         }
         this.ResultMap = resultMap;
     }

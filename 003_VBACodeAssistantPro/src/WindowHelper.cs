@@ -17,7 +17,7 @@ internal static class WindowHelper
 {
     #region 定义变量
     internal static bool IsActive;
-    private static MainForm2 mainForm;
+    private static CodeCompressorForm compressorForm;
     internal static IntPtr foundWindow;
     internal static CodeSuggestForm mainPanel;
     #endregion
@@ -85,14 +85,14 @@ internal static class WindowHelper
     /// <summary>
     /// 代码压缩窗口: made once and shown again.
     /// </summary>
-    internal static void ShowMainForm()
+    internal static void ShowCompressorForm()
     {
-        if (mainForm == null || mainForm.IsDisposed)
+        if (compressorForm == null || compressorForm.IsDisposed)
         {
-            mainForm = new MainForm2();
+            compressorForm = new CodeCompressorForm();
         }
-        mainForm.Show(WindowHandleWrapper.GetVbeOwner());
-        mainForm.Activate();
+        compressorForm.Show(WindowHandleWrapper.GetVbeOwner());
+        compressorForm.Activate();
     }
 
     internal static void ShowConfiguredOptions(bool b)

@@ -64,7 +64,7 @@ public sealed class ProjectToolsTests
     {
         host.Module.CodeModule.CodePane.SetSelection(8, 1, 8, 1);
         Assert.True(HookManager.Instance.Deliver(Keys.D, Keys.Alt));
-        var compressor = Application.OpenForms.OfType<MainForm2>().Single();
+        var compressor = Application.OpenForms.OfType<CodeCompressorForm>().Single();
         int end = host.Module.CodeModule.CountOfLines + 1;
         host.Module.CodeModule.InsertLines(end, "Property Get Rate() As Double\r\n    Rate = 1.13\r\nEnd Property");
         host.Module.CodeModule.CodePane.SetSelection(end + 1, 1, end + 1, 1);

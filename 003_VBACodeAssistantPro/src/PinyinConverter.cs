@@ -13,68 +13,68 @@ using System.Data.SQLite;
 using System.Runtime.InteropServices.ComTypes;
 using System.Security;
 
-internal sealed class PinyinConverter2
+internal static partial class PinyinConverter
     {
-        internal static PinyinConverter2.PinyinResult ConvertToPinyinSegments(string b)
+        internal static PinyinConverter.PinyinResult ConvertToPinyinSegments(string text)
         {
-            PinyinConverter2.PinyinResult e = new PinyinConverter2.PinyinResult();
-            Dictionary<int, List<string>> aab = new Dictionary<int, List<string>>();
-            char[] array = b.ToCharArray();
+            PinyinConverter.PinyinResult result = new PinyinConverter.PinyinResult();
+            Dictionary<int, List<string>> readings = new Dictionary<int, List<string>>();
+            char[] array = text.ToCharArray();
             for (int i = 0; i < array.Length; i++)
             {
-                List<string> gt = new List<string>(0);
+                List<string> pinyins = new List<string>(0);
                 char c = array[i];
                 if (ChineseChar.IsValidChar(c))
                 {
-                    gt = (from a in new ChineseChar(c).Pinyins
+                    pinyins = (from a in new ChineseChar(c).Pinyins
                           where a != null && a.Length > 0
                           select a).ToList<string>();
-                    gt = gt.ConvertAll<string>((string a) => a.Substring(0, a.Length - 1));
+                    pinyins = pinyins.ConvertAll<string>((string a) => a.Substring(0, a.Length - 1));
                 }
                 else
                 {
-                    gt.Add(c.ToString());
+                    pinyins.Add(c.ToString());
                 }
-                gt = (from a in gt
+                pinyins = (from a in pinyins
                       where a.Length > 0
                       select a).Distinct<string>().ToList<string>();
-                if (CollectionUtils.HasElements<string>(gt))
+                if (CollectionUtils.HasElements<string>(pinyins))
                 {
-                    aab[i] = gt;
+                    readings[i] = pinyins;
                 }
             }
-            foreach (KeyValuePair<int, List<string>> current in aab)
+            foreach (KeyValuePair<int, List<string>> current in readings)
             {
                 List<string> fullData = current.Value;
-                if (e.GetFullPinyins().Count <= 0)
+                if (result.GetFullPinyins().Count <= 0)
                 {
-                    e.SetFullPinyins(fullData);
-                    e.SetAbbreviations((from a in fullData.ConvertAll<string>((string aaa) => aaa.Substring(0, 1))
+                    result.SetFullPinyins(fullData);
+                    result.SetAbbreviations((from a in fullData.ConvertAll<string>((string pinyin) => pinyin.Substring(0, 1))
                            select a).Distinct<string>().ToList<string>());
                 }
                 else
                 {
                     List<string> list = new List<string>();
-                    foreach (string area1 in e.GetFullPinyins())
+                    foreach (string area1 in result.GetFullPinyins())
                     {
                         list.AddRange(from area2 in fullData
                                       select area1 + area2);
                     }
                     list = (from a in list
                             select a).Distinct<string>().ToList<string>();
-                    e.SetFullPinyins(list);
+                    result.SetFullPinyins(list);
                     List<string> list2 = new List<string>();
-                    foreach (string area3 in e.GetAbbreviations())
+                    foreach (string area3 in result.GetAbbreviations())
                     {
                         list2.AddRange(from area2 in fullData
                                        select area3 + area2.Substring(0, 1));
                     }
                     list2 = (from a in list2
                              select a).Distinct<string>().ToList<string>();
-                    e.SetAbbreviations(list2);
+                    result.SetAbbreviations(list2);
                 }
             }
-            return e;
+            return result;
         }
 
         internal sealed class PinyinResult
@@ -85,17 +85,17 @@ internal sealed class PinyinConverter2
             {
                 return this.fullPinyins;
             }
-            internal void SetFullPinyins(List<string> b)
+            internal void SetFullPinyins(List<string> value)
             {
-                this.fullPinyins = b;
+                this.fullPinyins = value;
             }
             internal List<string> GetAbbreviations()
             {
                 return this.abbreviations;
             }
-            internal void SetAbbreviations(List<string> b)
+            internal void SetAbbreviations(List<string> value)
             {
-                this.abbreviations = b;
+                this.abbreviations = value;
             }
             internal PinyinResult()
             {

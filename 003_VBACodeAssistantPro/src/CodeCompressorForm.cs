@@ -9,16 +9,16 @@ using VBACodeAssistantPro;
 using ModuleKind = VBACodeAssistantPro.Extentions.ModuleKind;
 using VBE = Microsoft.Vbe.Interop;
 /// <summary>
-/// Description of MainForm2.
+/// The code compressor (Alt+D): loads a procedure or module, compresses it and writes it back.
 /// </summary>
-internal sealed partial class MainForm2 : Form
+internal sealed partial class CodeCompressorForm : Form
 {
 	SourceAnalyzer analyzer;
 	internal static CodeContext currentContext;
 	internal  string[] selectedLines;
 
 	#region 构造函数
-	public MainForm2()
+	public CodeCompressorForm()
 	{
 		//基类关于自动创建控件的生成函数
 		InitializeComponent();
@@ -45,10 +45,10 @@ internal sealed partial class MainForm2 : Form
 
 		// These run after the combo box's SelectedIndexChanged has fired, so they set the starting
 		// values. The first two match the checked defaults in the designer.
-		AppSettings2.RemoveEmptyLines = true;
-		AppSettings2.CurPattern = StandardPatterns.LabelFormat(SynthesisEnum.Unknown);
-		AppSettings2.displayC = true;
-		AppSettings2.checkBoxComment = true;
+		CompressorSettings.RemoveEmptyLines = true;
+		CompressorSettings.CurPattern = StandardPatterns.LabelFormat(SynthesisEnum.Unknown);
+		CompressorSettings.displayC = true;
+		CompressorSettings.checkBoxComment = true;
 	}
 
 	#endregion
@@ -151,7 +151,7 @@ internal sealed partial class MainForm2 : Form
 	/// <param name="e"></param>
 	void checkBoxRemoveEmptyLines_CheckedChanged(object sender, EventArgs e)
 	{ 
-		AppSettings2.RemoveEmptyLines = checkBoxRemoveEmptyLines.Checked;
+		CompressorSettings.RemoveEmptyLines = checkBoxRemoveEmptyLines.Checked;
 		RenameToDestination();
 	}
 
@@ -553,7 +553,7 @@ internal sealed partial class MainForm2 : Form
 			// Whitespace-only modules are left untouched.
 			if (currentContext.SourceCodeSel.Trim() != string.Empty)
 			{
-				// Uses the current checkbox and AppSettings2 values for every module.
+				// Uses the current checkbox and CompressorSettings values for every module.
 				analyzer = new SourceAnalyzer(currentContext, checkBoxCompressVariables.Checked, checkBoxCompressSubName.Checked);
 				currentContext.Foldata(analyzer.CleanedCode);
 			}
@@ -583,17 +583,17 @@ internal sealed partial class MainForm2 : Form
 		switch (selectedMode)
 		{
 			case "脚本地图":
-				AppSettings2.CurPattern = StandardPatterns.LabelFormat(SynthesisEnum.Unknown);
+				CompressorSettings.CurPattern = StandardPatterns.LabelFormat(SynthesisEnum.Unknown);
 				break;
 			case "样式0（类型）":
-				AppSettings2.CurPattern = StandardPatterns.LabelFormat(SynthesisEnum.Styl1);
+				CompressorSettings.CurPattern = StandardPatterns.LabelFormat(SynthesisEnum.Styl1);
 				break;
 			case "样式1（类型、变量）":
-				AppSettings2.CurPattern = StandardPatterns.LabelFormat(SynthesisEnum.Styl2);
+				CompressorSettings.CurPattern = StandardPatterns.LabelFormat(SynthesisEnum.Styl2);
 				break;
 			default:
 				// Any other item is a workbook column key, used directly as the pattern.
-				AppSettings2.CurPattern = comboBox1.SelectedItem.ToString();
+				CompressorSettings.CurPattern = comboBox1.SelectedItem.ToString();
 				break;
 		}
 		// Reruns the whole refresh, resetting txtDestination to the placeholder first.
@@ -647,13 +647,13 @@ internal sealed partial class MainForm2 : Form
 	void checkBoxComment_CheckedChanged(object sender, EventArgs e)
 	{
 		// Stored before RenameToDestination rebuilds the output.
-		AppSettings2.checkBoxComment = checkBoxComment.Checked;
+		CompressorSettings.checkBoxComment = checkBoxComment.Checked;
 		RenameToDestination();
 	}
 
 	#endregion
 
-	void MainForm2_VisibleChanged(object sender, EventArgs e)
+	void CodeCompressorForm_VisibleChanged(object sender, EventArgs e)
 	{
 		txtSource.Text = string.Empty;
 		txtDestination.Text = string.Empty;
@@ -663,7 +663,7 @@ internal sealed partial class MainForm2 : Form
 		}
 	}
 
-	void MainForm2_FormClosing(object sender, FormClosingEventArgs e)
+	void CodeCompressorForm_FormClosing(object sender, FormClosingEventArgs e)
 	{
 		VBEHelper.GetInstance().ActivateVBE();
 	}

@@ -1,4 +1,4 @@
-partial class MainForm2
+partial class CodeCompressorForm
 {
 	/// <summary>
 	/// Designer variable used to keep track of non-visual components.
@@ -26,7 +26,7 @@ partial class MainForm2
 	/// </summary>
 	private void InitializeComponent()
 	{
-		System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(MainForm2));
+		System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(CodeCompressorForm));
 		this.tableLayoutPanel1 = new System.Windows.Forms.TableLayoutPanel();
 		this.panel2 = new System.Windows.Forms.Panel();
 		this.panelBtn2 = new System.Windows.Forms.GroupBox();
@@ -354,7 +354,7 @@ partial class MainForm2
 		this.btnStatsDB.UseVisualStyleBackColor = true;
 		this.btnStatsDB.Click += new System.EventHandler(this.btnStatsDB_Click);
 		// 
-		// MainForm2
+		// CodeCompressorForm
 		// 
 		this.AutoScaleDimensions = new System.Drawing.SizeF(7F, 14F);
 		this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
@@ -366,8 +366,8 @@ partial class MainForm2
 		this.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen;
 		this.Text = "VBE-TextShow";
 		this.TransparencyKey = System.Drawing.Color.FromArgb(((int)(((byte)(64)))), ((int)(((byte)(0)))), ((int)(((byte)(64)))));
-		this.FormClosing += new System.Windows.Forms.FormClosingEventHandler(this.MainForm2_FormClosing);
-		this.VisibleChanged += new System.EventHandler(this.MainForm2_VisibleChanged);
+		this.FormClosing += new System.Windows.Forms.FormClosingEventHandler(this.CodeCompressorForm_FormClosing);
+		this.VisibleChanged += new System.EventHandler(this.CodeCompressorForm_VisibleChanged);
 		this.tableLayoutPanel1.ResumeLayout(false);
 		this.panel2.ResumeLayout(false);
 		this.panel2.PerformLayout();
