@@ -180,6 +180,6 @@ internal static partial class CodeListBuilder
     private sealed partial class WorksheetFilterHolder
     {
         /// <summary>True for the naming-pattern sheet.</summary>
-        internal bool ug(ExcelWorksheet sheet) => sheet.Name == StringTable.bir(523283324);
+        internal bool IsNamingSheet(ExcelWorksheet sheet) => sheet.Name == StringTable.bir(523283324);
     }
 }

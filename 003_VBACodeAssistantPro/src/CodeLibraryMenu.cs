@@ -157,7 +157,7 @@ internal sealed partial class CodeLibraryMenu
 
         WindowNative.GetCursorPos(out PopupLocation);
         IsOpenedByHotkey = false;
-        rv();
+        BuildContextMenu();
         // This processes pending window messages before KeepOnScreen reads the menu's size.
         System.Windows.Forms.Application.DoEvents();
         PopupLocation = KeepOnScreen(PopupLocation);
@@ -180,7 +180,7 @@ internal sealed partial class CodeLibraryMenu
         PopupLocation = WindowNative.GetCaretBottomLeft();
 
         IsOpenedByHotkey = true;
-        rv();
+        BuildContextMenu();
 
         // ShowPopupAt subtracts the search box height again, so the form's top lands exactly at
         // the caret's bottom-left corner.
@@ -569,7 +569,7 @@ internal sealed partial class CodeLibraryMenu
 
                 break;
             case DBEnum.CodeType.FunctionOrSub:
-                codeModule.InsertLines(VBEHelper.SelectionState.cxp(), text);
+                codeModule.InsertLines(VBEHelper.SelectionState.GetInsertLine(), text);
                 break;
             case DBEnum.CodeType.StandardModule:
             case DBEnum.CodeType.ClassModule:
@@ -764,7 +764,7 @@ internal sealed partial class CodeLibraryMenu
             LicenseManager.GetInstance().SetInterval(LicenseManager.GetInstance().GetInterval() + 1);
             if (
                 VBEHelper
-                    .GetInstance(null).GetApplicationInfo().ut() !=
+                    .GetInstance(null).GetApplicationInfo().GetExeName() !=
                 "EXCEL.EXE")
             {
                 if (LicenseManager.GetInstance().GetInterval() > 50)
@@ -1366,7 +1366,7 @@ internal sealed partial class CodeLibraryMenu
     {
         delayTimer.Stop();
         delayTimer.Enabled = false;
-        sa();
+        PrebuildContextMenu();
     }
 
     /// <summary>
@@ -1382,7 +1382,7 @@ internal sealed partial class CodeLibraryMenu
     /// </summary>
     private void OnMenuReentered()
     {
-        rv();
+        BuildContextMenu();
     }
 
     /// <summary>
@@ -1397,7 +1397,7 @@ internal sealed partial class CodeLibraryMenu
     /// Builds the menu when there is none: the commands, then the library's top level; each
     /// folder fills its submenu when it first opens.
     /// </summary>
-    private void rv()
+    private void BuildContextMenu()
     {
         if (ContextMenu != null && !ContextMenu.IsDisposed) return;
         ContextMenu = new ContextMenuStrip();
@@ -1414,9 +1414,9 @@ internal sealed partial class CodeLibraryMenu
     }
 
     /// <summary>Builds the menu ahead of its first use, once the library has loaded.</summary>
-    private void sa()
+    private void PrebuildContextMenu()
     {
-        rv();
+        BuildContextMenu();
     }
 
     /// <summary>The library was (re)loaded: the menu is built anew from it on next use.</summary>
@@ -1429,7 +1429,7 @@ internal sealed partial class CodeLibraryMenu
     internal static void Reload(bool rebuildMenu)
     {
         TreeNodeHelper.Instance.BindingNodeTable2DList();
-        if (rebuildMenu) LoadResources().rv();
+        if (rebuildMenu) LoadResources().BuildContextMenu();
     }
 
     #endregion

@@ -57,7 +57,7 @@ internal sealed class Translator
 internal sealed partial class VbeAddinManager
 {
     /// <summary>One control's click source and the handler joined to it.</summary>
-    private sealed class gr
+    private sealed class ControlClickHandler
     {
         internal CommandBarEvents Events;
         internal _dispCommandBarControlEvents_ClickEventHandler Handler;
@@ -67,7 +67,7 @@ internal sealed partial class VbeAddinManager
     internal void HandleClickEvent(CommandBarControl control)
     {
         if (control == null) return;
-        var record = new gr { Events = VBE.Events.get_CommandBarEvents(control) };
+        var record = new ControlClickHandler { Events = VBE.Events.get_CommandBarEvents(control) };
         record.Handler = (object clicked, ref bool handled, ref bool cancelDefault) =>
         {
             SuperClickEvent?.Invoke(clicked as CommandBarButton, ref cancelDefault);
@@ -78,7 +78,7 @@ internal sealed partial class VbeAddinManager
 
     private void clearEvent()
     {
-        foreach (gr record in DisposeListCommandBarControls) record.Events.Click -= record.Handler;
+        foreach (ControlClickHandler record in DisposeListCommandBarControls) record.Events.Click -= record.Handler;
         DisposeListCommandBarControls.Clear();
     }
 }
@@ -244,7 +244,7 @@ internal sealed class CodeSuggestForm : Form
     }
 
     /// <summary>A key while the panel is open: arrows move, Return or Tab chooses, Escape closes; those keys stop here.</summary>
-    internal void bcf(Keys key)
+    internal void HandlePanelKey(Keys key)
     {
         switch (key)
         {
@@ -270,7 +270,7 @@ internal sealed class CodeSuggestForm : Form
     }
 
     /// <summary>Pins the panel open, or lets it close on the next click again.</summary>
-    internal void bck() => pinned = !pinned;
+    internal void TogglePinned() => pinned = !pinned;
 
     /// <summary>Writes the chosen candidate in place of the word before the caret; what follows the word stays, the caret too.</summary>
     private void Choose()

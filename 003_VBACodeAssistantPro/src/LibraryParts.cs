@@ -160,7 +160,7 @@ internal static class ExcelHost
     private static extern bool SetForegroundWindow(IntPtr hWnd);
 
     /// <summary>Brings the host's main window to the front.</summary>
-    internal static void cpz()
+    internal static void ActivateMainWindow()
     {
         IntPtr window = WIN32.WIN32API.FindWindowEx(IntPtr.Zero, IntPtr.Zero, "XLMAIN", null);
         WIN32.WIN32API.ShowWindow(window, WIN32.WIN32API.SW_RESTORE);
@@ -169,7 +169,7 @@ internal static class ExcelHost
 }
 
 /// <summary>A short notice that closes by itself.</summary>
-internal static class FrmToolTipcs
+internal static class FrmToolTip
 {
     internal static void ShowMsg(string text) => SystemHelper.ShowTimedMessage(IntPtr.Zero, text, string.Empty, 0, 0, 1500);
 }

@@ -8,10 +8,10 @@ using System.Threading;
 internal sealed class PerformanceTimer
 {
 	[DllImport("Kernel32.dll", EntryPoint = "QueryPerformanceCounter")]
-	private static extern bool QueryPerformanceCounter(out long p0);
+	private static extern bool QueryPerformanceCounter(out long lpPerformanceCount);
 
 	[DllImport("Kernel32.dll", EntryPoint = "QueryPerformanceFrequency")]
-	private static extern bool QueryPerformanceFrequency(out long p0);
+	private static extern bool QueryPerformanceFrequency(out long lpFrequency);
 
 	public PerformanceTimer()
 	{

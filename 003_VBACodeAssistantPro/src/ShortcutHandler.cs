@@ -57,7 +57,7 @@ internal sealed class ShortcutHandler
     }
 
     [DllImport("user32.dll", EntryPoint = "SendMessage")]
-    public static extern IntPtr SendMessage(IntPtr arg_hwnd_0, int arg_message_0, IntPtr arg_wparam_0, IntPtr arg_lparam_0);
+    public static extern IntPtr SendMessage(IntPtr hWnd, int msg, IntPtr wParam, IntPtr lParam);
 
     private void KeyboardProc(int code, IntPtr wParam, IntPtr lParam)
     {
@@ -105,7 +105,7 @@ internal sealed class ShortcutHandler
                 if (key1 == Keys.D0 || key1 == Keys.NumPad0)
                 {
                     HookManager.Instance.bKillKey = true;
-                    ExcelHost.cpz();
+                    ExcelHost.ActivateMainWindow();
                     return;
                 }
                 if (key1 == Keys.F6)
@@ -163,11 +163,11 @@ internal sealed class ShortcutHandler
                     if (!AppContext.GetInstance().Settings.CtrlTildeSwitch().IsEnabled())
                     {
                         AppContext.GetInstance().Settings.CtrlTildeSwitch().SetEnabled(true);
-                        FrmToolTipcs.ShowMsg(StringTable.bir(523243674));
+                        FrmToolTip.ShowMsg(StringTable.bir(523243674));
                         return;
                     }
                     AppContext.GetInstance().Settings.CtrlTildeSwitch().SetEnabled(false);
-                    FrmToolTipcs.ShowMsg(StringTable.bir(523243707));
+                    FrmToolTip.ShowMsg(StringTable.bir(523243707));
                     return;
                 }
                 keyState = KeyboardInfo.GetKeyState(Keys.Oemtilde);
@@ -201,7 +201,7 @@ internal sealed class ShortcutHandler
                 {
                     WindowHelper.ShowPanelForKey(keys);
                 }
-                WindowHelper.GetMainPanel().bck();
+                WindowHelper.GetMainPanel().TogglePinned();
                 return;
             }
             if (keyUp.IsPressed && keys == Keys.Return)
@@ -290,7 +290,7 @@ internal sealed class ShortcutHandler
                     }
                     if (WindowHelper.GetMainPanel().Visible)
                     {
-                        WindowHelper.GetMainPanel().bcf(keys);
+                        WindowHelper.GetMainPanel().HandlePanelKey(keys);
                         return;
                     }
                     if (AppContext.GetInstance().Settings.EnterShowsPanel().IsEnabled() && keyState2.IsPressed)
@@ -308,7 +308,7 @@ internal sealed class ShortcutHandler
                 }
                 if (WindowHelper.GetMainPanel().Visible)
                 {
-                    WindowHelper.GetMainPanel().bcf(keys);
+                    WindowHelper.GetMainPanel().HandlePanelKey(keys);
                     return;
                 }
                 if (this.tabPressed)

@@ -495,7 +495,7 @@ internal static partial class CodeListBuilder
 			package = new ExcelPackage(new FileInfo(AppConstants.DefaultDbDirectory + StringTable.bir(523249340)));
 			// When no worksheet passes the filter, the sheet is first copied in from the template
 			// workbook, which also saves the target file.
-			if (!package.Workbook.Worksheets.Any<ExcelWorksheet>(WorksheetFilterHolder.WorksheetFilter ?? (WorksheetFilterHolder.WorksheetFilter = new Func<ExcelWorksheet, bool>(WorksheetFilterHolder.Instance.ug))))
+			if (!package.Workbook.Worksheets.Any<ExcelWorksheet>(WorksheetFilterHolder.WorksheetFilter ?? (WorksheetFilterHolder.WorksheetFilter = new Func<ExcelWorksheet, bool>(WorksheetFilterHolder.Instance.IsNamingSheet))))
 			{
 				CopySheetData(package);
 			}

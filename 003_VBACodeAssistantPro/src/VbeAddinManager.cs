@@ -6,7 +6,7 @@ using System.Windows.Forms;
 
 internal sealed partial class VbeAddinManager : IDisposable
 {
-	private static List<gr> DisposeListCommandBarControls = new List<gr>();
+	private static List<ControlClickHandler> DisposeListCommandBarControls = new List<ControlClickHandler>();
 
 	public event _CommandBarButtonEvents_ClickEventHandler SuperClickEvent;
 

@@ -301,7 +301,7 @@ namespace VBACodeAssistantPro
             }
 
             /// <summary>Where a new procedure goes: below the one at the caret, else at the caret.</summary>
-            internal static int cxp()
+            internal static int GetInsertLine()
             {
                 Refresh();
                 var module = GetInstance().ActiveCodeModule;
@@ -363,6 +363,6 @@ namespace VBACodeAssistantPro
         internal string Guid { get; }
 
         /// <summary>The file name of the host program, upper case, such as "EXCEL.EXE".</summary>
-        internal string ut() => Path.GetFileName(FullPath.Replace('\\', '/')).ToUpperInvariant();
+        internal string GetExeName() => Path.GetFileName(FullPath.Replace('\\', '/')).ToUpperInvariant();
     }
 }
