@@ -591,25 +591,25 @@ internal sealed partial class CodeLibraryMenu
                 // An empty node name skips module creation silently, with no message.
                 if (!string.IsNullOrEmpty(name))
                 {
-                    // The flag stays true when no component has the same name. It turns false when
+                    // The canAdd stays true when no component has the same name. It turns false when
                     // the user declines the replacement or the removal fails, and then the failure
                     // message is shown instead.
-                    var flag = true;
+                    var canAdd = true;
                     foreach (VBComponent vBComponent in vbcomponents)
                     {
                         if (vBComponent.Name != name) continue;
-                        flag = false;
+                        canAdd = false;
                         if (MessageBox.Show(Resources.AddCodeTofoder_TheProcedure, string.Empty,
                             MessageBoxButtons.YesNo) != DialogResult.Yes) break;
                         try
                         {
                             helper.activevbproject.VBComponents.Remove(vBComponent);
-                            flag = true;
+                            canAdd = true;
                             break;
                         }
                         catch (Exception)
                         {
-                            flag = false;
+                            canAdd = false;
                             MessageBox.Show(
                                 Resources
                                     .AddCodeTofoder_NoInformationReturned);
@@ -617,27 +617,27 @@ internal sealed partial class CodeLibraryMenu
                         }
                     }
 
-                    if (flag)
+                    if (canAdd)
                     {
-                        VBComponent obj = null;
+                        VBComponent component = null;
                         try
                         {
                             if (item.CodeType == DBEnum.CodeType.
                                 StandardModule)
                             {
-                                obj = vbcomponents.Add(
+                                component = vbcomponents.Add(
                                     vbext_ComponentType.
                                         vbext_ct_StdModule);
-                                obj.Name = name;
-                                obj.CodeModule.AddFromString(text);
+                                component.Name = name;
+                                component.CodeModule.AddFromString(text);
                             }
                             else
                             {
-                                obj = vbcomponents.Add(
+                                component = vbcomponents.Add(
                                     vbext_ComponentType.
                                         vbext_ct_ClassModule);
-                                obj.Name = name;
-                                obj.CodeModule.AddFromString(text);
+                                component.Name = name;
+                                component.CodeModule.AddFromString(text);
                             }
                         }
                         catch (Exception ex)
@@ -648,11 +648,11 @@ internal sealed partial class CodeLibraryMenu
                         }
                         finally
                         {
-                            if (obj != null)
+                            if (component != null)
                             {
                                 // This releases the COM wrapper for the new component whether or
                                 // not setting the name or code succeeded.
-                                Marshal.FinalReleaseComObject(obj);
+                                Marshal.FinalReleaseComObject(component);
                             }
                         }
                     }
@@ -683,12 +683,12 @@ internal sealed partial class CodeLibraryMenu
                 }
 
                 //先检测是否存在同名的窗体模块，如有，删除
-                var flag2 = true;
+                var canImport = true;
                 name = item.NodeName;
                 foreach (VBComponent vBComponent2 in vbcomponents)
                 {
                     if (vBComponent2.Name != name) continue;
-                    flag2 = false;
+                    canImport = false;
                     if (MessageBox.Show(
                             Resources.AddCodeTofoder_TheFormModule,
                             string.Empty,
@@ -700,19 +700,19 @@ internal sealed partial class CodeLibraryMenu
                     try
                     {
                         helper.activevbproject.VBComponents.Remove(vBComponent2);
-                        flag2 = true;
+                        canImport = true;
                         break;
                     }
                     catch (Exception)
                     {
-                        flag2 = false;
+                        canImport = false;
                         MessageBox.Show(
                             Resources.AddCodeTofoder_NoInformationReturned);
                         break;
                     }
                 }
 
-                if (!flag2)
+                if (!canImport)
                 {
                     SystemHelper.ShowTimedMessage(IntPtr.Zero, Resources.AddCodeTofoder_InsertFailed,
                         Resources.AddCodeTofoder_ToolTip1, 0, 0, 3500);
@@ -720,11 +720,11 @@ internal sealed partial class CodeLibraryMenu
                 }
 
                 //先输出缓存文件，然后导入文件
-                var text2 = AppConstants.TempDirectory + item.NodeName + ".frm";
-                VBEHelper.窗体模块文件恢复(text2, item.CodeContentCache);
+                var frmFile = AppConstants.TempDirectory + item.NodeName + ".frm";
+                VBEHelper.窗体模块文件恢复(frmFile, item.CodeContentCache);
                 try
                 {
-                    helper.VBComponents.Import(text2);
+                    helper.VBComponents.Import(frmFile);
                 }
                 catch (Exception)
                 {
@@ -735,7 +735,7 @@ internal sealed partial class CodeLibraryMenu
 
                 try
                 {
-                    File.Delete(text2);
+                    File.Delete(frmFile);
                 }
                 catch (Exception)
                 {
@@ -941,98 +941,98 @@ internal sealed partial class CodeLibraryMenu
         var text = "D:\\菜单数据(";
         time = DateTime.Now;
 
-        var text2 = GetSaveFilePath(text + time.ToString(Resources.ExpressionOnclude) + ")");
-        if (text2 == string.Empty)
+        var filePath = GetSaveFilePath(text + time.ToString(Resources.ExpressionOnclude) + ")");
+        if (filePath == string.Empty)
         {
             return;
         }
 
-        var excelPackage = new ExcelPackage(new FileInfo(text2));
+        var excelPackage = new ExcelPackage(new FileInfo(filePath));
         var excelWorksheet = excelPackage.Workbook.Worksheets.Add(
             Resources.Offices);
-        var array =
+        var headers =
             Resources.Offices_Binding.Split(new[] {','});
-        var offices = array.GetUpperBound(0);
-        for (var num = 0; num <= offices; num++)
+        var offices = headers.GetUpperBound(0);
+        for (var i = 0; i <= offices; i++)
         {
-            excelWorksheet.Cells[1, (num + 1)].Value = array[num];
+            excelWorksheet.Cells[1, (i + 1)].Value = headers[i];
         }
 
         // Row 1 holds headers, and the increment runs before each write, so data starts at row 2.
-        var num2 = 1;
-        var num3 = 0;
+        var row = 1;
+        var extraChunks = 0;
         foreach (var treeNodeInfo in flatNodes)
         {
-            num2++;
-            excelWorksheet.Cells[num2, 1].Value = GetNodeLevelName(treeNodeInfo);
-            excelWorksheet.Cells[num2, 2].Value = treeNodeInfo.ParentNodePath;
+            row++;
+            excelWorksheet.Cells[row, 1].Value = GetNodeLevelName(treeNodeInfo);
+            excelWorksheet.Cells[row, 2].Value = treeNodeInfo.ParentNodePath;
             // Top-level branch nodes and non-top-level root nodes get level names swapped relative
             // to GetNodeLevelName.
             if (treeNodeInfo.ParentNodePath == Resources.RootNode &
                 treeNodeInfo.NodeType == DBEnum.NodeType.BranchNode)
             {
-                excelWorksheet.Cells[num2, 1].Value = Resources.RecordDest;
+                excelWorksheet.Cells[row, 1].Value = Resources.RecordDest;
             }
 
             if (treeNodeInfo.ParentNodePath != Resources.RootNode &
                 treeNodeInfo.NodeType == DBEnum.NodeType.RootNode)
             {
-                excelWorksheet.Cells[num2, 1].Value = Resources.offsetSet;
+                excelWorksheet.Cells[row, 1].Value = Resources.offsetSet;
             }
 
-            excelWorksheet.Cells[num2, 3].Value = treeNodeInfo.NodeName;
-            excelWorksheet.Cells[num2, 4].Value =
+            excelWorksheet.Cells[row, 3].Value = treeNodeInfo.NodeName;
+            excelWorksheet.Cells[row, 4].Value =
                 EnumHelper.
                     GetDescription(treeNodeInfo
                         .CodeOwnership);
-            excelWorksheet.Cells[num2, 5].Value = GetCodeTypeName(treeNodeInfo);
+            excelWorksheet.Cells[row, 5].Value = GetCodeTypeName(treeNodeInfo);
             // 30,000 characters stays under Excel's 32,767-character cell limit. Longer text
             // continues in columns 15 onward.
-            excelWorksheet.Cells[num2, 6].Value =
+            excelWorksheet.Cells[row, 6].Value =
                 StringHelpers.Left(treeNodeInfo.CodeContentCache, 30000);
-            excelWorksheet.Cells[num2, 7].Value =
+            excelWorksheet.Cells[row, 7].Value =
                 Resources.CheckVersion;
-            excelWorksheet.Cells[num2, 8].Value =
+            excelWorksheet.Cells[row, 8].Value =
                 Resources.TheInvention;
-            excelWorksheet.Cells[num2, 9].Value =
+            excelWorksheet.Cells[row, 9].Value =
                 Resources.samebody;
-            excelWorksheet.Cells[num2, 10].Value =
+            excelWorksheet.Cells[row, 10].Value =
                 treeNodeInfo.Description;
-            excelWorksheet.Cells[num2, 11].Value =
+            excelWorksheet.Cells[row, 11].Value =
                 treeNodeInfo.Tagstring;
-            excelWorksheet.Cells[num2, 12].Value =
+            excelWorksheet.Cells[row, 12].Value =
                 treeNodeInfo.DemoPathOrUrl;
-            excelWorksheet.Cells[num2, 13].Value = string.Empty;
-            excelWorksheet.Cells[num2, 14].Value = Resources.Listcode;
-            var list = SplitLongText(treeNodeInfo.CodeContentCache);
+            excelWorksheet.Cells[row, 13].Value = string.Empty;
+            excelWorksheet.Cells[row, 14].Value = Resources.Listcode;
+            var chunks = SplitLongText(treeNodeInfo.CodeContentCache);
             // A count of 0 (empty text) or 1 means the whole text already fits in column 6.
-            if (list.Count <= 1)
+            if (chunks.Count <= 1)
             {
                 continue;
             }
 
-            // num3 tracks the most extra chunks any row needed, so headers are written once for
+            // extraChunks tracks the most extra chunks any row needed, so headers are written once for
             // the widest row.
-            if (list.Count - 1 > num3)
+            if (chunks.Count - 1 > extraChunks)
             {
-                num3 = list.Count - 1;
+                extraChunks = chunks.Count - 1;
             }
 
             // Chunk k (k starting at 1) goes to column 14 + k. For 65,000 characters the chunks
             // are 30,000, 30,000 and 5,000: the first is in column 6, the others in columns 15 and
             // 16.
-            for (var num4 = 1; num4 < list.Count; num4++)
+            for (var chunk = 1; chunk < chunks.Count; chunk++)
             {
-                excelWorksheet.Cells[num2, (14 + num4)].Value = list[num4];
+                excelWorksheet.Cells[row, (14 + chunk)].Value = chunks[chunk];
             }
         }
 
         // The header column is the header count plus the column. It lines up with the data columns
         // above only when Offices_Binding lists exactly 14 headers. Extra headers are numbered
         // from 2.
-        for (var column = 1; column <= num3; column++)
+        for (var column = 1; column <= extraChunks; column++)
         {
-            excelWorksheet.Cells[1, array.GetUpperBound(0) + column + 1].Value =
+            excelWorksheet.Cells[1, headers.GetUpperBound(0) + column + 1].Value =
                 Resources.offence +
                 (column + 1);
         }
@@ -1051,11 +1051,11 @@ internal sealed partial class CodeLibraryMenu
     private static List<string> SplitLongText(string content)
     {
         var list = new List<string>();
-        // The text is cut into 30,000-character pieces. The start is passed 1-based (num + 1).
+        // The text is cut into 30,000-character pieces. The start is passed 1-based (start + 1).
         // Empty text gives an empty list.
-        for (var num = 0; num < content.Length; num += 30000)
+        for (var start = 0; start < content.Length; start += 30000)
         {
-            list.Add(StringHelpers.Middle(content, num + 1, 30000));
+            list.Add(StringHelpers.Middle(content, start + 1, 30000));
         }
 
         return list;
@@ -1142,13 +1142,13 @@ internal sealed partial class CodeLibraryMenu
             Resources.RootNode,
             (CommandBar) commandControls[commandBarName],
             MsoControlType.msoControlPopup, 2, 15);
-        for (var num = 0; num <= commandNames.GetUpperBound(0); num++)
+        for (var i = 0; i <= commandNames.GetUpperBound(0); i++)
         {
-            AddCommandBarControl(commandNames[num],
-                Resources.browse + commandNames[num],
+            AddCommandBarControl(commandNames[i],
+                Resources.browse + commandNames[i],
                 Resources.Ambien, (CommandBarPopup) commandControls[Resources.
                     IntensiveFrequency],
-                MsoControlType.msoControlButton, 0, int.Parse(commandFaceIds[num]));
+                MsoControlType.msoControlButton, 0, int.Parse(commandFaceIds[i]));
         }
     }
 
@@ -1267,21 +1267,21 @@ internal sealed partial class CodeLibraryMenu
             }
             else
             {
-                var flag2 = true;
+                var noButton = true;
                 var controls = ((CommandBarButton) commandBarControl).Parent.Controls;
-                int num3;
+                int index;
                 // Office collections are 1-based. This checks indexes 1 to Count - 1, and the
                 // handler is attached only when none of those controls is a button.
-                for (num3 = 1; num3 < controls.Count; num3++)
+                for (index = 1; index < controls.Count; index++)
                 {
-                    if (controls[num3].Type == MsoControlType.msoControlButton)
+                    if (controls[index].Type == MsoControlType.msoControlButton)
                     {
-                        flag2 = false;
+                        noButton = false;
                         break;
                     }
                 }
 
-                if (flag2)
+                if (noButton)
                 {
                     addinManager.HandleClickEvent(commandBarControl);
                 }

@@ -223,10 +223,10 @@ internal sealed class CommandBarManager : IDisposable
             if (commandBarControl is Microsoft.Office.Core.CommandBarPopup commandBarPopup && commandBarPopup.Tag == tag)
             {
                 Microsoft.Office.Core.CommandBarControls controls2 = commandBarPopup.Controls;
-                int num = controls2.Count;
-                while (num > 0)
+                int index = controls2.Count;
+                while (index > 0)
                 {
-                    Microsoft.Office.Core.CommandBarControl commandBarControl2 = controls2[num];
+                    Microsoft.Office.Core.CommandBarControl commandBarControl2 = controls2[index];
                     switch (commandBarControl2.Type)
                     {
                         case Microsoft.Office.Core.MsoControlType.msoControlPopup:
@@ -239,7 +239,7 @@ internal sealed class CommandBarManager : IDisposable
                                 break;
                             }
                     }
-                    num--;
+                    index--;
                 }
                 Marshal.ReleaseComObject(controls2);
                 commandBarPopup.Visible = false;
@@ -313,10 +313,10 @@ internal sealed class CommandBarManager : IDisposable
         if (popup != null)
         {
             Microsoft.Office.Core.CommandBarControls controls = popup.Controls;
-            int num = controls.Count;
-            while (num > 0)
+            int index = controls.Count;
+            while (index > 0)
             {
-                Microsoft.Office.Core.CommandBarControl commandBarControl = controls[num];
+                Microsoft.Office.Core.CommandBarControl commandBarControl = controls[index];
                 switch (commandBarControl.Type)
                 {
                     case Microsoft.Office.Core.MsoControlType.msoControlPopup:
@@ -354,7 +354,7 @@ internal sealed class CommandBarManager : IDisposable
                         }
                 }
                 Marshal.ReleaseComObject(commandBarControl);
-                num--;
+                index--;
             }
             Marshal.ReleaseComObject(controls);
         }

@@ -344,20 +344,20 @@ internal sealed class StringHasher
 	/// </summary>
 	internal static uint ComputeFnv1aHash(string text)
 	{
-		uint num = default;
+		uint hash = default;
 		if (text != null)
 		{
-			num = 2166136261U;
+			hash = 2166136261U;
 			int i = 0;
 			while (i < text.Length)
 			{
 				// Multiplication wraps modulo 2^32 because C# arithmetic is unchecked by default.
 				// Xor before multiply is what makes this the "1a" variant.
-				num = (((uint) text[i] ^ num) * 16777619U);
+				hash = (((uint) text[i] ^ hash) * 16777619U);
 				i++;
 			}
 		}
-		return num;
+		return hash;
 	}
 }
 
@@ -472,12 +472,12 @@ internal static partial class CodeListBuilder
 	internal static void Shuffle<T>(List<T> items)
 	{
 		var rnd = new Random();
-		for (int num = items.Count - 1; num >= 0; num--)
+		for (int last = items.Count - 1; last >= 0; last--)
 		{
-			int index = rnd.Next(0, num + 1);
+			int index = rnd.Next(0, last + 1);
 			T value = items[index];
-			items[index] = items[num];
-			items[num] = value;
+			items[index] = items[last];
+			items[last] = value;
 		}
 	}
 
@@ -500,31 +500,30 @@ internal static partial class CodeListBuilder
 				CopySheetData(package);
 			}
 			ExcelWorksheet excelWorksheet = package.Workbook.Worksheets[StringTable.bir(523283324)];
-			int num = excelWorksheet.Dimension.End.Row;
-			int num2 = excelWorksheet.Dimension.End.Column;
-			for (int i = 1; i <= num2; i++)
+			int lastRow = excelWorksheet.Dimension.End.Row;
+			int lastColumn = excelWorksheet.Dimension.End.Column;
+			for (int i = 1; i <= lastColumn; i++)
 			{
 				// Row 1 holds column headers; columns with a blank or empty header are skipped. A
 				// duplicate header makes Add throw, and the catch then abandons the remaining columns.
-				string text = excelWorksheet.Cells[1, i].Value?.ToString().Trim() ?? string.Empty;
-				if (text != string.Empty)
+				string header = excelWorksheet.Cells[1, i].Value?.ToString().Trim() ?? string.Empty;
+				if (header != string.Empty)
 				{
-					SheetColumns.Add(text, new List<string>());
-					for (int j = 2; j <= num; j++)
+					SheetColumns.Add(header, new List<string>());
+					for (int j = 2; j <= lastRow; j++)
 					{
-						string text2 = string.Empty;
+						string value = string.Empty;
 						if (excelWorksheet.Cells[j, i].Value != null)
 						{
-							text2 = excelWorksheet.Cells[j, i].Value.ToString().Replace(StringTable.bir(523251011), string.Empty);
+							value = excelWorksheet.Cells[j, i].Value.ToString().Replace(StringTable.bir(523251011), string.Empty);
 						}
 						// Null cells and cells that become empty after the removal are skipped, so
 						// each list is compacted and row positions are not kept.
-						if (text2 != string.Empty)
+						if (value != string.Empty)
 						{
-							SheetColumns[text].Add(text2);
+							SheetColumns[header].Add(value);
 						}
 					}
-					_ = SheetColumns[text].Count;
 				}
 			}
 			package.Dispose();

@@ -609,8 +609,8 @@ namespace VBACodeAssistantPro
                 // a header.
                 excelPackage = new ExcelPackage(new FileInfo(AppConstants.DefaultDbDirectory + DefaultTableFile));
                 ExcelWorksheet WorkSheet = excelPackage.Workbook.Worksheets["提示"];
-                int num = WorkSheet.Dimension.End.Row;
-                for (int i = 2; i <= num; i++)
+                int lastRow = WorkSheet.Dimension.End.Row;
+                for (int i = 2; i <= lastRow; i++)
                 {
 
                     // An empty cell in column 2 or 3 throws. The empty catch then ends the load,
