@@ -591,7 +591,7 @@ internal sealed partial class CodeLibraryMenu
                 // An empty node name skips module creation silently, with no message.
                 if (!string.IsNullOrEmpty(name))
                 {
-                    // The canAdd stays true when no component has the same name. It turns false when
+                    // canAdd stays true when no component has the same name. It turns false when
                     // the user declines the replacement or the removal fails, and then the failure
                     // message is shown instead.
                     var canAdd = true;

@@ -30,34 +30,34 @@ internal sealed class ControlHandleWindow : NativeWindow
         b.HandleDestroyed += new EventHandler(this.OnHandleDestroyed);
     }
 
-    public void AddHandler(EventHandler b)
+    public void AddHandler(EventHandler handler)
     {
         // Lock-free add that retries until no other thread has swapped the delegate in between, so
         // concurrent adds are not lost.
-        object obj = this.sizeChanged;
-        EventHandler eventHandler;
+        object current = this.sizeChanged;
+        EventHandler expected;
         do
         {
-            eventHandler = (EventHandler)obj;
-            EventHandler value = (EventHandler)Delegate.Combine(eventHandler, b);
-            obj = global::System.Threading.Interlocked.CompareExchange<EventHandler>(ref this.sizeChanged, value, eventHandler);
+            expected = (EventHandler)current;
+            EventHandler updated = (EventHandler)Delegate.Combine(expected, handler);
+            current = System.Threading.Interlocked.CompareExchange<EventHandler>(ref this.sizeChanged, updated, expected);
         }
-        while (obj != (object)eventHandler);
+        while (current != (object)expected);
     }
 
-    public void RemoveHandler(EventHandler b)
+    public void RemoveHandler(EventHandler handler)
     {
         // Same retry loop as AddHandler, so a concurrent add and remove cannot overwrite each
         // other.
-        object obj = this.sizeChanged;
-        EventHandler eventHandler;
+        object current = this.sizeChanged;
+        EventHandler expected;
         do
         {
-            eventHandler = (EventHandler)obj;
-            EventHandler value = (EventHandler)Delegate.Remove(eventHandler, b);
-            obj = global::System.Threading.Interlocked.CompareExchange<EventHandler>(ref this.sizeChanged, value, eventHandler);
+            expected = (EventHandler)current;
+            EventHandler updated = (EventHandler)Delegate.Remove(expected, handler);
+            current = System.Threading.Interlocked.CompareExchange<EventHandler>(ref this.sizeChanged, updated, expected);
         }
-        while (obj != (object)eventHandler);
+        while (current != (object)expected);
     }
 
     internal void OnHandleCreated(object b, EventArgs e)

@@ -24,26 +24,26 @@ internal sealed class LowLevelHook
 
     internal void AddCallback(Action<CWPRETSTRUCT> callback)
     {
-        Action<CWPRETSTRUCT> val = this.callbacks;
+        Action<CWPRETSTRUCT> current = this.callbacks;
         while (true)
         {
-            Action<CWPRETSTRUCT> val4 = val;
-            Action<CWPRETSTRUCT> val2 = (Action<CWPRETSTRUCT>)Delegate.Combine(val4, callback);
-            val = Interlocked.CompareExchange(ref this.callbacks, val2, val4);
-            if ((object)val == (object)val4)
+            Action<CWPRETSTRUCT> expected = current;
+            Action<CWPRETSTRUCT> updated = (Action<CWPRETSTRUCT>)Delegate.Combine(expected, callback);
+            current = Interlocked.CompareExchange(ref this.callbacks, updated, expected);
+            if ((object)current == (object)expected)
                 break;
         }
     }
 
     internal void RemoveCallback(Action<CWPRETSTRUCT> callback)
     {
-        Action<CWPRETSTRUCT> val = this.callbacks;
+        Action<CWPRETSTRUCT> current = this.callbacks;
         while (true)
         {
-            Action<CWPRETSTRUCT> val4 = val;
-            Action<CWPRETSTRUCT> val2 = (Action<CWPRETSTRUCT>)Delegate.Remove(val4, callback);
-            val = Interlocked.CompareExchange(ref this.callbacks, val2, val4);
-            if ((object)val == (object)val4)
+            Action<CWPRETSTRUCT> expected = current;
+            Action<CWPRETSTRUCT> updated = (Action<CWPRETSTRUCT>)Delegate.Remove(expected, callback);
+            current = Interlocked.CompareExchange(ref this.callbacks, updated, expected);
+            if ((object)current == (object)expected)
                 break;
         }
     }
